@@ -336,6 +336,21 @@ ErrorPath:
     End Function
 
     ''' <summary>
+    ''' Sends the message through the gateway in the [JHMS] section and returns its 4-character code.
+    ''' </summary>
+    Private Function Call_JHMS(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
+        Dim lsGatewayIP As String = getIni("JHMS", "GatewayIP")
+        Dim lsGatewayPort As String = getIni("JHMS", "GatewayPortNo")
+        If lsGatewayIP = "" Or lsGatewayPort = "" Then
+            psReturnMSG = "參數設定錯誤"
+            Return "0099"
+        End If
+        psReturnMSG = SendDataToGetway(lsGatewayIP, lsGatewayPort, "JHMS" & FixLenLeft(psMsgType, 8) & "0000" & psMsgIn & ",_Filler_")
+        Call_JHMS = LeftFS(psReturnMSG, 4)
+        psReturnMSG = Mid(psReturnMSG, 5)
+    End Function
+
+    ''' <summary>
     ''' Returns the gateway reply without its header. If the connection or send fails it returns
     ''' "99XX" plus a message, so callers can always split off 4 characters.
     ''' </summary>
