@@ -1,7 +1,51 @@
-''' <summary>The whole run: IN.txt to Out.txt, and the columns of the reply.</summary>
+Imports DRALETO
+
+''' <summary>The whole run, and the rules of module bmBase that every channel rests on.</summary>
 Public Class BaseTests
     <Fact>
     Public Sub UnknownCodeAnswersXXXXWithTheCodeInTheMessage()
         Assert.Equal("QQQQVIPQUERYXXXXTKAPID設定錯誤:QQQQ", Job.Run("QQQQ", "VIPQUERY", "abc"))
+    End Sub
+
+    <Fact>
+    Public Sub IniReadsAsWindowsDoesAndSeesItsOwnWrites()
+        Dim lsIni As String = Path.Combine(Job.Folder(), "t.ini")
+        File.WriteAllText(lsIni, "; c" & vbCrLf & "[Param]" & vbCrLf & " Port = 1 " & vbCrLf & "port=2" & vbCrLf &
+                          "[x]" & vbCrLf & "Token=""a=b==""" & vbCrLf & "Note=v ; not a comment" & vbCrLf)
+        bmBase.gINIFile = lsIni
+        Assert.Equal("1", bmBase.getIni("PORT"))
+        Assert.Equal("a=b==", bmBase.getIni("X", "token"))
+        Assert.Equal("v ; not a comment", bmBase.getIni(lsIni, "x", "note"))
+        Assert.Equal("", bmBase.getIni("x", "missing"))
+        Assert.Equal("", bmBase.getIni("nosection", "Port"))
+        bmBase.putIni("x", "TOKEN", "new")
+        bmBase.putIni("x", "Added", "")
+        bmBase.putIni("New", "Key", "k")
+        Assert.Equal("new", bmBase.getIni("x", "Token"))
+        Assert.Equal("k", bmBase.getIni("new", "key"))
+        Assert.Equal({"; c", "[Param]", " Port = 1 ", "port=2", "[x]", "TOKEN=new", "Note=v ; not a comment", "Added=",
+                      "[New]", "Key=k"}, File.ReadAllLines(lsIni))
+    End Sub
+
+    <Fact>
+    Public Sub FixedWidthsAreExact()
+        Assert.Equal("        ", bmBase.FixLenLeft(Nothing, 4) & bmBase.FixLenLeft("", 4))
+        Assert.Equal("ABCD", bmBase.FixLenLeft("ABCDEF", 4))
+        Assert.Equal("  12", bmBase.FixLenRight("12", 4))
+        Assert.Equal("0500", bmBase.FixLenRightWith0("500", 4))
+        Assert.Equal("2345", bmBase.FixLenRightWith0("12345", 4))
+        Assert.Equal("", bmBase.RightFS(Nothing, 1) & bmBase.LeftFS("abc", -1))
+        Assert.Equal(0.0, bmBase.ValFS("") + bmBase.ValFS(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub DatesFormatByVB6Rules()
+        Dim ldDate As New Date(2024, 3, 5, 13, 7, 9)
+        Assert.Equal("130709", bmBase.FormatFS(ldDate, "HHMMSS"))
+        Assert.Equal("20240305 0305", bmBase.FormatFS(ldDate, "yyyyMMdd") & " " & bmBase.FormatFS(ldDate, "MMdd"))
+        Assert.Equal("2024/03/05 13:07:09", bmBase.FormatFS(ldDate, "yyyy/MM/dd HH:mm:ss"))
+        Assert.Equal("2024-03-05", bmBase.FormatFS("2024/03/05", "yyyy-MM-dd"))
+        Assert.Equal(New Date(2024, 3, 5), bmBase.CVDate("20240305"))
+        Assert.Throws(Of InvalidCastException)(Function() bmBase.CVDate("not a date"))
     End Sub
 End Class
