@@ -52,18 +52,6 @@ Public Class Nidin
         mToken = getIni(TKAPID, "Token")
     End Sub
 
-    Public Shared ReadOnly Property Param(ByVal Key As String) As String
-        Get
-            Select Case LCase(Key)
-                Case "url"
-                    Return mUrl
-                Case "token"
-                    Return mToken
-            End Select
-            Return ""
-        End Get
-    End Property
-
     ''' <summary>Token: Bearer token to use; "" means ini [NIDIN] Token.</summary>
     Public Sub New(ByVal Token As String)
         _logFile = gLOGFile
