@@ -28,15 +28,16 @@ Partial Public Class fmMain
         Dim oStream As NetworkStream
         Dim lsPort As String = getIni("PAY5", "Port")
         Dim lsIP As String = getIni("PAY5", "HostIP")
-        ' Connect and send failures return the code and text in one string ("9XXX"/"99XX" followed
-        ' by the text) and leave psReturnMSG unchanged.
+        ' Connect and send failures return code "9XXX"/"99XX" with the text in psReturnMSG.
         If SockConnect(oClient, lsIP, lsPort, lsTxData, 60) = False Then
-            Return "9XXX" & _T("無法連線到雲服務", "")
+            psReturnMSG = _T("無法連線到雲服務", "")
+            Return "9XXX"
         End If
         oStream = oClient.GetStream()
 
         If SockSendRecv(oStream, lsSendMsg, lsReturnMsg, "N", 92) = False Then
-            Return "99XX" & _T("Send Error", "")
+            psReturnMSG = _T("Send Error", "")
+            Return "99XX"
         End If
         WriteLog("Get : " & lsReturnMsg)
 
