@@ -378,7 +378,7 @@ Public Class RD_12CM
                 If sendPOSID = "" Then
                     sendPOSID = aryMsgIn(aryMsgIn.Length - 4)
                 End If
-                msgSend = "{" & QuotDStr("phone_number ") & ":" & QuotDStr(aryMsgIn(0))
+                msgSend = "{" & QuotDStr("phone_number") & ":" & QuotDStr(aryMsgIn(0))
                 ' The type and deduct_count values are inserted unquoted and must be numeric text.
                 msgSend &= "," & QuotDStr("type") & ":" & aryMsgIn(1)
                 msgSend &= "," & QuotDStr("voucher_hash_id") & ":" & QuotDStr(aryMsgIn(2))
@@ -440,7 +440,7 @@ Public Class RD_12CM
                 If POSID = "" Then
                     sendToken = aryMsgIn(aryMsgIn.Length - 4)
                 End If
-                msgSend = "{" & QuotDStr("phone_numbers ") & ":" & "[" & QuotDStr(aryMsgIn(0)) & "]"
+                msgSend = "{" & QuotDStr("phone_numbers") & ":" & "[" & QuotDStr(aryMsgIn(0)) & "]"
                 msgSend &= "," & QuotDStr("store_open_id") & ":" & QuotDStr(sendStoreID)
                 msgSend &= "}"
                 Dim IsOk As Boolean = SendData_Post(webURL, sendToken, msgSend, msgRet)
