@@ -178,7 +178,7 @@ ErrHand:
                     QuotDStr("local_date") + ":" + QuotDStr(sLocalDate) + "," +
                     QuotDStr("retrieval_reference_number") + ":" + QuotDStr(sRetRefNo) + "," +
                     QuotDStr("terminal_id") + ":" + QuotDStr(sTermID) + "," +
-                    QuotDStr("system") + ":" + QuotDStr(sSystem) + "," +
+                    QuotDStr("system") + ":" + QuotDStr(sDevice) + "," +
                     QuotDStr("payment_amount") + ":" + lsPayInfo + "," +
                     QuotDStr("redeem_rewards_points") + ":" + QuotDStr(CStr(liPtsDisAmt)) + "," +
                     QuotDStr("product_info") + ":" + lsPdInfo + "," +
@@ -224,7 +224,7 @@ ErrHand:
                     QuotDStr("terminal_id") + ":" + QuotDStr(sTermID) + "," +
                     QuotDStr("merchant_id") + ":" + QuotDStr(sSystem) + "," +
                     QuotDStr("payment_amount") + ":" + lsPayInfo + "," +
-                    QuotDStr("system") + ":" + QuotDStr(sSystem) + "," +
+                    QuotDStr("system") + ":" + QuotDStr(sDevice) + "," +
                     QuotDStr("device_code") + ":" + QuotDStr(sDevCode) + "," +
                     QuotDStr("transaction_serial_number") + ":" + QuotDStr(sTranSerNo) + "," +
                     QuotDStr("transaction_date") + ":" + QuotDStr(sTranDate) + "," +

@@ -298,11 +298,13 @@ sGet_Err:
                 ' Redeeming takes two calls. GetTKNo first turns the coupon QR into a Coupon_ID,
                 ' written into uUGUO.CoponID by reference, and the redeem body below sends that
                 ' ID.
-                Select Case GetTKNo(sQRCode3, "TK", sPOSID, sToken, sKey, uUGUO.CoponID)
+                uUGUO.ReturnCode = GetTKNo(sQRCode3, "TK", sPOSID, sToken, sKey, uUGUO.CoponID)
+                Select Case uUGUO.ReturnCode
                     Case "0000"
                         '成功則再抓TK
                     Case Else
-                        psReturnMSG = uUGUO.ReturnMsg
+                        ' On failure GetTKNo leaves the service's message where the ID would go.
+                        psReturnMSG = uUGUO.CoponID
                         Call_UGUO = uUGUO.ReturnCode
                         GoTo sExit
                 End Select
@@ -344,11 +346,13 @@ sGet_Err:
                     sQRCode2 = "MemberID"
                 End If
 
-                Select Case GetTKNo(sQRCode3, "POINT", sPOSID, sToken, sKey, uUGUO.CoponID)
+                uUGUO.ReturnCode = GetTKNo(sQRCode3, "POINT", sPOSID, sToken, sKey, uUGUO.CoponID)
+                Select Case uUGUO.ReturnCode
                     Case "0000"
                         '成功則再抓TK
                     Case Else
-                        psReturnMSG = uUGUO.ReturnMsg
+                        ' On failure GetTKNo leaves the service's message where the ID would go.
+                        psReturnMSG = uUGUO.CoponID
                         Call_UGUO = uUGUO.ReturnCode
                         GoTo sExit
                 End Select
@@ -415,6 +419,7 @@ sCallL_Err:
         Resume Next
     End Function
     Private Function UGUO_Post(ByVal psEndPoint As String, ByVal psSendMsg As String) As String
+        On Error GoTo sCall_Err
         UGUO_Post = ""
         Dim sReceiveMsg As String = ""
         Dim sWebAPI As String
@@ -475,6 +480,8 @@ sExit:
 
 
 sCall_Err:
+        ' A failed request answers like a refusal of the service, so every caller reports it.
+        UGUO_Post = "{""ErrorCode"":""9999"",""ErrorMsg"":""無法連線到服務""}"
         bmBase.ErrorSave("UGUO_Post", "")
         GoTo sExit
         Resume Next
