@@ -27,13 +27,14 @@ Public Class UGUO
     End Property
 
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
+        Dim lsApi As String = pReq.Path.Substring(pReq.Path.IndexOf("/"c) + 1)
+        If lsApi = "" Then Return Answer("404", "查無此服務")
         Dim p As JObject
         Try
             p = JObject.Parse(Decrypt(CStr(JObject.Parse(pReq.Body)("EncodeData"))))
         Catch ex As Exception
             Return Answer("900", "EncodeData無法解密")
         End Try
-        Dim lsApi As String = pReq.Path.Substring(pReq.Path.IndexOf("/"c) + 1)
         SyncLock mLock
             If lsApi = "GetToken" Then
                 If CStr(p("POSAccount")) <> Account OrElse CStr(p("Key")) <> Key Then Return Answer("101", "帳號或金鑰錯誤")
