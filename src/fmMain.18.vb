@@ -46,7 +46,7 @@ Partial Public Class fmMain
         Dim arrPayment() As String
         Dim obj As JObject
         Dim ComminTimeStamp As DateTime = DateAndTime.Now
-        ComminTimeStamp = ComminTimeStamp.ToUniversalTime
+        ComminTimeStamp = ComminTimeStamp.ToUniversalTime.AddHours(8)
         sAPITime = ComminTimeStamp.ToString("yyyy-MM-dd\THH\:mm\:ss\.fff") + "+08:00"
 
         sOrg = bmBase.QuotDStr("USER_ID") + ":" + bmBase.QuotDStr(sUserID)
