@@ -296,7 +296,7 @@ Public Class SPPC
         Catch webExcept As WebException
             ' A non-success HTTP status raises WebException; its body is still read so the
             ' service's error JSON reaches the caller instead of an empty reply.
-            dataStream = webExcept.Response.GetResponseStream
+            If webExcept.Response Is Nothing Then Return "" Else dataStream = webExcept.Response.GetResponseStream
         Catch ex As Exception
             WriteErr(ex, "MILK_Post.ResponseRead", _errFile)
             Return ""
@@ -336,7 +336,7 @@ Public Class SPPC
         Try
             dataStream = request.GetResponse.GetResponseStream()
         Catch webExcept As WebException
-            dataStream = webExcept.Response.GetResponseStream
+            If webExcept.Response Is Nothing Then Return "" Else dataStream = webExcept.Response.GetResponseStream
         Catch ex As Exception
             WriteErr(ex, "SPPC_Post.ResponseRead")
             Return ""
@@ -386,7 +386,7 @@ Public Class SPPC
         Try
             dataStream = request.GetResponse.GetResponseStream()
         Catch webExcept As WebException
-            dataStream = webExcept.Response.GetResponseStream
+            If webExcept.Response Is Nothing Then Return "" Else dataStream = webExcept.Response.GetResponseStream
         Catch ex As Exception
             WriteErr(ex, "MILK_Post.ResponseRead", _errFile)
             Return ""

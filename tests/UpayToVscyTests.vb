@@ -80,6 +80,11 @@ Public Class SppcTests
         Assert.Equal("SPPCREDEMCOU0099Coupon not available", Job.Run("SPPC", "REDEMCOU", "SC-1002,500,50,0"))
         Assert.Equal("SPPCCOUPON  XXXX", Job.Run("SPPC", "COUPON", "SC-1002"))
     End Sub
+
+    <Fact>
+    Public Sub UnreachableServiceIs9002()
+        Assert.Equal("SPPCQUERYCOU9002伺服器沒有回傳資料", Job.Run("SPPC", "QUERYCOU", "SC-1001", Job.Folder("SPPC.WebUrl=http://127.0.0.1:1/")))
+    End Sub
 End Class
 
 Public Class DofuTests
