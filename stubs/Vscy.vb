@@ -13,7 +13,12 @@ Public Class VscyService
         mItems = Seed.Lines("VSCY")
         Dim lListener As New HttpListener
         lListener.Prefixes.Add("http://127.0.0.1:1688/")
-        lListener.Start()
+        Try
+            lListener.Start()
+        Catch ex As Exception
+            Console.WriteLine("VSCY stand-in cannot listen on 127.0.0.1:1688: " & ex.Message)
+            Return
+        End Try
         Dim lThread As New Thread(Sub()
                                       Do
                                           Dim lContext As HttpListenerContext = lListener.GetContext
