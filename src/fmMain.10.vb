@@ -276,7 +276,7 @@ ErrHandle:
                 lsPostData &= QuotDStr("request") & ":{"
                 lsPostData &= QuotDStr("accessToken") & ":" & QuotDStr(lsAccessToken) & ","
                 lsPostData &= QuotDStr("accountCode") & ":" & QuotDStr(lsAccountCode) & ","
-                lsPostData &= QuotDStr("queryDate ") & ":" & QuotDStr(lasPara(0)) & ","
+                lsPostData &= QuotDStr("queryDate") & ":" & QuotDStr(lasPara(0)) & ","
                 lsPostData &= QuotDStr("offset") & ":" & QuotDStr(lasPara(1))
                 lsPostData &= "},"
                 lsPostData &= lsBasic

@@ -265,7 +265,7 @@ L2:
                         lsRMsg = MPay_Decrypt(lsRMsg, lsRCode, lsRMsg2)
                         WriteLog("ReturnData = " & lsRMsg)
                         lsReturnStatus = MPay_Parse(lsRMsg, uMPay)
-                        lsRetMsg = uMPay.ReturnMsg
+                        lsRetMsg = uMPay.ReturnDesc
                         WriteLog("***************************")
                 End Select
             End If

@@ -513,6 +513,8 @@ ErrorHandle:
 
         Dim tRequest As WebRequest = WebRequest.Create(msTKWebURL & psEndPoint)
         tRequest.Method = "POST"
+        ' Mono sends no length for a POST without a body (/Site/Time), which servers refuse (411).
+        tRequest.ContentLength = 0
         If psSendMsg <> "" Then
             Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(psSendMsg)
             tRequest.ContentType = "application/x-www-form-urlencoded"
