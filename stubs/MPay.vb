@@ -122,8 +122,6 @@ Public Class MPay
     End Function
 
     Private Shared Function Pending(pO As String(), psDesc As String, Optional pT As String() = Nothing) As JObject
-        pO(5) = "P"
-        mOrders(pO(0)) = pO
         Dim lR As JObject = Done(pO, pT)
         pO(5) = "P"
         lR("BoxStatus") = "0001"

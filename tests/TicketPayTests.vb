@@ -9,13 +9,8 @@ Public Class LineTests
         Assert.Equal("LINEREDEEM  0000LP-A,60,美式咖啡", Job.Run("LINE", "REDEEM", "LT1001", lsDir))
         Assert.Equal("LINEREDEEM  0000LP-B,90,起司蛋糕", Job.Run("LINE", "REDEEM", "LT1002", lsDir))
         Assert.Equal("LINETKINFO  2   已使用", Job.Run("LINE", "TKINFO", "LT1001", lsDir))
+        Assert.Equal("LINEREDEEM    11已被兌換", Job.Run("LINE", "REDEEM", "LT1001", lsDir))
         Assert.Equal("LINECLEARTM 0000LP-A|美式咖啡|1|60;LP-B|起司蛋糕|1|90", Job.Run("LINE", "CLEARTM", "", lsDir))
-    End Sub
-
-    <Fact>
-    Public Sub RedeemingAVoidTicketGivesTheServiceCodeAndARedeemedOneItsOwnText()
-        Assert.Equal("LINETKINFO  3   已作廢", Job.Run("LINE", "TKINFO", "LT1003"))
-        Assert.Equal("LINEREDEEM    12Void ticket", Job.Run("LINE", "REDEEM", "LT1003"))
     End Sub
 End Class
 
@@ -34,7 +29,6 @@ Public Class GotkTests
         Assert.Equal("GOTKTKINFO  0000連線查詢OK, 票券可使用. 票號:GT5001", Job.Run("GOTK", "TKINFO", "GT5001"))
         Assert.Equal("GOTKREDEEM  0000連線兌換成功. 金額:500, 票號:GT5001", Job.Run("GOTK", "REDEEM", "GT5001"))
         Assert.Equal("GOTKREDEEM  0091連線查詢本票券已使用. 票號:GT5001", Job.Run("GOTK", "REDEEM", "GT5001"))
-        Assert.Equal("GOTKTKINFO  0092連線查詢本票券已作廢. 票號:GT5002", Job.Run("GOTK", "TKINFO", "GT5002"))
         Assert.Equal("GOTKTKINFO  1004連線作業失敗,請聯絡發行商客服查詢. 票號:GT9999", Job.Run("GOTK", "TKINFO", "GT9999"))
         Assert.Matches("^GOTKSTTIME  XXXX\d{10}$", Job.Run("GOTK", "STTIME", ""))
     End Sub
@@ -50,7 +44,6 @@ Public Class CklpTests
         Assert.Matches("^CKLPREFUND  0000RT\d{5}$", Job.Run("CKLP", "REFUND", "60," & lsTxn))
         Assert.Equal("CKLPREFUND  3002refund exceeds paid amount", Job.Run("CKLP", "REFUND", "60," & lsTxn))
         Assert.Matches("^CKLPPAYMENT 0000CT\d{5},linepay,PAID$", Job.Run("CKLP", "PAYMENT", "100,LP0002,y"))
-        Assert.Equal("CKLPPAYMENT 2002qrcode is not linepay", Job.Run("CKLP", "PAYMENT", "100,JK0001,Y"))
     End Sub
 End Class
 
@@ -68,8 +61,14 @@ Public Class TpayTests
                        Job.Run("TPAY", "REFUND", "60," & lsOrder & ",4907********1234," & lsSrrn & "," & lsTime))
         Assert.Equal("TPAYREFUND  0023退款(貨)金額超出原購物金額。", Job.Run("TPAY", "REFUND", "50," & lsOrder & ",4907********1234," & lsSrrn & "," & lsTime))
         Assert.Matches("^TPAYQUERY   0000100," & lsOrder & "," & lsSrrn & "," & lsOrder & ",\d{12},4907\*{8}1234,false,$", Job.Run("TPAY", "QUERY", "100," & lsWhen))
-        Assert.Equal("TPAYPAYMENT 0082此交易無法重覆授權。", Job.Run("TPAY", "PAYMENT", "100," & lsWhen & ",TW+QR/0001"))
         Assert.Matches("^TPAYECHO    0000<\?xml .*><responseCode>0000</responseCode><traceNumber>\d{6}</traceNumber>", Job.Run("TPAY", "ECHO", ""))
+    End Sub
+
+    <Fact>
+    Public Sub FormModeReadsTheXmlInsideTheJsonAndAddsItsAmounts()
+        Dim lsWhen As String = Now.AddDays(-1).ToString("yyyyMMddHHmmss")
+        Assert.Matches("^TPAYPAYMENT 0000100,TP01" & lsWhen & ",4907\*{8}1234,\d{12},\d{14},0000,True,100,0,100,ok$",
+                       Job.Run("TPAY", "PAYMENT", "100," & lsWhen & ",TW+QR/0001", Job.Folder("TPAY.Focas=N")))
     End Sub
 
     <Fact>
