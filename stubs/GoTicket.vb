@@ -4,6 +4,25 @@ Imports System.Security.Cryptography
 Imports System.Web
 Imports Newtonsoft.Json
 
+''' <summary>"/Site/Time": the service's clock, which the program signs its token with.</summary>
+Public Class GoTicketTime
+    Implements IHttpStub
+
+    Public ReadOnly Property Prefix As String Implements IHttpStub.Prefix
+        Get
+            Return "/tkweb/site/"
+        End Get
+    End Property
+
+    Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
+        psContentType = "text/plain"
+        If pReq.Path.ToLower = "time" Then Return CStr(DateTimeOffset.UtcNow.ToUnixTimeSeconds)
+        piStatus = 404
+        Return "no such service"
+    End Function
+End Class
+
+''' <summary>"/Partner/Tickets/GetInfo" and "/Partner/Tickets/Redeem".</summary>
 Public Class GoTicket
     Implements IHttpStub
 
@@ -13,7 +32,7 @@ Public Class GoTicket
 
     Public ReadOnly Property Prefix As String Implements IHttpStub.Prefix
         Get
-            Return "/tkweb/"
+            Return "/tkweb/partner/"
         End Get
     End Property
 
@@ -24,11 +43,7 @@ Public Class GoTicket
                 mTickets = Seed.Lines("GOTK_TICKETS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
             End If
             Dim lsPath As String = pReq.Path.ToLower
-            If lsPath = "site/time" Then
-                psContentType = "text/plain"
-                Return CStr(DateTimeOffset.UtcNow.ToUnixTimeSeconds)
-            End If
-            If lsPath <> "partner/tickets/getinfo" AndAlso lsPath <> "partner/tickets/redeem" Then
+            If lsPath <> "tickets/getinfo" AndAlso lsPath <> "tickets/redeem" Then
                 piStatus = 404
                 Return "no such service"
             End If

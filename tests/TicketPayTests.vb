@@ -2,9 +2,12 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>LINE tickets: query, redeem, settlement, against the LINE ticket stand-in.</summary>
 Public Class LineTests
+    ''' <summary>LINE, TRDL and GOTK share this key with OCBS; each test names its own base.</summary>
+    Public Const TkWeb As String = "PARAM.TKWebURL=http://127.0.0.1:18080/tkweb"
+
     <Fact>
     Public Sub QueryRedeemAndSettleListTheRedeemedTickets()
-        Dim lsDir As String = Job.Folder()
+        Dim lsDir As String = Job.Folder(TkWeb)
         Assert.Equal("LINETKINFO  0000未使用", Job.Run("LINE", "TKINFO", "LT1001", lsDir))
         Assert.Equal("LINEREDEEM  0000LP-A,60,美式咖啡", Job.Run("LINE", "REDEEM", "LT1001", lsDir))
         Assert.Equal("LINEREDEEM  0000LP-B,90,起司蛋糕", Job.Run("LINE", "REDEEM", "LT1002", lsDir))
@@ -18,7 +21,7 @@ End Class
 Public Class TrdlTests
     <Fact>
     Public Sub EachLotteryNumberGetsItsCodeAndAnEmptyOneIsRefused()
-        Assert.Equal("TRDLTKINFO  000011,11,01", Job.Run("TRDL", "TKINFO", "INV01,L0001,L0002,,560"))
+        Assert.Equal("TRDLTKINFO  000011,11,01", Job.Run("TRDL", "TKINFO", "INV01,L0001,L0002,,560", Job.Folder(LineTests.TkWeb)))
     End Sub
 End Class
 
@@ -26,11 +29,12 @@ End Class
 Public Class GotkTests
     <Fact>
     Public Sub QueryRedeemAndSecondRedeemOfTheSameTicket()
-        Assert.Equal("GOTKTKINFO  0000連線查詢OK, 票券可使用. 票號:GT5001", Job.Run("GOTK", "TKINFO", "GT5001"))
-        Assert.Equal("GOTKREDEEM  0000連線兌換成功. 金額:500, 票號:GT5001", Job.Run("GOTK", "REDEEM", "GT5001"))
-        Assert.Equal("GOTKREDEEM  0091連線查詢本票券已使用. 票號:GT5001", Job.Run("GOTK", "REDEEM", "GT5001"))
-        Assert.Equal("GOTKTKINFO  1004連線作業失敗,請聯絡發行商客服查詢. 票號:GT9999", Job.Run("GOTK", "TKINFO", "GT9999"))
-        Assert.Matches("^GOTKSTTIME  XXXX\d{10}$", Job.Run("GOTK", "STTIME", ""))
+        Dim lsDir As String = Job.Folder(LineTests.TkWeb)
+        Assert.Equal("GOTKTKINFO  0000連線查詢OK, 票券可使用. 票號:GT5001", Job.Run("GOTK", "TKINFO", "GT5001", lsDir))
+        Assert.Equal("GOTKREDEEM  0000連線兌換成功. 金額:500, 票號:GT5001", Job.Run("GOTK", "REDEEM", "GT5001", lsDir))
+        Assert.Equal("GOTKREDEEM  0091連線查詢本票券已使用. 票號:GT5001", Job.Run("GOTK", "REDEEM", "GT5001", lsDir))
+        Assert.Equal("GOTKTKINFO  1004連線作業失敗,請聯絡發行商客服查詢. 票號:GT9999", Job.Run("GOTK", "TKINFO", "GT9999", lsDir))
+        Assert.Matches("^GOTKSTTIME  XXXX\d{10}$", Job.Run("GOTK", "STTIME", "", lsDir))
     End Sub
 End Class
 
