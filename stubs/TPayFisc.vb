@@ -42,51 +42,51 @@ Public Class TPayFisc
         End SyncLock
     End Function
 
-    Private Shared Function Answer(lF As Dictionary(Of String, String), lsEp As String, ByRef piStatus As Integer) As String
-        Dim lsRoot As String = "FiscII" & lsEp & "Res"
+    Private Shared Function Answer(pF As Dictionary(Of String, String), psEp As String, ByRef piStatus As Integer) As String
+        Dim lsRoot As String = "FiscII" & psEp & "Res"
         Dim lM As String() = Nothing
-        If Not mMerchants.TryGetValue(Fld(lF, "merchantId"), lM) OrElse lM(1) <> Fld(lF, "terminalId") OrElse lM(2) <> Fld(lF, "acqBank") Then Return Res(lsRoot, "4507")
+        If Not mMerchants.TryGetValue(Fld(pF, "merchantId"), lM) OrElse lM(1) <> Fld(pF, "terminalId") OrElse lM(2) <> Fld(pF, "acqBank") Then Return Res(lsRoot, "4507")
         ' verifyCode: the values of every other field in name order, then the verify parameter.
-        Dim lsMac As String = String.Concat(lF.Where(Function(p) p.Key <> "verifyCode").OrderBy(Function(p) p.Key, StringComparer.Ordinal).Select(Function(p) p.Value)) & lM(3)
-        If Not Sha(lsMac).Equals(Fld(lF, "verifyCode"), StringComparison.OrdinalIgnoreCase) Then Return Res(lsRoot, "0018")
+        Dim lsMac As String = String.Concat(pF.Where(Function(p) p.Key <> "verifyCode").OrderBy(Function(p) p.Key, StringComparer.Ordinal).Select(Function(p) p.Value)) & lM(3)
+        If Not Sha(lsMac).Equals(Fld(pF, "verifyCode"), StringComparison.OrdinalIgnoreCase) Then Return Res(lsRoot, "0018")
         Dim lsNow As String = Now.ToString("yyyyMMddHHmmss")
-        Select Case lsEp
+        Select Case psEp
             Case "echotest"
-                Return Res(lsRoot, "0000", "traceNumber", lF("traceNumber"), "localDate", lF("localDate"), "localTime", lF("localTime"))
+                Return Res(lsRoot, "0000", "traceNumber", pF("traceNumber"), "localDate", pF("localDate"), "localTime", pF("localTime"))
             Case "qrauth"
-                Dim lsTag As String = CStr(JObject.Parse(Fld(lF, "otherInfo"))("tag05"))
-                Dim lsPlain As String = lF("traceNumber") & lM(0) & lF("localDate") & lM(1) & lF("localTime") & lM(2) & "00"
+                Dim lsTag As String = CStr(JObject.Parse(Fld(pF, "otherInfo"))("tag05"))
+                Dim lsPlain As String = pF("traceNumber") & lM(0) & pF("localDate") & lM(1) & pF("localTime") & lM(2) & "00"
                 If Not Right(Des(lM(3), lsPlain), 8).Equals(lsTag, StringComparison.OrdinalIgnoreCase) Then Return Res(lsRoot, "0018")
                 Dim lB As String() = Nothing
-                If Not mBuyers.TryGetValue(HttpUtility.UrlDecode(Fld(lF, "buyerID")), lB) Then Return Res(lsRoot, "4401")
-                If mPays.ContainsKey(lF("orderNumber")) Then Return Res(lsRoot, "0082")
-                Dim ldAmt As Decimal = CDec(lF("amt")) / 100
+                If Not mBuyers.TryGetValue(HttpUtility.UrlDecode(Fld(pF, "buyerID")), lB) Then Return Res(lsRoot, "4401")
+                If mPays.ContainsKey(pF("orderNumber")) Then Return Res(lsRoot, "0082")
+                Dim ldAmt As Decimal = CDec(pF("amt")) / 100
                 If CDec(lB(2)) < ldAmt Then Return Res(lsRoot, "4505")
                 lB(2) = CStr(CDec(lB(2)) - ldAmt)
                 miSrrn += 1
-                Dim lP As String() = {lF("orderNumber"), lF("amt"), lB(0), lB(1), miSrrn.ToString("D12"), lsNow, lF("localDate"), lF("localTime"), lF("traceNumber"), "0", ""}
+                Dim lP As String() = {pF("orderNumber"), pF("amt"), lB(0), lB(1), miSrrn.ToString("D12"), lsNow, pF("localDate"), pF("localTime"), pF("traceNumber"), "0", ""}
                 mPays(lP(0)) = lP
                 Return Res(lsRoot, "0000", "cardNumber", lP(3), "orderNumber", lP(0), "srrn", lP(4), "systemDateTime", lsNow,
                            "localDate", lP(6), "localTime", lP(7), "traceNumber", lP(8))
             Case "refund2543"
-                Dim lOrg As JObject = JObject.Parse(Fld(lF, "orgTxnData"))
-                Dim lP As String() = mPays.Values.FirstOrDefault(Function(p) p(4) = CStr(lOrg("tag08")) AndAlso p(5) = CStr(lOrg("tag04")) AndAlso p(3) = Fld(lF, "cardNumber"))
+                Dim lOrg As JObject = JObject.Parse(Fld(pF, "orgTxnData"))
+                Dim lP As String() = mPays.Values.FirstOrDefault(Function(p) p(4) = CStr(lOrg("tag08")) AndAlso p(5) = CStr(lOrg("tag04")) AndAlso p(3) = Fld(pF, "cardNumber"))
                 If lP Is Nothing Then Return Res(lsRoot, "0081")
-                Dim llAmt As Long = CLng(lF("amt"))
+                Dim llAmt As Long = CLng(pF("amt"))
                 If CLng(lP(9)) + llAmt > CLng(lP(1)) Then Return Res(lsRoot, "0023")
                 lP(9) = CStr(CLng(lP(9)) + llAmt)
                 mBuyers(lP(2))(2) = CStr(CDec(mBuyers(lP(2))(2)) + llAmt / 100D)
                 miSrrn += 1
                 lP(10) = miSrrn.ToString("D12")
-                Return Res(lsRoot, "0000", "cardNumber", lP(3), "orderNumber", lF("orderNumber"), "srrn", lP(10), "systemDateTime", lsNow,
-                           "localDate", lF("localDate"), "localTime", lF("localTime"), "traceNumber", lF("traceNumber"))
+                Return Res(lsRoot, "0000", "cardNumber", lP(3), "orderNumber", pF("orderNumber"), "srrn", lP(10), "systemDateTime", lsNow,
+                           "localDate", pF("localDate"), "localTime", pF("localTime"), "traceNumber", pF("traceNumber"))
             Case "orderinquery"
                 Dim lP As String() = Nothing
-                If Not mPays.TryGetValue(Fld(lF, "orderNumber"), lP) Then Return Res(lsRoot, "0081")
+                If Not mPays.TryGetValue(Fld(pF, "orderNumber"), lP) Then Return Res(lsRoot, "0081")
                 Dim lOrg As New JObject From {{"tag04", lP(5)}, {"tag05", lP(8)}, {"tag06", lP(7)}, {"tag07", lP(6)}, {"tag08", lP(4)}}
                 If lP(10) <> "" Then lOrg("tag10") = "8"
                 Return Res(lsRoot, "0000", "cardNumber", lP(3), "orderNumber", lP(0), "srrn", If(lP(10) <> "", lP(10), lP(4)), "systemDateTime", lP(5),
-                           "localDate", lF("localDate"), "localTime", lF("localTime"), "traceNumber", lF("traceNumber"),
+                           "localDate", pF("localDate"), "localTime", pF("localTime"), "traceNumber", pF("traceNumber"),
                            "orgTxnData", lOrg.ToString(Newtonsoft.Json.Formatting.None))
         End Select
         piStatus = 404
