@@ -404,6 +404,7 @@ ErrorHandler:
                 ' For this message "data" is an array, and only its first entry is read.
                 puData.TxnPoint = ValFS(jArray("data")(0)("point").ToString)
                 puData.TotalPoint = ValFS(jArray("data")(0)("total_point").ToString)
+                puData.Mobile = Trim(jArray("data")(0)("cell"))
         End Select
 
 
@@ -466,7 +467,7 @@ ErrorHandler:
                 Case "prodname"
                     puData.ProdName = sPart(1)
                 Case "returndata"
-                    puData.ProdName = ValFS(sPart(2))
+                    puData.Point = ValFS(sPart(2))
                 Case "prodamt"
                     puData.Amt = sPart(1)
                 Case "prodcost"

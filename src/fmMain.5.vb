@@ -476,12 +476,10 @@ CheckAuth:
                 ' The file's contents are wrapped in brackets to form the data list.
                 lsMsgData = lsMsgData & "&data=[" & lsTransDetail & "]"
                 Call bmBase.WriteLog(lsMsgData)
-                lsReturnText = OCARD_Post(lsSendText, lsMsgData)
-                Call bmBase.WriteLog("回傳值:" & lsReturnText)
-                ' The reply is logged but not parsed, so this branch always returns "0000" once
-                ' the post has run. It also returns before the empty-reply check at 506.
-                psReturnMSG = ""
-                Return "0000"
+                lsResultText = OCARD_Post(lsSendText, lsMsgData)
+                Call bmBase.WriteLog("回傳值:" & lsResultText)
+                lsReturnText = OCARD_Parse(lsResultText, UDT_OCARD)
+                psReturnMSG = If(UDT_OCARD.ReturnCode = "0000", "", UDT_OCARD.ReturnMsg)
 
             Case "REDEEM"
                 Dim lsArray() As String

@@ -246,7 +246,8 @@ ErrHand:
                 ls_Send = ls_Send & "<ip_address>203.0.113.10</ip_address>"
                 ls_Send = ls_Send & "</aws_wrs>"
 
-                Dim ls_EndPoint As String = "http://203.0.113.10/aws4wrs/MessageService"
+                Dim ls_EndPoint As String = getIni("AWSH", "WebURL")
+                If ls_EndPoint = "" Then ls_EndPoint = "http://203.0.113.10/aws4wrs/MessageService"
                 ls_Result = AWSH_Post(ls_EndPoint, ls_Send)
                 WriteLog("GOTK_GetInfo:" & ls_Result)
 
