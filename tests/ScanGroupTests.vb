@@ -32,7 +32,7 @@ End Class
 Public Class OcbsTests
     <Fact>
     Public Sub MemberLevelsAndProfile()
-        Dim lsDir As String = Job.Folder()
+        Dim lsDir As String = Job.Folder("PARAM.OCARD_TOKEN=Y")  ' signs in on every run
         Assert.Equal("OCBSVIPLEVEL00001|普卡,2|金卡", Job.Run("OCBS", "VIPLEVEL", "", lsDir))
         Assert.Equal("OCBSVIPQUERY0000王小明,120,0,,普卡,,,0912345678", Job.Run("OCBS", "VIPQUERY", "0912345678", lsDir))
         Assert.Equal("OCBSUPDVIPLV0000", Job.Run("OCBS", "UPDVIPLV", "0912345678,2", lsDir))
