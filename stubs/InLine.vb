@@ -9,7 +9,6 @@ Public Class InLine
     Private Shared mKey As String = ""
     ' "company/branch/table" -> open order total, or "" for a free table
     Private Shared mTables As New Dictionary(Of String, String)
-    Private Shared mCheckouts As New List(Of JObject)
 
     Shared Sub New()
         For Each lsLine As String In Seed.Lines("INLN")
@@ -46,7 +45,6 @@ Public Class InLine
             If CDec(lOrder("amount")) <> CDec(mTables(lsTable)) OrElse liItems <> CDec(lOrder("amount")) Then
                 piStatus = 422 : Return "{""error"":""amount " & CStr(lOrder("amount")) & " is not " & mTables(lsTable) & """}"
             End If
-            mCheckouts.Add(lOrder)
             If CBool(b("patronLeft")) Then mTables(lsTable) = ""
             Return New JObject From {{"orderId", lOrder("id")}, {"items", lOrder("items").Count}, {"amount", lOrder("amount")}}.ToString(Formatting.None)
         End SyncLock

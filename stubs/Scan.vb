@@ -3,9 +3,7 @@
 Public Class Scan
     Implements IHttpStub
 
-    Private Shared ReadOnly mLock As New Object
     Private Shared mItems As New Dictionary(Of String, String)     ' code -> name,price
-    Private Shared mScans As New Dictionary(Of String, Integer)   ' code -> times looked up
 
     Shared Sub New()
         For Each lsLine As String In Seed.Lines("SCAN")
@@ -23,13 +21,10 @@ Public Class Scan
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
         psContentType = "text/plain; charset=utf-8"
         Dim lLines As New List(Of String)
-        SyncLock mLock
-            For Each lsCode As String In pReq.Path.Split(","c)
-                If Not mItems.ContainsKey(lsCode) Then piStatus = 404 : Return "unknown code " & lsCode
-                mScans(lsCode) = If(mScans.ContainsKey(lsCode), mScans(lsCode), 0) + 1
-                lLines.Add(lsCode & "," & mItems(lsCode))
-            Next
-        End SyncLock
+        For Each lsCode As String In pReq.Path.Split(","c)
+            If Not mItems.ContainsKey(lsCode) Then piStatus = 404 : Return "unknown code " & lsCode
+            lLines.Add(lsCode & "," & mItems(lsCode))
+        Next
         Return String.Join(vbCrLf, lLines)
     End Function
 End Class
