@@ -22,8 +22,8 @@ Public Class CklpPay
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
         SyncLock mLock
             If mStores Is Nothing Then
-                mStores = Seed.Lines("CKLP_STORES").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
-                mWallets = Seed.Lines("CKLP_WALLETS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
+                mStores = Seed.Table("CKLP_STORES")
+                mWallets = Seed.Table("CKLP_WALLETS")
             End If
             Dim lForm = HttpUtility.ParseQueryString(pReq.Body)
             Dim lsAmt As String = If(lForm("amount"), ""), ldAmt As Decimal

@@ -24,8 +24,8 @@ Public Class FontStore
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
         SyncLock mLock
             If mAccounts Is Nothing Then
-                mAccounts = Seed.Lines("FONT_ACCOUNTS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
-                mOrders = Seed.Lines("FONT_ORDERS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
+                mAccounts = Seed.Table("FONT_ACCOUNTS")
+                mOrders = Seed.Table("FONT_ORDERS")
             End If
             Dim lsEp As String = pReq.Path.ToLower.Replace("api/fontrip/1/store/", "")
             Dim lBody As JObject = JObject.Parse(pReq.Body)

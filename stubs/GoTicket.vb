@@ -39,8 +39,8 @@ Public Class GoTicket
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
         SyncLock mLock
             If mTickets Is Nothing Then
-                mPartners = Seed.Lines("GOTK_PARTNERS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
-                mTickets = Seed.Lines("GOTK_TICKETS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
+                mPartners = Seed.Table("GOTK_PARTNERS")
+                mTickets = Seed.Table("GOTK_TICKETS")
             End If
             Dim lsPath As String = pReq.Path.ToLower
             If lsPath <> "tickets/getinfo" AndAlso lsPath <> "tickets/redeem" Then

@@ -20,8 +20,8 @@ Public Class LineTicket
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
         SyncLock mLock
             If mTickets Is Nothing Then
-                mMerchants = Seed.Lines("LINE_MERCHANTS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
-                mTickets = Seed.Lines("LINE_TICKETS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
+                mMerchants = Seed.Table("LINE_MERCHANTS")
+                mTickets = Seed.Table("LINE_TICKETS")
             End If
             Dim lReq As JObject = JObject.Parse(pReq.Body)
             Dim lsMid As String = CStr(lReq("Mid")), lsTid As String = CStr(lReq("Tid")), lsOrder As String = CStr(lReq("Orderno"))

@@ -27,9 +27,9 @@ Public Class MPay
         psContentType = "text/plain; charset=utf-8"
         SyncLock mLock
             If mMerchants Is Nothing Then
-                mMerchants = Seed.Lines("MPAY_MERCHANTS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
-                mTickets = Seed.Lines("MPAY_TICKETS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
-                mWallets = Seed.Lines("MPAY_WALLETS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
+                mMerchants = Seed.Table("MPAY_MERCHANTS")
+                mTickets = Seed.Table("MPAY_TICKETS")
+                mWallets = Seed.Table("MPAY_WALLETS")
             End If
             Dim lOuter As JObject = JObject.Parse(HttpUtility.ParseQueryString(pReq.Body)("hxData"))
             Dim lM As String() = Nothing

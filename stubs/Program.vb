@@ -144,4 +144,9 @@ Public Module Seed
         Next
         Return lLines
     End Function
+
+    ''' <summary>The lines of [SECTION] split at "|", by their first field.</summary>
+    Public Function Table(psSection As String) As Dictionary(Of String, String())
+        Return Lines(psSection).Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
+    End Function
 End Module

@@ -24,8 +24,8 @@ Public Class TPayFisc
         psContentType = "application/xml; charset=utf-8"
         SyncLock mLock
             If mMerchants Is Nothing Then
-                mMerchants = Seed.Lines("TPAY_MERCHANTS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
-                mBuyers = Seed.Lines("TPAY_BUYERS").Select(Function(l) l.Split("|"c)).ToDictionary(Function(a) a(0))
+                mMerchants = Seed.Table("TPAY_MERCHANTS")
+                mBuyers = Seed.Table("TPAY_BUYERS")
             End If
             Dim lsEp As String = pReq.Path.ToLower.Replace("fiscii/", "").Replace("pos-pay", "qrauth")
             ' Form mode (Focas=N) sends k=v pairs unencoded but for buyerID, and gets the XML inside JSON.
