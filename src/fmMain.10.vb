@@ -375,6 +375,8 @@ ErrHandle:
         Dim Obj_StreamReader As StreamReader = New StreamReader(Obj_ResponseStream, Encoding.UTF8)
         '取回資料
         lsResultData = Obj_StreamReader.ReadToEnd()
+        Obj_StreamReader.Close()
+        Obj_HttpWeb.Close()
         WriteLog("收到的訊息:" & vbCrLf & lsResultData)
         ' The log above shows the body before decoding. Decoding also turns any "+" into a space.
         lsResultData = System.Web.HttpUtility.UrlDecode(lsResultData, System.Text.Encoding.UTF8)

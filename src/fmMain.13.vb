@@ -471,6 +471,8 @@ sCallL_Err:
 
         Dim reader As StreamReader = New StreamReader(stream, Encoding.UTF8)
         sReceiveMsg = reader.ReadToEnd
+        reader.Close()
+        wResp.Close()
         bmBase.WriteLog("收到的訊息:" & vbCrLf & Regex.Replace(sReceiveMsg, """(Token|KEY|Key|EncodeToken)""\s*:\s*""[^""]*""", """$1"":""***"""))
 
         UGUO_Post = sReceiveMsg

@@ -97,8 +97,9 @@ Public Class UguoTests
         Dim lsDir As String = Job.Folder()
         Assert.Equal("UGUOVIPQUERY0000UM001,張雅婷,0955000001,UC01@滿百折30@2#UC02@免費飲品@1,US01@集點卡@5", Job.Run("UGUO", "VIPQUERY", "1,0955000001", lsDir))
         Assert.Equal("UGUOGETPOINT0000RWORD-1", Job.Run("UGUO", "GETPOINT", "3,UM001,ORD-1,350", lsDir))
-        Assert.Equal("UGUOREDEEMTK0000RCORD-2,UC01,1,30", Job.Run("UGUO", "REDEEMTK", "1,0955000001,ORD-2,1,UQR-C01", lsDir))
-        Assert.Equal("UGUOREDEEMPT0000RPORD-3,US01,4,40", Job.Run("UGUO", "REDEEMPT", "3,UM001,ORD-3,4,UQR-S01", lsDir))
+        ' Each redeem starts in a fresh folder: token, QR lookup and redeem in one run.
+        Assert.Equal("UGUOREDEEMTK0000RCORD-2,UC01,1,30", Job.Run("UGUO", "REDEEMTK", "1,0955000001,ORD-2,1,UQR-C01"))
+        Assert.Equal("UGUOREDEEMPT0000RPORD-3,US01,4,40", Job.Run("UGUO", "REDEEMPT", "3,UM001,ORD-3,4,UQR-S01"))
         Assert.Equal("UGUOVIPQUERY0000UM001,張雅婷,0955000001,UC01@滿百折30@1#UC02@免費飲品@1,US01@集點卡@4", Job.Run("UGUO", "VIPQUERY", "2,UQR-M001", lsDir))
         Assert.Equal("UGUOREFOUDTK0000", Job.Run("UGUO", "REFOUDTK", "ORD-2,RCORD-2", lsDir))
         Assert.Equal("UGUOREFOUDTX0000", Job.Run("UGUO", "REFOUDTX", "ORD-3,RPORD-3", lsDir))

@@ -90,7 +90,8 @@ Public Class FontTests
         Dim lsDir As String = Job.Folder(), lsToday As String = Now.ToString("yyyy-MM-dd")
         Assert.Equal("FONTregdevid0000device WS01 registered", Job.Run("FONT", "regdevid", "", lsDir))
         Assert.Equal("FONTquerypo 0000FQ100,2", Job.Run("FONT", "querypo", "FQ100", lsDir))
-        Assert.Equal("FONTredeemtk0000SL71", Job.Run("FONT", "redeemtk", "FQ100", lsDir))
+        ' A fresh folder: sign-in, query and redeem in one run.
+        Assert.Equal("FONTredeemtk0000SL71", Job.Run("FONT", "redeemtk", "FQ100"))
         Assert.Equal("FONTredeemtk0000SL81", Job.Run("FONT", "redeemtk", "FQ200", lsDir))
         Assert.Equal("FONTredeemtk2002no quantity left to redeem", Job.Run("FONT", "redeemtk", "FQ200", lsDir))
         Assert.Equal("FONTreport  0000total 2 from 0", Job.Run("FONT", "report", lsToday & ",0", lsDir))
