@@ -12,13 +12,6 @@ Friend Module bmBase
     Public gLOGFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DRALETO.log")
     Public gERRFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DRALETO.err")
 
-    ' The wire encoding of SockSendRecv.
-    Public gSockEncoding As Encoding = Encoding.Default
-
-    ' Ini cache: sections by name, each its keys by name; both case-insensitive, the first wins.
-    Private mIni As FitsCollection(Of FitsCollection(Of String))
-    Private mIniName As String = ""
-
     Public Sub InitGlobal(ByVal psIniFile As String, ByVal psAppPath As String)
         Try
             gINIFile = Path.Combine(psAppPath, psIniFile)
@@ -31,45 +24,6 @@ Friend Module bmBase
         End Try
     End Sub
 
-    Private Function ReadIniText(ByVal psFile As String, ByRef pEncoding As Encoding) As String
-        Dim lbData() As Byte = File.ReadAllBytes(psFile)
-        If lbData.Length >= 3 AndAlso lbData(0) = &HEF AndAlso lbData(1) = &HBB AndAlso lbData(2) = &HBF Then
-            pEncoding = New UTF8Encoding(True)
-            Return Encoding.UTF8.GetString(lbData, 3, lbData.Length - 3)
-        End If
-        Try
-            pEncoding = New UTF8Encoding(False)
-            Return New UTF8Encoding(False, True).GetString(lbData)
-        Catch ex As DecoderFallbackException
-            pEncoding = Encoding.GetEncoding(950)
-            Return pEncoding.GetString(lbData)
-        End Try
-    End Function
-
-    Private Function LoadIni(ByVal psFile As String) As FitsCollection(Of FitsCollection(Of String))
-        Dim lIni As New FitsCollection(Of FitsCollection(Of String))
-        If Not File.Exists(psFile) Then Return lIni
-        Dim lEnc As Encoding = Nothing
-        Dim lSection As FitsCollection(Of String) = Nothing
-        For Each lsLine As String In ReadIniText(psFile, lEnc).Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.None)
-            lsLine = lsLine.Trim
-            If lsLine = "" OrElse lsLine.StartsWith(";") Then Continue For
-            If lsLine.StartsWith("[") AndAlso lsLine.EndsWith("]") Then
-                Dim lsName As String = lsLine.Substring(1, lsLine.Length - 2).Trim
-                If Not lIni.ContainsKey(lsName) Then lIni.AddItem(lsName, New FitsCollection(Of String))
-                lSection = lIni(lsName)
-            ElseIf lSection IsNot Nothing AndAlso lsLine.IndexOf("="c) > 0 Then
-                Dim liPos As Integer = lsLine.IndexOf("="c)
-                Dim lsValue As String = lsLine.Substring(liPos + 1).Trim
-                If lsValue.Length >= 2 AndAlso (lsValue(0) = """"c OrElse lsValue(0) = "'"c) AndAlso lsValue(lsValue.Length - 1) = lsValue(0) Then
-                    lsValue = lsValue.Substring(1, lsValue.Length - 2)
-                End If
-                lSection.AddItem(lsLine.Substring(0, liPos).Trim, lsValue)
-            End If
-        Next
-        Return lIni
-    End Function
-
     Public Function getIni(ByVal psKey As String) As String
         Return getIni("PARAM", psKey)
     End Function
@@ -78,34 +32,35 @@ Friend Module bmBase
         Return getIni(gINIFile, psSection, psKey)
     End Function
 
+    ''' <summary>
+    ''' The value of the key in the first section of that name, as Windows reads an ini; "" if none.
+    ''' </summary>
     Public Function getIni(ByVal psIniFile As String, ByVal psSection As String, ByVal psKey As String) As String
         Try
-            If psIniFile Is Nothing OrElse psSection Is Nothing OrElse psKey Is Nothing Then Return ""
-            If mIni Is Nothing OrElse Not String.Equals(mIniName, psIniFile, StringComparison.OrdinalIgnoreCase) Then
-                mIni = LoadIni(psIniFile)
-                mIniName = psIniFile
-            End If
-            Dim lSection As FitsCollection(Of String) = mIni(psSection.Trim)
-            If lSection Is Nothing Then Return ""
-            Dim lsValue As String = lSection(psKey.Trim)
-            If lsValue Is Nothing Then Return ""
-            Return lsValue
+            If Not File.Exists(psIniFile) Then Return ""
+            Dim lbIn As Boolean = False
+            For Each lsLine As String In File.ReadAllLines(psIniFile, Encoding.Default)
+                lsLine = lsLine.Trim
+                If lsLine.StartsWith("[") AndAlso lsLine.EndsWith("]") Then
+                    If lbIn Then Exit For
+                    lbIn = String.Equals(lsLine.Substring(1, lsLine.Length - 2).Trim, psSection.Trim, StringComparison.OrdinalIgnoreCase)
+                ElseIf lbIn AndAlso Not lsLine.StartsWith(";") AndAlso lsLine.IndexOf("="c) > 0 AndAlso
+                    String.Equals(lsLine.Substring(0, lsLine.IndexOf("="c)).Trim, psKey.Trim, StringComparison.OrdinalIgnoreCase) Then
+                    Return lsLine.Substring(lsLine.IndexOf("="c) + 1).Trim
+                End If
+            Next
         Catch ex As Exception
-            Return ""
         End Try
+        Return ""
     End Function
 
     ''' <summary>
-    ''' Writes key=value into the section of gINIFile, keeping every other line and the encoding.
+    ''' Writes key=value into the section of gINIFile, keeping every other line.
     ''' </summary>
     Public Sub putIni(ByVal psSection As String, ByVal psKey As String, ByVal psValue As String)
         Try
-            Dim lEnc As Encoding = New UTF8Encoding(False)
             Dim lLines As New List(Of String)
-            If File.Exists(gINIFile) Then
-                lLines.AddRange(ReadIniText(gINIFile, lEnc).Split({vbCrLf, vbLf}, StringSplitOptions.None))
-                If lLines.Count > 0 AndAlso lLines(lLines.Count - 1) = "" Then lLines.RemoveAt(lLines.Count - 1)
-            End If
+            If File.Exists(gINIFile) Then lLines.AddRange(File.ReadAllLines(gINIFile, Encoding.Default))
             Dim lsNew As String = psKey & "=" & psValue
             Dim liSection As Integer = -1
             Dim liInsert As Integer = -1
@@ -133,8 +88,7 @@ Friend Module bmBase
             ElseIf liInsert >= 0 Then
                 lLines.Insert(liInsert, lsNew)
             End If
-            File.WriteAllText(gINIFile, String.Join(vbCrLf, lLines) & vbCrLf, lEnc)
-            mIni = Nothing
+            File.WriteAllText(gINIFile, String.Join(vbCrLf, lLines) & vbCrLf, Encoding.Default)
         Catch ex As Exception
             WriteLog("putIni " & psSection & "." & psKey & ":" & ex.Message)
         End Try
@@ -157,7 +111,6 @@ Friend Module bmBase
     Public Sub WriteErr(ByVal ex As Exception, ByVal psWhere As String, Optional ByVal psErrFile As String = "")
         If String.IsNullOrEmpty(psErrFile) Then psErrFile = gERRFile
         Dim lsMsg As String = psWhere & ":" & ex.GetType.Name & ":" & ex.Message
-        If TypeOf ex Is WebException Then lsMsg &= " Status=" & CType(ex, WebException).Status.ToString
         WriteText(Format(Now, "yyyy/MM/dd HH:mm:ss") & " " & lsMsg, psErrFile)
     End Sub
 
@@ -323,7 +276,7 @@ Friend Module bmBase
     Public Function SockSendRecv(ByVal pStream As Stream, ByVal psSend As String, ByRef psRecv As String,
                                  ByVal psFlag As String, ByVal piTimeOutSec As Integer) As Boolean
         Try
-            Dim lbSend() As Byte = gSockEncoding.GetBytes(psSend)
+            Dim lbSend() As Byte = Encoding.Default.GetBytes(psSend)
             pStream.Write(lbSend, 0, lbSend.Length)
             pStream.Flush()
             Dim lData As New MemoryStream
@@ -338,7 +291,7 @@ Friend Module bmBase
             Loop While Now < ldEnd
             pStream.Close()
             If lData.Length = 0 Then Throw New CommException("No reply")
-            psRecv = gSockEncoding.GetString(lData.ToArray).TrimEnd(ChrW(0), vbCr, vbLf)
+            psRecv = Encoding.Default.GetString(lData.ToArray).TrimEnd(ChrW(0), vbCr, vbLf)
             Return True
         Catch ex As Exception
             psRecv = ""

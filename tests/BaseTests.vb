@@ -11,12 +11,12 @@ Public Class BaseTests
     Public Sub IniReadsAsWindowsDoesAndSeesItsOwnWrites()
         Dim lsIni As String = Path.Combine(Job.Folder(), "t.ini")
         File.WriteAllText(lsIni, "; c" & vbCrLf & "[Param]" & vbCrLf & " Port = 1 " & vbCrLf & "port=2" & vbCrLf &
-                          "[x]" & vbCrLf & "Token=""a=b==""" & vbCrLf & "Note=v ; not a comment" & vbCrLf)
+                          "[x]" & vbCrLf & "Token=a=b==" & vbCrLf & "Note=v ; not a comment" & vbCrLf & "[PARAM]" & vbCrLf & "Late=3" & vbCrLf)
         bmBase.gINIFile = lsIni
         Assert.Equal("1", bmBase.getIni("PORT"))
         Assert.Equal("a=b==", bmBase.getIni("X", "token"))
         Assert.Equal("v ; not a comment", bmBase.getIni(lsIni, "x", "note"))
-        Assert.Equal("", bmBase.getIni("x", "missing"))
+        Assert.Equal("", bmBase.getIni("x", "missing") & bmBase.getIni("Late"))
         Assert.Equal("", bmBase.getIni("nosection", "Port"))
         bmBase.putIni("x", "TOKEN", "new")
         bmBase.putIni("x", "Added", "")
@@ -24,7 +24,7 @@ Public Class BaseTests
         Assert.Equal("new", bmBase.getIni("x", "Token"))
         Assert.Equal("k", bmBase.getIni("new", "key"))
         Assert.Equal({"; c", "[Param]", " Port = 1 ", "port=2", "[x]", "TOKEN=new", "Note=v ; not a comment", "Added=",
-                      "[New]", "Key=k"}, File.ReadAllLines(lsIni))
+                      "[PARAM]", "Late=3", "[New]", "Key=k"}, File.ReadAllLines(lsIni))
     End Sub
 
     <Fact>
