@@ -4,34 +4,8 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
-''' Client for the Nidin ordering and points service, used by channel NIDI (Call_Nidin).
-''' Ini [NIDIN]: WebUrl (base URL, "/" is appended when missing), Token (Bearer token; the
-''' constructor's argument overrides it when not empty).
-'''
-''' Every request is POST {WebUrl}{path}, Content-Type application/json (UTF-8), header
-''' "Authorization: Bearer {Token}" when a token is set. Every reply must be one JSON object
-''' carrying "Code" ("0000" or absent means success) and "Message", plus the fields below.
-'''   QueryVIP           shopper/query        {Query_Text}
-'''                      -> {Code, Message, shopper:{User_No, shopper_name, Point:{Nidin_PointRule
-'''                         fields: Point_ID, Point_Name, Point_Code, User_Point_Amount, ...}}}
-'''   AddPoint           point/add            {User_No, POS_Order_No, Invoice_No, Delivery_Type (int,
-'''                      NidinDeliveryTypeEnum), Order_Amount (number), Point (int)}
-'''                      -> {Code, Message, Order_ID}
-'''   VoidPoint          point/void           {Order_ID, Remark}  -> {Code, Message}
-'''   ExchangePoint      point/exchange       {User_No, Order_Amount (number), Apply_Unit (int),
-'''                      Point_Discount_ID (int)}
-'''                      -> {Code, Message, Point_Apply_ID (int), Discount_Rate, Used_Point (int),
-'''                         Discount_Amt}
-'''   VoidExchangePoint  point/exchange/void  {Point_Apply_ID (int), Remark}  -> {Code, Message}
-'''   AcceptOrder        order/accept         {Order_ID (int), POS_Order_No, Invoice_No, Meal_No}
-'''   RejectOrder        order/reject         {Order_ID (int), Reason}
-'''   CancelOrder        order/cancel         {Order_ID (int), Reason}   (these three -> {Code, Message})
-'''
-''' ErrorCode after every call: "0000" success; the service's Code (digits padded to 4, so "12"
-''' becomes "0012") when it refuses; "0" plus the HTTP status (e.g. "0404") for an HTTP error
-''' whose body carries no error code; "9002" no reply or an unreadable reply; "0099" WebUrl not
-''' set or no shopper in a successful QueryVIP reply; "9999" unexpected error. ErrorMessage holds
-''' the service's Message or the local text. No method throws.
+''' Client for the Nidin ordering and points service, used by channel NIDI (Call_Nidin): JSON posts
+''' to ini [NIDIN] WebUrl with the Bearer token [NIDIN] Token.
 ''' </summary>
 Public Class Nidin
     Private Const TKAPID As String = "NIDIN"
@@ -87,9 +61,6 @@ Public Class Nidin
                 SetError("0099", "查無會員資料")
                 Return Nothing
             End If
-            If res.shopper.Point Is Nothing Then res.shopper.Point = New Nidin_PointRule
-            If res.shopper.User_No Is Nothing Then res.shopper.User_No = ""
-            If res.shopper.shopper_name Is Nothing Then res.shopper.shopper_name = ""
             Return res
         Catch ex As Exception
             Fail(ex, "QueryVIP")
@@ -156,10 +127,9 @@ Public Class Nidin
             SetError("0099", "參數設定錯誤")
             Return False
         End If
-        Dim lsHttpErr As String = ""
-        Reply = SendMessage(mUrl & Path, Body.ToString(Formatting.None), lsHttpErr)
+        Reply = SendMessage(mUrl & Path, Body.ToString(Formatting.None))
         If Reply = "" Then
-            SetError(If(lsHttpErr <> "", lsHttpErr, "9002"), "沒有收到伺服器回傳的資料")
+            SetError("9002", "沒有收到伺服器回傳的資料")
             Return False
         End If
         Dim res As Nidin_Reply = Nothing
@@ -169,92 +139,43 @@ Public Class Nidin
             WriteErr(ex, "Nidin.Post", _errFile)
         End Try
         If res Is Nothing Then
-            If lsHttpErr <> "" Then
-                SetError(lsHttpErr, "伺服器回傳錯誤")
-            Else
-                SetError("9002", "無法解析伺服器回傳的訊息")
-            End If
+            SetError("9002", "無法解析伺服器回傳的訊息")
             Return False
         End If
-        Dim lsCode As String = If(res.Code, "").Trim
-        If lsCode <> "" AndAlso lsCode.Length < 4 AndAlso IsNumeric(lsCode) Then lsCode = lsCode.PadLeft(4, "0"c)
-        Dim lsMsg As String = If(res.Message, "")
-        If lsCode <> "" AndAlso lsCode <> OK_CODE Then
-            SetError(lsCode, If(lsMsg <> "", lsMsg, "伺服器回傳錯誤"))
-            Return False
-        End If
-        If lsHttpErr <> "" Then
-            SetError(lsHttpErr, If(lsMsg <> "", lsMsg, "伺服器回傳錯誤"))
+        If res.Code <> OK_CODE Then
+            SetError(res.Code, res.Message)
             Return False
         End If
         _response = res
-        SetError(OK_CODE, lsMsg)
+        SetError(OK_CODE, res.Message)
         Return True
     End Function
 
-    ''' <summary>
-    ''' Posts Message as JSON. ErrCode is "" for a 2xx reply, "0" plus the HTTP status for an
-    ''' error reply (its body is still returned), "9002" when nothing came back (returns "").
-    ''' </summary>
-    Private Function SendMessage(ByVal EndPoint As String, ByVal Message As String, ByRef ErrCode As String) As String
-        ErrCode = "9002"
-        WriteLog("送出的網址:" & vbCrLf & EndPoint, _logFile)
-        WriteLog("送出的訊息:" & vbCrLf & Message, _logFile)
-        Dim messageData As Byte() = Encoding.UTF8.GetBytes(Message)
-        ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
-        Dim request As HttpWebRequest = Nothing
+    ''' <summary>Posts Message as JSON and returns the reply, or "" when none came back.</summary>
+    Private Function SendMessage(ByVal EndPoint As String, ByVal Message As String) As String
         Try
-            request = TryCast(WebRequest.Create(EndPoint), HttpWebRequest)
-        Catch ex As Exception
-            WriteErr(ex, "Nidin.SendMessage", _errFile)
-        End Try
-        If request Is Nothing Then Return ""
-        request.Method = "POST"
-        request.Timeout = 60000
-        request.ContentType = "application/json; charset=utf-8"
-        request.Accept = "application/json"
-        If _token <> "" Then
-            request.Headers.Add("Authorization", "Bearer " & _token)
-            WriteLog("Authorization:Bearer ***", _logFile)
-        End If
-        Try
+            WriteLog("送出的網址:" & vbCrLf & EndPoint, _logFile)
+            WriteLog("送出的訊息:" & vbCrLf & Message, _logFile)
+            Dim messageData As Byte() = Encoding.UTF8.GetBytes(Message)
+            ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
+            Dim request As WebRequest = WebRequest.Create(EndPoint)
+            request.Method = "POST"
+            request.ContentType = "application/json; charset=utf-8"
+            If _token <> "" Then request.Headers.Add("Authorization", "Bearer " & _token)
             request.ContentLength = messageData.Length
             Using requestStream As Stream = request.GetRequestStream()
                 requestStream.Write(messageData, 0, messageData.Length)
             End Using
-        Catch ex As Exception
-            WriteErr(ex, "Nidin.RequestWrite", _errFile)
-            Return ""
-        End Try
-        Dim response As WebResponse = Nothing
-        Try
-            response = request.GetResponse()
-            ErrCode = ""
-        Catch ex As WebException
-            If ex.Response Is Nothing Then
-                WriteErr(ex, "Nidin.ResponseRead", _errFile)
-                Return ""
-            End If
-            response = ex.Response
-            Dim httpRes As HttpWebResponse = TryCast(ex.Response, HttpWebResponse)
-            ErrCode = If(httpRes IsNot Nothing, Format(CInt(httpRes.StatusCode), "0000"), "9002")
-            WriteLog("HTTP錯誤:" & ex.Message, _logFile)
-        Catch ex As Exception
-            WriteErr(ex, "Nidin.ResponseRead", _errFile)
-            Return ""
-        End Try
-        Dim readData As String = ""
-        Try
-            Using reader As New StreamReader(response.GetResponseStream(), Encoding.UTF8)
+            Dim readData As String
+            Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream(), Encoding.UTF8)
                 readData = reader.ReadToEnd()
             End Using
-            response.Close()
+            WriteLog("收到的訊息:" & vbCrLf & readData, _logFile)
+            Return readData
         Catch ex As Exception
-            WriteErr(ex, "Nidin.ResponseRead", _errFile)
+            WriteErr(ex, "Nidin.SendMessage", _errFile)
             Return ""
         End Try
-        WriteLog("收到的訊息:" & vbCrLf & readData, _logFile)
-        Return readData
     End Function
 
     Private Sub SetError(ByVal Code As String, ByVal Message As String)
@@ -282,8 +203,6 @@ End Class
 
 ''' <summary>Reply of shopper/query.</summary>
 Public Class Nidin_ShopperResponse
-    Public Property Code As String = ""
-    Public Property Message As String = ""
     Public Property shopper As Nidin_Shopper
 End Class
 

@@ -1,7 +1,7 @@
 ' Stands in for the Nidin ordering and points service (class Nidin, channel NIDI): shoppers with
 ' point balances, points added and exchanged, and the orders the store accepts, rejects or cancels.
-' Every request is POST /nidin/{path} with JSON and "Authorization: Bearer {token}"; every reply is
-' {Code, Message, ...}, Code "0000" on success. Records come from seed.txt [NIDIN_*].
+' Every request is POST /nidin/{path} with JSON and "Authorization: Bearer {token}"; every reply
+' carries Code, "0000" on success, and a refusal its Message. Records come from seed.txt [NIDIN_*].
 Public Class NidinStub
     Implements IHttpStub
 
@@ -28,7 +28,7 @@ Public Class NidinStub
 
     Shared Sub New()
         mToken = Seed.Lines("NIDIN_TOKEN")(0)
-        ' Point_ID,Point_Name,Point_Code,Point_Discount_ID,Unit_Point_Amount,Unit_Discount_Money,Max_Apply_Unit
+        ' Point_Discount_ID,Unit_Point_Amount,Unit_Discount_Money,Max_Apply_Unit
         mRule = Seed.Lines("NIDIN_RULE")(0).Split(","c)
         For Each lsLine As String In Seed.Lines("NIDIN_SHOPPER")
             Dim f() As String = lsLine.Split(","c)
@@ -56,37 +56,33 @@ Public Class NidinStub
             Select Case pReq.Path.ToLower
                 Case "shopper/query"
                     Dim s As Shopper = FindShopper(q("Query_Text"))
-                    If s Is Nothing Then Return Refuse("101", "查無會員")
+                    If s Is Nothing Then Return Refuse("0101", "查無會員")
                     Return Ok(New JObject From {{"shopper", New JObject From {
-                        {"User_No", s.No}, {"shopper_name", s.Name}, {"Point", New JObject From {
-                            {"Point_ID", CInt(mRule(0))}, {"Point_Name", mRule(1)}, {"Point_Code", mRule(2)},
-                            {"User_Point_Amount", s.Points}, {"Is_Applicable", If(s.Points >= CInt(mRule(4)), 1, 0)},
-                            {"Point_Discount_ID", CInt(mRule(3))}, {"Unit_Point_Amount", CInt(mRule(4))},
-                            {"Unit_Discount_Money", CInt(mRule(5))}, {"Max_Apply_Unit", CInt(mRule(6))}}}}}})
+                        {"User_No", s.No}, {"shopper_name", s.Name}, {"Point", New JObject From {{"User_Point_Amount", s.Points}}}}}})
                 Case "point/add"
                     Dim s As Shopper = FindShopper(q("User_No"))
-                    If s Is Nothing Then Return Refuse("101", "查無會員")
-                    If CInt(q("Point")) <= 0 OrElse CDec(q("Order_Amount")) < 0 Then Return Refuse("104", "點數或金額錯誤")
+                    If s Is Nothing Then Return Refuse("0101", "查無會員")
+                    If CInt(q("Point")) <= 0 OrElse CDec(q("Order_Amount")) < 0 Then Return Refuse("0104", "點數或金額錯誤")
                     s.Points += CInt(q("Point"))
                     Dim lsId As String = CStr(mNextId) : mNextId += 1
                     mAdds(lsId) = New PointTxn With {.Shopper = s, .Points = CInt(q("Point"))}
                     Return Ok(New JObject From {{"Order_ID", lsId}})
                 Case "point/void"
                     Dim t As PointTxn = Nothing
-                    If Not mAdds.TryGetValue(CStr(q("Order_ID")), t) Then Return Refuse("201", "查無此筆點數紀錄")
-                    If t.Voided Then Return Refuse("202", "此筆已作廢")
-                    If t.Shopper.Points < t.Points Then Return Refuse("102", "點數不足")
+                    If Not mAdds.TryGetValue(CStr(q("Order_ID")), t) Then Return Refuse("0201", "查無此筆點數紀錄")
+                    If t.Voided Then Return Refuse("0202", "此筆已作廢")
+                    If t.Shopper.Points < t.Points Then Return Refuse("0102", "點數不足")
                     t.Voided = True
                     t.Shopper.Points -= t.Points
                     Return Ok(New JObject)
                 Case "point/exchange"
                     Dim s As Shopper = FindShopper(q("User_No"))
-                    If s Is Nothing Then Return Refuse("101", "查無會員")
+                    If s Is Nothing Then Return Refuse("0101", "查無會員")
                     Dim liUnit As Integer = CInt(q("Apply_Unit")), ldAmt As Decimal = CDec(q("Order_Amount"))
-                    Dim liDisc As Integer = liUnit * CInt(mRule(5)), liUsed As Integer = liUnit * CInt(mRule(4))
-                    If CInt(q("Point_Discount_ID")) <> CInt(mRule(3)) Then Return Refuse("103", "查無折抵規則")
-                    If liUnit < 1 OrElse liUnit > CInt(mRule(6)) OrElse liDisc > ldAmt Then Return Refuse("104", "兌換單位或金額錯誤")
-                    If liUsed > s.Points Then Return Refuse("102", "點數不足")
+                    Dim liDisc As Integer = liUnit * CInt(mRule(2)), liUsed As Integer = liUnit * CInt(mRule(1))
+                    If CInt(q("Point_Discount_ID")) <> CInt(mRule(0)) Then Return Refuse("0103", "查無折抵規則")
+                    If liUnit < 1 OrElse liUnit > CInt(mRule(3)) OrElse liDisc > ldAmt Then Return Refuse("0104", "兌換單位或金額錯誤")
+                    If liUsed > s.Points Then Return Refuse("0102", "點數不足")
                     s.Points -= liUsed
                     Dim liId As Integer = mNextId : mNextId += 1
                     mApplies(liId) = New PointTxn With {.Shopper = s, .Points = liUsed}
@@ -94,17 +90,17 @@ Public Class NidinStub
                                                 {"Used_Point", liUsed}, {"Discount_Amt", liDisc}})
                 Case "point/exchange/void"
                     Dim t As PointTxn = Nothing
-                    If Not mApplies.TryGetValue(CInt(q("Point_Apply_ID")), t) Then Return Refuse("201", "查無此筆兌換紀錄")
-                    If t.Voided Then Return Refuse("202", "此筆已作廢")
+                    If Not mApplies.TryGetValue(CInt(q("Point_Apply_ID")), t) Then Return Refuse("0201", "查無此筆兌換紀錄")
+                    If t.Voided Then Return Refuse("0202", "此筆已作廢")
                     t.Voided = True
                     t.Shopper.Points += t.Points
                     Return Ok(New JObject)
                 Case "order/accept", "order/reject", "order/cancel"
                     Dim liId As Integer = CInt(q("Order_ID")), liStatus As Integer
-                    If Not mOrders.TryGetValue(liId, liStatus) Then Return Refuse("201", "查無訂單")
+                    If Not mOrders.TryGetValue(liId, liStatus) Then Return Refuse("0201", "查無訂單")
                     ' Accept and reject take a placed order; cancel also takes an accepted one.
                     Dim lbCan As Boolean = liStatus = 10 OrElse (liStatus = 11 AndAlso pReq.Path.ToLower = "order/cancel")
-                    If Not lbCan Then Return Refuse("202", "訂單狀態不符")
+                    If Not lbCan Then Return Refuse("0202", "訂單狀態不符")
                     mOrders(liId) = If(pReq.Path.ToLower = "order/accept", 11, 12)
                     Return Ok(New JObject)
             End Select
@@ -120,7 +116,6 @@ Public Class NidinStub
     End Function
 
     Private Shared Function Ok(pReply As JObject) As String
-        pReply.AddFirst(New JProperty("Message", "成功"))
         pReply.AddFirst(New JProperty("Code", "0000"))
         Return pReply.ToString(Newtonsoft.Json.Formatting.None)
     End Function

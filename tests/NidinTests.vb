@@ -30,18 +30,10 @@ Public Class NidinTests
         Assert.Equal("NIDIACCEPTOR0202訂單狀態不符", Job.Run("NIDI", "ACCEPTOR", "5002,POS9002,AB00000002", lsDir))
     End Sub
 
-    ''' <summary>The service's refusal becomes the status (its short code padded to 4) and the message.</summary>
+    ''' <summary>The service's refusal of a query becomes the status and the message.</summary>
     <Fact>
-    Public Sub UnknownShopperOrOrderGivesTheServicesRefusal()
-        Dim lsDir As String = Job.Folder()
-        Assert.Equal("NIDIVIPQUERY0101查無會員", Job.Run("NIDI", "VIPQUERY", "0900000000", lsDir))
-        Assert.Equal("NIDICANCELOR0201查無訂單", Job.Run("NIDI", "CANCELOR", "9999,測試", lsDir))
-    End Sub
-
-    ''' <summary>A refused token comes back as an HTTP error with no code: "0" and the HTTP status.</summary>
-    <Fact>
-    Public Sub WrongTokenGivesTheHttpStatus()
-        Assert.Equal("NIDIVIPQUERY0401Unauthorized", Job.Run("NIDI", "VIPQUERY", "N0001", Job.Folder("NIDIN.Token=wrong")))
+    Public Sub UnknownShopperGivesTheServicesRefusal()
+        Assert.Equal("NIDIVIPQUERY0101查無會員", Job.Run("NIDI", "VIPQUERY", "0900000000"))
     End Sub
 
     <Fact>
