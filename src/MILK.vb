@@ -155,10 +155,15 @@ Public Class MILK
             ReturnMessage = "取得Token:伺服器未回傳資料"
             Return False
         Else
-            Dim tokenResponse As MILK_Token_ResponseData = JsonConvert.DeserializeObject(Of MILK_Token_ResponseData)(mRet)
-            ' Any non-empty message is treated as failure; a reply without a message field keeps
-            ' the empty default and counts as success.
-            If tokenResponse.message <> "" Then
+            Dim tokenResponse As MILK_Token_ResponseData = Nothing
+            Try
+                tokenResponse = JsonConvert.DeserializeObject(Of MILK_Token_ResponseData)(mRet)
+            Catch ex As Exception
+                WriteErr(ex, "MILK.GetToken", _errFile)
+            End Try
+            ' A reply that does not parse, carries a message or brings no access token is a
+            ' failure.
+            If tokenResponse Is Nothing OrElse tokenResponse.message <> "" OrElse String.IsNullOrEmpty(tokenResponse.access_token) Then
                 ReturnMessage = "取得Token發生錯誤"
                 Return False
             Else

@@ -28,7 +28,7 @@ Public Class MILK
         If pReq.Path = "auth/oauth/token" Then
             If CStr(p("grant_type")) <> "client_credentials" OrElse CStr(p("client_id")) <> ClientID OrElse CStr(p("client_secret")) <> ClientSecret Then
                 piStatus = 401
-                Return New JObject From {{"error", "invalid_client"}, {"message", "Client authentication failed"}}.ToString
+                Return New JObject From {{"error", "invalid_client"}, {"error_description", "Client authentication failed"}}.ToString
             End If
             Dim lsToken As String = "mk" & Guid.NewGuid.ToString("N")
             SyncLock mLock

@@ -160,4 +160,10 @@ Public Class MilkTests
     Public Sub UnknownTypeIsRefusedAfterTheToken()
         Assert.Equal("MILKVIPQUERY9999不支援的交易:VIPQUERY", Job.Run("MILK", "VIPQUERY", "0977000001"))
     End Sub
+
+    <Fact>
+    Public Sub RefusedOrUnreadableTokenReplyIs9000()
+        Assert.Equal("MILKSEARCHDD9000取得Token發生錯誤", Job.Run("MILK", "SEARCHDD", "cell_phone,0977000001,886", Job.Folder("MILK.Client_Secret=milk-secret-02")))
+        Assert.Equal("MILKSEARCHDD9000取得Token發生錯誤", Job.Run("MILK", "SEARCHDD", "cell_phone,0977000001,886", Job.Folder("MILK.TokenUrl=http://127.0.0.1:18080/nowhere")))
+    End Sub
 End Class
