@@ -26,8 +26,8 @@ Public Class MILK
     Private _errFile As String = ""
     Public Shared Sub GetWebParam()
         mUrl = getIni(TKAPID, "WebUrl")
-        If RightFS(mUrl, 1) <> "/" Then mUrl = mUrl & "/"
         If mUrl = "" Then WriteLog("沒有抓到URL:" & gINIFile)
+        If RightFS(mUrl, 1) <> "/" Then mUrl = mUrl & "/"
         mTokenURL = getIni(TKAPID, "TokenUrl")
         If RightFS(mTokenURL, 1) <> "/" Then mTokenURL = mTokenURL & "/"
         mUseGateway = getIni(TKAPID, "UseGateway")
