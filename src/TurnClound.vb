@@ -52,7 +52,12 @@ Public Class TurnClound
         Else
             ' Reading only code and message first lets an error reply be handled whatever shape
             ' its body has.
-            Dim tcRple_Normal As TC_QueryVIP_Normal_Response = JsonConvert.DeserializeObject(Of TC_QueryVIP_Normal_Response)(ReceiveMessage)
+            Dim tcRple_Normal As TC_QueryVIP_Normal_Response = Nothing
+            Try
+                tcRple_Normal = JsonConvert.DeserializeObject(Of TC_QueryVIP_Normal_Response)(ReceiveMessage)
+            Catch ex As Exception
+                WriteErr(ex, "TurnClound.QueryVIP")
+            End Try
             If tcRple_Normal Is Nothing Then
                 ReturnMessage = "無法解析回應的資料"
                 Return "0092"
@@ -66,9 +71,9 @@ Public Class TurnClound
 
                     ReturnMessage = tcRple.body.MemberName & "," & tcRple.body.MemberCellPhone
                     ' After a lookup by mobile number, the card comes from the first card in the
-                    ' reply.
+                    ' reply; a member without cards gets an empty card field.
                     If tcReq.CardNo = "" Then
-                        ReturnMessage = ReturnMessage & "," & tcRple.body.Cards.Item(0).CardNo
+                        ReturnMessage = ReturnMessage & "," & If(tcRple.body.Cards Is Nothing OrElse tcRple.body.Cards.Count = 0, "", tcRple.body.Cards.Item(0).CardNo)
                     Else
                         ReturnMessage = ReturnMessage & "," & tcReq.CardNo
                     End If
@@ -131,7 +136,12 @@ Public Class TurnClound
             ReturnMessage = "伺服器端無回應"
             Return "0091"
         Else
-            Dim tcRple As TC_UploadTxn_Response = JsonConvert.DeserializeObject(Of TC_UploadTxn_Response)(ReceiveMessage)
+            Dim tcRple As TC_UploadTxn_Response = Nothing
+            Try
+                tcRple = JsonConvert.DeserializeObject(Of TC_UploadTxn_Response)(ReceiveMessage)
+            Catch ex As Exception
+                WriteErr(ex, "TurnClound.ReturnTxn")
+            End Try
             If tcRple Is Nothing Then
                 ReturnMessage = "無法解析回應的資料"
                 Return "0092"
@@ -214,7 +224,12 @@ Public Class TurnClound
             ReturnMessage = "伺服器端無回應"
             Return "0091"
         Else
-            Dim tcRple As TC_UploadTxn_Response = JsonConvert.DeserializeObject(Of TC_UploadTxn_Response)(ReceiveMessage)
+            Dim tcRple As TC_UploadTxn_Response = Nothing
+            Try
+                tcRple = JsonConvert.DeserializeObject(Of TC_UploadTxn_Response)(ReceiveMessage)
+            Catch ex As Exception
+                WriteErr(ex, "TurnClound.SendTxn")
+            End Try
             If tcRple Is Nothing Then
                 ReturnMessage = "無法解析回應的資料"
                 Return "0092"
@@ -305,9 +320,7 @@ Public Class TurnClound
         rReader.Close()
         responseStream.Close()
 
-        ReceiveMessage = System.Text.RegularExpressions.Regex.Unescape(ReceiveMessage)
-
-        WriteLog("收到的訊息:" & vbNewLine & ReceiveMessage)
+        WriteLog("收到的訊息:" & vbNewLine & System.Text.RegularExpressions.Regex.Unescape(ReceiveMessage))
 
         Return ReceiveMessage
     End Function

@@ -7,7 +7,7 @@ Public Class TCCM
     Private Const Sign As String = "tccm-static-sign-01", Unit As String = "OU01", Store As String = "TS001", Tenant As String = "TN01", HqId As String = "HQ01"
 
     Private Shared ReadOnly mLock As New Object
-    ' CardNo|MemberCellPhone|MemberName|bonus|GiftEventRuleItemId
+    ' CardNo (empty: no card)|MemberCellPhone|MemberName|bonus|GiftEventRuleItemId
     Private Shared ReadOnly mMembers As List(Of String()) = Seed.Lines("TCCM_MEMBER").Select(Function(s) s.Split("|"c)).ToList
     ' Sales by serial number: card, bonus earned, bonus spent, returned (Y/N).
     Private Shared ReadOnly mSales As New Dictionary(Of String, String())
@@ -29,7 +29,7 @@ Public Class TCCM
             Select Case pReq.Path.Substring(pReq.Path.IndexOf("/"c) + 1)
                 Case "GetMemberInfo"
                     Dim lO As JObject = JObject.Parse(Answer("000", "查詢成功"))
-                    lO("body") = New JObject From {{"MemberName", lM(2)}, {"MemberCellPhone", lM(1)}, {"Cards", New JArray(New JObject From {{"CardNo", lM(0)}})},
+                    lO("body") = New JObject From {{"MemberName", lM(2)}, {"MemberCellPhone", lM(1)}, {"Cards", If(lM(0) = "", New JArray, New JArray(New JObject From {{"CardNo", lM(0)}}))},
                         {"Bonus", New JArray(New JObject From {{"BonusAmount", CInt(lM(3))}, {"InfoPaymentRule", New JArray(New JObject From {{"GiftEventRuleItemId", lM(4)}})}})}}
                     Return lO.ToString
                 Case "Trade"

@@ -134,6 +134,20 @@ Public Class TccmTests
     Public Sub TypeIsMatchedExactly()
         Assert.Equal("TCCMvipquery0001不支援此交易", Job.Run("TCCM", "vipquery", "0988000001"))
     End Sub
+
+    <Fact>
+    Public Sub MemberWithQuotesInTheNameOrWithoutCardIsFound()
+        Assert.Equal("TCCMVIPQUERY0000Amy ""小美"" Lin,0988000002,TC0002,80,RULE-01", Job.Run("TCCM", "VIPQUERY", "0988000002"))
+        Assert.Equal("TCCMVIPQUERY0000周建國,0988000003,,0,RULE-01", Job.Run("TCCM", "VIPQUERY", "0988000003"))
+    End Sub
+
+    <Fact>
+    Public Sub ReplyThatIsNotJsonIs0092()
+        Dim lsDir As String = Job.Folder("TC_CRM.WebUrl=http://127.0.0.1:18080/nowhere/api")
+        Assert.Equal("TCCMVIPQUERY0092無法解析回應的資料", Job.Run("TCCM", "VIPQUERY", "0988000001", lsDir))
+        Assert.Equal("TCCMSENDTXN 0092無法解析回應的資料", Job.Run("TCCM", "SENDTXN", "A01-002,500,P01,TC0001,AB12345679,2024/05/01 10:00:00,10,,I1@Tea@2", lsDir))
+        Assert.Equal("TCCMRETURNTX0092無法解析回應的資料", Job.Run("TCCM", "RETURNTX", "A01-002,P01,TC0001,AB12345679,2024/05/01 10:00:00", lsDir))
+    End Sub
 End Class
 
 Public Class MilkTests
