@@ -557,10 +557,18 @@ ErrorPath:
         lsMessage &= QuotDStr("p3") & ":" & QuotDStr(lsMd(2)) & "}"
 
         lsRetrunStr = Dofu_Post(lsMessage)
-        Dim Result As Dofu_Respons
-        Result = JsonConvert.DeserializeObject(Of Dofu_Respons)(lsRetrunStr)
+        Dim Result As Dofu_Respons = Nothing
+        Try
+            Result = JsonConvert.DeserializeObject(Of Dofu_Respons)(lsRetrunStr)
+        Catch ex As Exception
+            WriteErr(ex, "Call_DoFu")
+        End Try
 
-        If Result.result = True Then
+        ' No reply, or one that is not JSON, leaves Result as Nothing.
+        If Result Is Nothing Then
+            psReturnMSG = "伺服器未回傳有效資料"
+            lsRc = "0099"
+        ElseIf Result.result = True Then
             psReturnMSG = Result.URL
             lsRc = "0000"
         Else
@@ -599,6 +607,10 @@ ErrorPath:
         Try
             MyResponseStream = Req.GetResponse().GetResponseStream()
         Catch ex As WebException
+            If ex.Response Is Nothing Then
+                WriteErr(ex, "DOFU_Post.ResponseRead")
+                Return ""
+            End If
             ' The error body is read from the exception so the service's own message reaches
             ' Call_DoFu.
             MyResponseStream = ex.Response.GetResponseStream()
@@ -610,8 +622,7 @@ ErrorPath:
         lsResponse = myStreamReader.ReadToEnd()
         myStreamReader.Close()
         MyResponseStream.Close()
-        lsResponse = Regex.Unescape(lsResponse)
-        WriteLog("收到的訊息:" & vbCrLf & lsResponse)
+        WriteLog("收到的訊息:" & vbCrLf & Regex.Unescape(lsResponse))
         Return lsResponse
     End Function
 

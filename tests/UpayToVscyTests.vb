@@ -93,6 +93,12 @@ Public Class DofuTests
         Assert.Equal("DOFUGETURL  0000http://127.0.0.1:18080/dofu/r/D20451/20261220/K9/1", Job.Run("DOFU", "GETURL", "D20451,2026/12/20,K9"))
         Assert.Equal("DOFUGETURL  0099查無此帳號", Job.Run("DOFU", "GETURL", "X999,2026/12/20,K9"))
     End Sub
+
+    <Fact>
+    Public Sub NoReplyOrOneThatIsNotJsonIs0099()
+        Assert.Equal("DOFUGETURL  0099伺服器未回傳有效資料", Job.Run("DOFU", "GETURL", "D20451,2026/12/20,K9", Job.Folder("DOFU.WebUrl=http://127.0.0.1:1/")))
+        Assert.Equal("DOFUGETURL  0099伺服器未回傳有效資料", Job.Run("DOFU", "GETURL", "D20451,2026/12/20,K9", Job.Folder("DOFU.WebUrl=http://127.0.0.1:18080/nowhere")))
+    End Sub
 End Class
 
 Public Class JstcTests
