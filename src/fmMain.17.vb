@@ -173,6 +173,10 @@ ErrorPath:
             MyResponseStream = Req.GetResponse().GetResponseStream()
             HttpStatusCode = True
         Catch ex As WebException
+            If ex.Response Is Nothing Then
+                WriteErr(ex, "MILK_GetToken.ResponseRead")
+                Return False
+            End If
             ' A WebException still carries the error body, so it is read and logged.
             ' HttpStatusCode stays False, so Token is not touched.
             MyResponseStream = ex.Response.GetResponseStream()
@@ -184,8 +188,7 @@ ErrorPath:
         lsResponse = myStreamReader.ReadToEnd()
         myStreamReader.Close()
         MyResponseStream.Close()
-        lsResponse = Regex.Unescape(lsResponse)
-        WriteLog("收到的訊息:" & vbCrLf & lsResponse)
+        WriteLog("收到的訊息:" & vbCrLf & Regex.Unescape(lsResponse))
         If HttpStatusCode Then
             Dim joToken As JObject = JsonConvert.DeserializeObject(Of JObject)(lsResponse)
             ' Token is assigned only on a successful response. On failure the caller keeps its
@@ -216,6 +219,10 @@ ErrorPath:
         Try
             MyResponseStream = Req.GetResponse().GetResponseStream()
         Catch ex As WebException
+            If ex.Response Is Nothing Then
+                WriteErr(ex, "MILK_Get.ResponseRead")
+                Return ""
+            End If
             MyResponseStream = ex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "MILK_Get.ResponseRead")
@@ -230,8 +237,7 @@ ErrorPath:
         If lsResponse = "null" Then
             lsResponse = ""
         End If
-        lsResponse = Regex.Unescape(lsResponse)
-        WriteLog("收到的訊息:" & vbCrLf & lsResponse)
+        WriteLog("收到的訊息:" & vbCrLf & Regex.Unescape(lsResponse))
         Return lsResponse
     End Function
 
@@ -291,6 +297,10 @@ ErrorPath:
         Try
             MyResponseStream = Req.GetResponse().GetResponseStream()
         Catch ex As WebException
+            If ex.Response Is Nothing Then
+                WriteErr(ex, "MILK_Post.ResponseRead")
+                Return ""
+            End If
             MyResponseStream = ex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "MILK_Post.ResponseRead")
@@ -300,8 +310,7 @@ ErrorPath:
         lsResponse = myStreamReader.ReadToEnd()
         myStreamReader.Close()
         MyResponseStream.Close()
-        lsResponse = Regex.Unescape(lsResponse)
-        WriteLog("收到的訊息:" & vbCrLf & lsResponse)
+        WriteLog("收到的訊息:" & vbCrLf & Regex.Unescape(lsResponse))
         Return lsResponse
     End Function
 
