@@ -377,8 +377,10 @@ ErrorPath:
         MyNetStream = myTcpClient.GetStream()
 
         If SockSendRecv(MyNetStream, Message, lsError, "N", 92) = False Then
+            myTcpClient.Close()
             Return "99XX" & _T("Send Error", "")
         End If
+        myTcpClient.Close()
 
         '回傳、格式沒有位移
         lsError = Mid(lsError, 13)

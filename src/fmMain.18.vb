@@ -172,6 +172,7 @@ ErrorHandle:
         Catch ex As Exception
             ' A failed write is only logged; the request still goes on to read a response.
             bmBase.WriteErr(ex, "JSTC_Post.RequestWrite")
+            If requestWrite IsNot Nothing Then requestWrite.Close()
         End Try
 
         '讀取資料流
