@@ -533,10 +533,10 @@ ErrorHandler:
         reader.Close()
         dataStream.Close()
         response.Close()
-        'Skip Utf8 BOM Header x‘EFBBBF’=x‘（EF BB BF）’
+        'The UTF-8 reader has already skipped a Utf8 BOM Header x‘EFBBBF’=x‘（EF BB BF）’, so no byte of the reply is cut
         Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(tempString)
         Dim bytesout As Byte() = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.Default, bytes)
-        sResult = System.Text.Encoding.Default.GetString(bytesout, 2, bytesout.Length - 2)
+        sResult = System.Text.Encoding.Default.GetString(bytesout)
         Return sResult
 
 ExitPoint:

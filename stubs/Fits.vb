@@ -1,5 +1,5 @@
 ' Stands in for the FITS ticket web service (FITS channel, [PARAM] WebURL): can a ticket be
-' cancelled, cancel it, can a range be sold; form posts answered "code,message" after two bytes.
+' cancelled, cancel it, can a range be sold; form posts answered "code,message" after a BOM.
 Public Class Fits
     Implements IHttpStub
 
@@ -26,8 +26,8 @@ Public Class Fits
         For Each lsPair As String In pReq.Body.Split("&"c)
             If lsPair.Contains("=") Then f(lsPair.Split("="c)(0)) = lsPair.Split("="c)(1)
         Next
-        ' The service's page starts with a line break (two bytes) before the answer.
-        Return vbCrLf & Answer(pReq.Path, f)
+        ' The service's page is saved as UTF-8 with a byte-order mark (EF BB BF) before the answer.
+        Return ChrW(&HFEFF) & Answer(pReq.Path, f)
     End Function
 
     Private Shared Function Answer(psPage As String, f As Dictionary(Of String, String)) As String
