@@ -561,7 +561,7 @@ ErrorHandler:
 
         ' Create a new request to the mentioned URL.
         ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim request As WebRequest = WebRequest.Create(psEndPoint)
         request.Method = "PUT"
@@ -587,6 +587,8 @@ ErrorHandler:
         Dim reader As New StreamReader(dataStream, System.Text.Encoding.UTF8)
         ' Read the content.
         sReturn = reader.ReadToEnd
+        reader.Close()
+        response.Close()
         sReturn = System.Web.HttpUtility.UrlDecode(sReturn, System.Text.Encoding.UTF8)
 
         ' Display the content.
