@@ -27,7 +27,8 @@ Public Class FitsCollection(Of T)
         Set(value As T)
             psKey = psKey.ToLower
             If _dict.ContainsKey(psKey) Then
-
+                ' The keys run in insertion order (nothing is ever removed), as the list does.
+                _list(_dict.Keys.ToList.IndexOf(psKey)) = value
                 _dict(psKey) = value
 
             Else

@@ -48,4 +48,14 @@ Public Class BaseTests
         Assert.Equal(New Date(2024, 3, 5), bmBase.CVDate("20240305"))
         Assert.Throws(Of InvalidCastException)(Function() bmBase.CVDate("not a date"))
     End Sub
+
+    <Fact>
+    Public Sub FitsCollectionSetByNameChangesTheItemInItsPlace()
+        Dim lItems As New FitsCollection(Of String)
+        lItems("A") = "1"
+        lItems("b") = "1"
+        lItems("B") = "2"
+        Assert.Equal({"1", "2"}, {lItems(0), lItems(1)})
+        Assert.Equal("2", lItems("b"))
+    End Sub
 End Class
