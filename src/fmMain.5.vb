@@ -448,7 +448,7 @@ CheckAuth:
                     lsMsgData = lsMsgData & "&is_deposit=" & lsArray(3)
                 End If
                 If lsTransDetail <> "" Then
-                    lsMsgData = lsMsgData & "&transDetail=" & lsTransDetail
+                    lsMsgData = lsMsgData & "&transDetail=" & HttpUtility.UrlEncode(lsTransDetail)
                 End If
                 Call bmBase.WriteLog("送出的資料:" & lsMsgData)
                 lsResultText = OCARD_Post(lsSendText, lsMsgData)
@@ -474,7 +474,7 @@ CheckAuth:
                 lsSendText = msTKWebURL & lsSendText
                 lsMsgData = "uid=" & UDT_OCARD.UID & "&token=" & UDT_OCARD.Token
                 ' The file's contents are wrapped in brackets to form the data list.
-                lsMsgData = lsMsgData & "&data=[" & lsTransDetail & "]"
+                lsMsgData = lsMsgData & "&data=" & HttpUtility.UrlEncode("[" & lsTransDetail & "]")
                 Call bmBase.WriteLog(lsMsgData)
                 lsResultText = OCARD_Post(lsSendText, lsMsgData)
                 Call bmBase.WriteLog("回傳值:" & lsResultText)

@@ -66,11 +66,11 @@ Public Class Ocbs
     End Function
 
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
-        ' The body is key=value pairs joined by "&", not URL-encoded; a value may hold "=".
+        ' The body is key=value pairs joined by "&", each value URL-decoded; a value may hold "=".
         Dim f As New Dictionary(Of String, String)
         For Each lsPair As String In pReq.Body.Split("&"c)
             Dim i As Integer = lsPair.IndexOf("="c)
-            If i > 0 Then f(lsPair.Substring(0, i)) = lsPair.Substring(i + 1)
+            If i > 0 Then f(lsPair.Substring(0, i)) = System.Web.HttpUtility.UrlDecode(lsPair.Substring(i + 1))
         Next
         Dim V = Function(k As String) If(f.ContainsKey(k), f(k), "")
         SyncLock mLock

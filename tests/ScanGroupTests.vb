@@ -52,6 +52,10 @@ Public Class OcbsTests
         Assert.Equal("OCBSCASHDIST0000-50,85,5", Job.Run("OCBS", "CASHDIST", "S003,0933555777,5", lsDir))
         Assert.Equal("OCBSVOIDTXN 0000-10,75,0933555777", Job.Run("OCBS", "VOIDTXN", "S001", lsDir))
         Assert.Equal("OCBSSENDDL  0000", Job.Run("OCBS", "SENDDL", "", lsDir))
+        ' An item whose sku holds "&" reaches the service whole, in givePoint and in the batch.
+        lsDir = WithFile("OCardD.txt", "{""trans_serial"":""S004"",""sku"":""B&B"",""qty"":1,""price"":100}")
+        Assert.Equal("OCBSGETPOINT00001,76,100", Job.Run("OCBS", "GETPOINT", "S004,0933555777,100", lsDir))
+        Assert.Equal("OCBSSENDDL  0000", Job.Run("OCBS", "SENDDL", "", lsDir))
     End Sub
 
     <Fact>
