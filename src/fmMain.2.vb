@@ -48,6 +48,8 @@ Partial Public Class fmMain
         responseStream = response.GetResponseStream()
         responseReader = New StreamReader(responseStream, Encoding.UTF8)
         sResult = responseReader.ReadToEnd()
+        responseReader.Close()
+        response.Close()
         sResult = Regex.Unescape(sResult)
 
         Return sResult
@@ -137,6 +139,8 @@ ErrorHandler:
         responseStream = response.GetResponseStream()
         responseReader = New StreamReader(responseStream, Encoding.UTF8)
         sResult = responseReader.ReadToEnd()
+        responseReader.Close()
+        response.Close()
         Call bmBase.WriteLog("TF_M: Return=>" & sResult)
         sResult = HttpUtility.UrlDecode(sResult, Encoding.UTF8)
 
@@ -175,6 +179,8 @@ ErrorHandler:
         responseStream = response.GetResponseStream()
         responseReader = New StreamReader(responseStream, Encoding.UTF8)
         sResult = responseReader.ReadToEnd()
+        responseReader.Close()
+        response.Close()
         sResult = HttpUtility.UrlDecode(sResult, Encoding.UTF8)
 
         Return sResult

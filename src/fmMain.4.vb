@@ -484,6 +484,7 @@ ErrorHanlde:
         bRet = SockConnect(Client, sIP, sPort, sRecv, 60)
 
         If bRet = False Then
+            Client.Close()
             ' Failures come back in the same string as a normal reply, marked only by the leading
             ' "99XX".
             vRet = "99XX" & _T("無法連線到雲服務", "")
@@ -493,6 +494,7 @@ ErrorHanlde:
         Stream = Client.GetStream
 
         bRet = SockSendRecv(Stream, psSendMsg, sRecv, "N", 62)
+        Client.Close()
 
         If bRet = False Then
             vRet = "99XX" & _T("Send Error", "")
@@ -527,6 +529,7 @@ ErrorHanlde:
         bRet = SockConnect(Client, sIP, sPort, sRecv, 60)
 
         If bRet = False Then
+            Client.Close()
             vRet = "99XX" & _T("無法連線到雲服務", "")
             Return vRet
         End If
@@ -534,6 +537,7 @@ ErrorHanlde:
         Stream = Client.GetStream
 
         bRet = SockSendRecv(Stream, psSendMsg, sRecv, "N", 92)
+        Client.Close()
 
         If bRet = False Then
             vRet = "99XX" & _T("Send Error", "")

@@ -22,6 +22,7 @@ Partial Public Class fmMain
         If lsHostIP = "" Then lsHostIP = bmBase.getIni("HostIP")
         gsRecvMsg = ""
         If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, gsRecvMsg, 30) = False Then
+            SocksObj.Close()
             ' The failure text is built so the caller's 4-character split yields code "99XX". A
             ' send error here yields "982X" instead. For example, "99" & "XX" & text gives code
             ' "99XX" and message text.
@@ -29,6 +30,7 @@ Partial Public Class fmMain
         End If
         NetStrm = SocksObj.GetStream
         If bmBase.SockSendRecv(NetStrm, psSendMsg, gsRecvMsg, "N", 92) = False Then
+            SocksObj.Close()
             Return "98" & "2X" & bmBase._T("Send Error", "")
         End If
         ' Drops the first 10 characters of the reply (position 11 onward). The caller then splits
@@ -46,10 +48,12 @@ Partial Public Class fmMain
         If lsHostIP = "" Then lsHostIP = bmBase.getIni("HostIP")
         gsRecvMsg = ""
         If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, gsRecvMsg, 30) = False Then
+            SocksObj.Close()
             Return "99" & "XX" & bmBase._T("無法連線到雲服務", "")
         End If
         NetStrm = SocksObj.GetStream
         If bmBase.SockSendRecv(NetStrm, psSendMsg, gsRecvMsg, "N", 92) = False Then
+            SocksObj.Close()
             Return "99" & "XX" & bmBase._T("Send Error", "")
         End If
         ' PAY6 replies carry 12 leading characters instead of 10, so the data starts at position
@@ -144,10 +148,12 @@ ErrorHandle:
         ' SPGY reads only its own section and has no fallback to the global Port and HostIP. It
         ' also passes 60 as the connect limit instead of 30.
         If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, gsRecvMsg, 60) = False Then
+            SocksObj.Close()
             Return "99" & "XX" & bmBase._T("無法連線到雲服務", "")
         End If
         NetStrm = SocksObj.GetStream
         If bmBase.SockSendRecv(NetStrm, psSendMsg, gsRecvMsg, "N", 92) = False Then
+            SocksObj.Close()
             Return "99" & "XX" & bmBase._T("Send Error", "")
         End If
         Return Mid(gsRecvMsg, 11) 'Recv.Data
