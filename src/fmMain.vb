@@ -533,10 +533,10 @@ ErrorHandler:
         reader.Close()
         dataStream.Close()
         response.Close()
-        'Skip Utf8 BOM Header x‘EFBBBF’=x‘（EF BB BF）’
+        'The UTF-8 reader has already skipped a Utf8 BOM Header x‘EFBBBF’=x‘（EF BB BF）’, so no byte of the reply is cut
         Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(tempString)
         Dim bytesout As Byte() = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.Default, bytes)
-        sResult = System.Text.Encoding.Default.GetString(bytesout, 2, bytesout.Length - 2)
+        sResult = System.Text.Encoding.Default.GetString(bytesout)
         Return sResult
 
 ExitPoint:
@@ -561,7 +561,7 @@ ErrorHandler:
 
         ' Create a new request to the mentioned URL.
         ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim request As WebRequest = WebRequest.Create(psEndPoint)
         request.Method = "PUT"
@@ -587,6 +587,8 @@ ErrorHandler:
         Dim reader As New StreamReader(dataStream, System.Text.Encoding.UTF8)
         ' Read the content.
         sReturn = reader.ReadToEnd
+        reader.Close()
+        response.Close()
         sReturn = System.Web.HttpUtility.UrlDecode(sReturn, System.Text.Encoding.UTF8)
 
         ' Display the content.
