@@ -251,8 +251,9 @@ Friend Class TPAY
 
     ''' <summary>
     ''' MsgType is PAYMENT, REFUND, QUERY or ECHO in any case. MsgIn is comma-separated with the
-    ''' amount in arr(0). Returns the response code from TPAY_Parse, or "XXXX" when any step
-    ''' raises. The cashier-facing result or error text is left in ReturnMessage.
+    ''' amount in arr(0). Returns the response code from TPAY_Parse, "X900" when no reply comes,
+    ''' or "XXXX" when any step raises. The cashier-facing result or error text is left in
+    ''' ReturnMessage.
     ''' </summary>
     Public Function ProcessMessage(ByVal [MsgType] As String, ByVal MsgIn As String) As String Implements IWebService.ProcessMessage
         On Error GoTo ErrorHandler
@@ -639,12 +640,11 @@ Friend Class TPAY
         ' An unknown MsgType leaves EndPoint and RequstData empty, so the post goes to the
         ' base URL with an empty body.
         _returnMessage = TPAY_Post(EndPoint, RequstData)
-        ' TPAY_Post also returns "" after any exception. ReturnMessage is then "X900" while
-        ' the function returns "0000", so callers must read ReturnMessage to tell this apart
-        ' from success.
+        ' TPAY_Post also returns "" after any exception. ReturnMessage is then "X900" and so
+        ' is the code returned.
         If _returnMessage = "" Then
             _returnMessage = "X900"
-            Return "0000"
+            Return "X900"
         Else
             Dim retJson As TPAY_Response = Nothing
             ' A form-mode reply is JSON whose data.twpay_result holds the XML reply. If

@@ -66,6 +66,7 @@ Public Class TpayTests
         Assert.Equal("TPAYREFUND  0023退款(貨)金額超出原購物金額。", Job.Run("TPAY", "REFUND", "50," & lsOrder & ",4907********1234," & lsSrrn & "," & lsTime))
         Assert.Matches("^TPAYQUERY   0000100," & lsOrder & "," & lsSrrn & "," & lsOrder & ",\d{12},4907\*{8}1234,false,$", Job.Run("TPAY", "QUERY", "100," & lsWhen))
         Assert.Matches("^TPAYECHO    0000<\?xml .*><responseCode>0000</responseCode><traceNumber>\d{6}</traceNumber>", Job.Run("TPAY", "ECHO", ""))
+        Assert.Equal("TPAYPAYMENT X900X900", Job.Run("TPAY", "PAYMENT", "100," & lsWhen & ",TW+QR/0001", Job.Folder("TPAY.WebUrl=http://127.0.0.1:1/")))
     End Sub
 
     <Fact>
