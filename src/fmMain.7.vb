@@ -252,8 +252,8 @@ ErrorHandler:
                 ' subtracting the 1970 epoch gives milliseconds. For example, 08:00:01 on the
                 ' epoch day in local time gives 1000.
                 Dim dCurTime As DateTime = Now.AddHours(-8)
-                Dim dNmt As DateTime = CVDate(sReserveTime).AddHours(-8)
-                Dim dNrt As DateTime = CVDate(sOrderTime).AddHours(-8)
+                Dim dNmt As DateTime = CVDate(sOrderTime).AddHours(-8)
+                Dim dNrt As DateTime = CVDate(sReserveTime).AddHours(-8)
                 sParameters = "{"       'root
                 sParameters &= DQuotStr("description") & ":" & DQuotStr(sDescription) & ","
                 ' uid, noteId and stid are written unquoted, so their ini values must be numbers.

@@ -87,6 +87,7 @@ Public Class TagFans
                     End If
                     ' An order upload: the answer carries the order's record id.
                     If Not mMembers.ContainsKey(lsPhone) Then Return New JObject From {{"id", Nothing}, {"error", "member not exist"}}.ToString(Formatting.None)
+                    If CLng(b("content")("reserve_time")) < CLng(b("content")("mtime")) Then Return Err("reserve_time before mtime")
                     mOrders(CStr(b("orderNumber"))) = b
                     Return New JObject From {{"id", "R" & mOrders.Count}, {"items", b("content")("parameters")("context")("items").Count}}.ToString(Formatting.None)
             End Select
