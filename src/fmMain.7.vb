@@ -291,9 +291,9 @@ ErrorHandler:
                     Return "9900"
                 End If
 
-                ' Success is detected by the substring "id" anywhere in the reply. Both a missing
-                ' member and any other reply return "0001".
-                If InStr(sResponse, "id") > 0 Then       'correct
+                ' Success is detected by the key "id" in the reply. Both a missing member and any
+                ' other reply return "0001".
+                If InStr(sResponse, """id""") > 0 Then       'correct
                     If InStr(sResponse, "member not exist") > 0 Then
                         psReturnMSG = "會員資料不存在"
                         Return "0001"

@@ -84,6 +84,8 @@ Public Class TagFansTests
         Assert.Equal("TF_Mcustdata0000陳大文,250", Job.Run("TF_M", "custdata", "0911000111", lsDir))
         ' The stand-in refuses a reservation time earlier than the order time.
         Assert.Equal("TF_Msenddata0000", Job.Run("TF_M", "senddata", "2024-07-05 12:00:00,ORD1,2024-07-05 18:30:00,0911000111", lsDir))
+        Assert.Equal("TF_Msenddata0001伺服器發生錯誤", Job.Run("TF_M", "senddata", "2024-07-05 12:00:00,ORD2,2024-07-05 18:30:00,0911000111",
+                     WithFile("CheckD.txt", "{""sku"":""A1"",""qty"":1}", "TagFans.ACCESS_TOKEN=expired")))
         Assert.Equal("TF_Mredeem  0000C01,-40,210,0911000111,0911000111", Job.Run("TF_M", "redeem", "TF2001,2", lsDir))
     End Sub
 
