@@ -324,6 +324,10 @@ ErrorHandler:
                 WriteLog(sParameters)
                 sResponse = TagFans_Post(sEndPoint, sParameters)
                 WriteLog(sResponse)
+                If sResponse = "" Then
+                    psReturnMSG = "拿不到伺服器回傳的訊息"
+                    Return "9900"
+                End If
 
                 TagFans_Redeem_Parse(sResponse, uTF)
                 ' The caller receives "POS_Code,TxnPoint,TotalPoint,Mobile,id".
