@@ -225,7 +225,7 @@ L2:
         If lsUseType = "MVP" And uMPay.TickDisPeriodEnd <> "" Then
             If uMPay.TickDisPeriodEnd < FormatFS(Now, "yyyy/MM/dd") Then
                 psReturnMSG = "使用日期不在優惠期間(" & uMPay.TickDisPeriodEnd & ")內"
-                Return lsReturnStatus
+                Return "E011"
             End If
         End If
 

@@ -123,6 +123,7 @@ Public Class MpayTests
         Assert.Matches("^MPAYREFUND  0000MOHIST,-100,RF\d{4}$", Job.Run("MPAY", "REFUND", "MOHIST,100," & lPay.Groups(1).Value & "," & lPay.Groups(2).Value & ",MT001", lsDir))
         Assert.Equal("MPAYPAYAMT  0000RECHECK,0002,ship first then confirm,PC2,MT002", Job.Run("MPAY", "PAYAMT", "MT002,200,M", lsDir))
         Assert.Matches("^MPAYREDEEM  0000MOHIST,200,RC\d{4},01\d{12},MT002,PC2,,,$", Job.Run("MPAY", "REDEEM", "", lsDir))
+        Assert.Equal("MPAYPAYAMT  E011使用日期不在優惠期間(2020/02/07)內", Job.Run("MPAY", "PAYAMT", "MT005,100,MVP", lsDir))
     End Sub
 
     <Fact>
