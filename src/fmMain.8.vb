@@ -140,6 +140,7 @@ Partial Public Class fmMain
                 sSettleDT = FormatFS(sSignDate, "yyyy-MM-dd")
                 sHash = CalcMD5(str1 + sOrderno + sMid + sTerminalid + sSettleDT + str2)
                 Console.WriteLine("EdcHash:" & sHash)
+                sHash = UCase(sHash)
                 Console.WriteLine("EdcHash:" & sHash)
 
                 sOutParamList = QuotStr("EdcHash", False) + ":" + QuotStr(sHash, False)

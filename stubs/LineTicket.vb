@@ -51,8 +51,8 @@ Public Class LineTicket
                     Return lOk.ToString(Formatting.None)
                 Case "settlement"
                     Dim lsDay As String = CStr(lReq("SettleDT"))
-                    ' The program sends this hash in lower case, the ticket checks in upper case.
-                    If Not MD5Hex(lsKey1 & lsOrder & lsMid & lsTid & lsDay & lsKey2).Equals(CStr(lReq("EdcHash")), StringComparison.OrdinalIgnoreCase) Then
+                    ' Upper case, as in the ticket checks.
+                    If MD5Hex(lsKey1 & lsOrder & lsMid & lsTid & lsDay & lsKey2).ToUpper <> CStr(lReq("EdcHash")) Then
                         Return Reply("03", "EdcHash error")
                     End If
                     Dim lList As New JArray
