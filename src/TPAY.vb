@@ -799,6 +799,8 @@ ErrorHandler:
                 ResponseStream = .GetResponseStream()
                 ResponseReader = New IO.StreamReader(ResponseStream, Text.Encoding.UTF8)
                 ReturnMsg = ResponseReader.ReadToEnd()
+                ResponseReader.Close()
+                .Close()
                 WriteLog("收到的訊息:" & vbCrLf & ReturnMsg, _logFile)
                 ' The reply is logged before decoding. UrlDecode also turns "+" into a space,
                 ' so any "+" in the reply reaches the parsers as a space.

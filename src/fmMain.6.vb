@@ -472,6 +472,8 @@ L2:
         Dim reader As New StreamReader(dataStream2, Encoding.UTF8)
         ' Read the content.
         MPay_Post = reader.ReadToEnd()
+        reader.Close()
+        response.Close()
 
 
 L1:

@@ -493,6 +493,8 @@ ErrorHandle:
         dataStream = tResponse.GetResponseStream()
         Dim tReader As StreamReader = New StreamReader(dataStream, System.Text.Encoding.Default)
         sRet = tReader.ReadToEnd()
+        tReader.Close()
+        tResponse.Close()
         sRet = HttpUtility.UrlDecode(sRet, System.Text.Encoding.Default)
 
         Return sRet

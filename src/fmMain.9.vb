@@ -146,6 +146,8 @@ ErrHand:
         loResStream = loResp.GetResponseStream
         loReader = New IO.StreamReader(loResStream, System.Text.Encoding.UTF8)
         lsResponse = loReader.ReadToEnd
+        loReader.Close()
+        loResp.Close()
 
         ls_Result = lsResponse
         ' The reply is URL-decoded before it is parsed as JSON.
