@@ -148,10 +148,10 @@ Friend Class TPAY
 
     Public Property Focas() As Boolean
         Get
-            Return _Focas
+            Return _Focas <> "N"
         End Get
         Set(ByVal Value As Boolean)
-            _Focas = Value
+            _Focas = If(Value, "", "N")
         End Set
     End Property
 
