@@ -252,8 +252,8 @@ ErrorHandler:
                 ' subtracting the 1970 epoch gives milliseconds. For example, 08:00:01 on the
                 ' epoch day in local time gives 1000.
                 Dim dCurTime As DateTime = Now.AddHours(-8)
-                Dim dNmt As DateTime = CVDate(sReserveTime).AddHours(-8)
-                Dim dNrt As DateTime = CVDate(sOrderTime).AddHours(-8)
+                Dim dNmt As DateTime = CVDate(sOrderTime).AddHours(-8)
+                Dim dNrt As DateTime = CVDate(sReserveTime).AddHours(-8)
                 sParameters = "{"       'root
                 sParameters &= DQuotStr("description") & ":" & DQuotStr(sDescription) & ","
                 ' uid, noteId and stid are written unquoted, so their ini values must be numbers.
@@ -291,9 +291,9 @@ ErrorHandler:
                     Return "9900"
                 End If
 
-                ' Success is detected by the substring "id" anywhere in the reply. Both a missing
-                ' member and any other reply return "0001".
-                If InStr(sResponse, "id") > 0 Then       'correct
+                ' Success is detected by the key "id" in the reply. Both a missing member and any
+                ' other reply return "0001".
+                If InStr(sResponse, """id""") > 0 Then       'correct
                     If InStr(sResponse, "member not exist") > 0 Then
                         psReturnMSG = "會員資料不存在"
                         Return "0001"
@@ -324,6 +324,10 @@ ErrorHandler:
                 WriteLog(sParameters)
                 sResponse = TagFans_Post(sEndPoint, sParameters)
                 WriteLog(sResponse)
+                If sResponse = "" Then
+                    psReturnMSG = "拿不到伺服器回傳的訊息"
+                    Return "9900"
+                End If
 
                 TagFans_Redeem_Parse(sResponse, uTF)
                 ' The caller receives "POS_Code,TxnPoint,TotalPoint,Mobile,id".

@@ -140,6 +140,7 @@ Partial Public Class fmMain
                 sSettleDT = FormatFS(sSignDate, "yyyy-MM-dd")
                 sHash = CalcMD5(str1 + sOrderno + sMid + sTerminalid + sSettleDT + str2)
                 Console.WriteLine("EdcHash:" & sHash)
+                sHash = UCase(sHash)
                 Console.WriteLine("EdcHash:" & sHash)
 
                 sOutParamList = QuotStr("EdcHash", False) + ":" + QuotStr(sHash, False)
@@ -492,6 +493,8 @@ ErrorHandle:
         dataStream = tResponse.GetResponseStream()
         Dim tReader As StreamReader = New StreamReader(dataStream, System.Text.Encoding.Default)
         sRet = tReader.ReadToEnd()
+        tReader.Close()
+        tResponse.Close()
         sRet = HttpUtility.UrlDecode(sRet, System.Text.Encoding.Default)
 
         Return sRet

@@ -66,6 +66,7 @@ Public Class TpayTests
         Assert.Equal("TPAYREFUND  0023退款(貨)金額超出原購物金額。", Job.Run("TPAY", "REFUND", "50," & lsOrder & ",4907********1234," & lsSrrn & "," & lsTime))
         Assert.Matches("^TPAYQUERY   0000100," & lsOrder & "," & lsSrrn & "," & lsOrder & ",\d{12},4907\*{8}1234,false,$", Job.Run("TPAY", "QUERY", "100," & lsWhen))
         Assert.Matches("^TPAYECHO    0000<\?xml .*><responseCode>0000</responseCode><traceNumber>\d{6}</traceNumber>", Job.Run("TPAY", "ECHO", ""))
+        Assert.Equal("TPAYPAYMENT X900X900", Job.Run("TPAY", "PAYMENT", "100," & lsWhen & ",TW+QR/0001", Job.Folder("TPAY.WebUrl=http://127.0.0.1:1/")))
     End Sub
 
     <Fact>
@@ -122,6 +123,7 @@ Public Class MpayTests
         Assert.Matches("^MPAYREFUND  0000MOHIST,-100,RF\d{4}$", Job.Run("MPAY", "REFUND", "MOHIST,100," & lPay.Groups(1).Value & "," & lPay.Groups(2).Value & ",MT001", lsDir))
         Assert.Equal("MPAYPAYAMT  0000RECHECK,0002,ship first then confirm,PC2,MT002", Job.Run("MPAY", "PAYAMT", "MT002,200,M", lsDir))
         Assert.Matches("^MPAYREDEEM  0000MOHIST,200,RC\d{4},01\d{12},MT002,PC2,,,$", Job.Run("MPAY", "REDEEM", "", lsDir))
+        Assert.Equal("MPAYPAYAMT  E011使用日期不在優惠期間(2020/02/07)內", Job.Run("MPAY", "PAYAMT", "MT005,100,MVP", lsDir))
     End Sub
 
     <Fact>
