@@ -279,6 +279,8 @@ Partial Public Class fmMain
                     pData.CouponList &= jO("restricted_max_discount_amount").ToString & "|"
                 End If
 
+                pData.CouponList &= jO("coupon_no").ToString & "|"
+
                 Dim iC As Integer = 0
                 Dim jAry2 As JArray = Nothing
                 Select Case sType
