@@ -55,9 +55,9 @@ Partial Public Class fmMain
                 Next
 
                 pData.Current_Level = jsonObj("results")("level_information")("current_level")("level_title")
-                ' This test checks only for an absent key. With no next level, the three progress
-                ' fields read "-".
-                If jsonObj("results")("level_information")("next_level") Is Nothing Then
+                ' An absent key or a JSON null means no next level, and the three progress fields
+                ' read "-".
+                If jsonObj("results")("level_information")("next_level") Is Nothing OrElse jsonObj("results")("level_information")("next_level").Type = JTokenType.Null Then
                     pData.Next_Level = "-"
                     pData.TxnTotal = "-"
                     pData.Requirement = "-"

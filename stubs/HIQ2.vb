@@ -91,7 +91,8 @@ Public Class HIQ2
         Dim lsMmrm As String = "MM" & If(lsTid, CStr(p("point_transaction_id")))
         Select Case psEnd
             Case "member/search"
-                Dim lLevel As New JObject From {{"current_level", New JObject From {{"level_title", lMember.Level}}}}
+                ' A member at the top level gets "next_level": null.
+                Dim lLevel As New JObject From {{"current_level", New JObject From {{"level_title", lMember.Level}}}, {"next_level", Nothing}}
                 If lMember.NextLevel <> "-" Then
                     lLevel("next_level") = New JObject From {{"level_title", lMember.NextLevel}, {"progress", New JArray(New JObject From {
                         {"amount", lMember.Spent.ToString("N0")}, {"requirement", lMember.Need.ToString("N0")}})}}

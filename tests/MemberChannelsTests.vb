@@ -27,6 +27,7 @@ Public Class Hiq2Tests
         Assert.Equal("HIQ2POINTADD0000C01,成功,PTX-23,MMTX-23", Job.Run("HIQ2", "POINTADD", "M,0912000002,PTX-23,PT01,20,2099/12/31,TX-23,加點", lsDir))
         Assert.Equal("HIQ2POINTRED0000C01,成功,PTX-24,MMTX-24", Job.Run("HIQ2", "POINTRED", "M,0912000002,PTX-24,PT01,TX-24,redeem,point,70,折抵", lsDir))
         ' 50 seeded, 3 for the 350 sale, 20 added, 70 redeemed.
+        ' At the top level the service sends "next_level": null.
         Assert.Equal("HIQ2VIPQUERY0000C01,查詢成功,0912000002,HC0002,HM0002,1985/05/05,陳大華,金卡,-,-,會員點數,3,-,-",
                      Job.Run("HIQ2", "VIPQUERY", "C,HC0002", lsDir))
     End Sub
