@@ -66,9 +66,10 @@ Partial Public Class fmMain
         lsRecvReader = New StreamReader(lsRecvStream, System.Text.Encoding.UTF8)
 
         lsRecvMsg = lsRecvReader.ReadToEnd()
-        lsRecvMsg = System.Text.RegularExpressions.Regex.Unescape(lsRecvMsg)
+        lsRecvReader.Close()
+        lsResponse.Close()
 
-        WriteLog("收到的訊息:" & vbCrLf & lsRecvMsg)
+        WriteLog("收到的訊息:" & vbCrLf & System.Text.RegularExpressions.Regex.Unescape(lsRecvMsg))
 
         HIQ2_Post = lsRecvMsg
 L0:

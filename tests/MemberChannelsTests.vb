@@ -10,7 +10,8 @@ Public Class Hiq2Tests
                      Job.Run("HIQ2", "VIPQUERY", "M,0912000001", lsDir))
         Assert.Equal("HIQ2COUPONQY0000C01,成功,2,飲料九折|product_discount_ratio|1|2099/12/31|100|50|HQ-CP01|指定飲料@0.9@P100," &
                      "蛋糕折50|product_discount_amount|2|2099/12/31|200||HQ-CP02|蛋糕類@50@CAT-CAKE", Job.Run("HIQ2", "COUPONQY", "C,HC0001,0", lsDir))
-        Assert.Equal("HIQ2COUPONQY0000C01,成功,-,生日禮|gift|1|2099/12/31|||HQ-CP03|@@", Job.Run("HIQ2", "COUPONQY", "C,HC0001,2", lsDir))
+        ' A title with quotes comes back as the service sent it.
+        Assert.Equal("HIQ2COUPONQY0000C01,成功,-,""壽星""生日禮|gift|1|2099/12/31|||HQ-CP03|@@", Job.Run("HIQ2", "COUPONQY", "C,HC0001,2", lsDir))
         ' One coupon has the list's layout, its number included.
         Assert.Equal("HIQ2COUPSGQY0000C01,成功,-,蛋糕折50|product_discount_amount|2|2099/12/31|200||HQ-CP02|蛋糕類@50@CAT-CAKE",
                      Job.Run("HIQ2", "COUPSGQY", "C,HC0001,HQ-CP02,2", lsDir))
