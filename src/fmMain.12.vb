@@ -430,7 +430,6 @@ ErrHandler:
         lsRet = response_streamreader.ReadToEnd()
         response_streamreader.Close()
         response_stream.Close()
-        lsRet = System.Text.RegularExpressions.Regex.Unescape(lsRet)
         ' A failed call never copies the error body into ReturnMsg, so the caller keeps the preset
         ' connection-problem text. Only the "Data already created" body is told apart (0087) from
         ' every other failure (0081).
@@ -443,7 +442,7 @@ ErrHandler:
                 puData.ReturnCode = "0081" '解析失敗
             End If
         End If
-        WriteLog("收到的訊息:" & vbCrLf & lsRet)
+        WriteLog("收到的訊息:" & vbCrLf & System.Text.RegularExpressions.Regex.Unescape(lsRet))
 
     End Sub
 

@@ -73,14 +73,15 @@ Public Class Ap91Tests
     <Fact>
     Public Sub PointsOrderAndReturnShowInTheMember()
         Dim lsDir As String = Job.Folder()
-        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,80,3500,12000,2,金卡會員,0966000001", Job.Run("AP91", "VIPQUERY", ",0966000001", lsDir))
+        ' A tier name with quotes comes back as the service sent it.
+        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,80,3500,12000,2,""金卡""會員,0966000001", Job.Run("AP91", "VIPQUERY", ",0966000001", lsDir))
         Assert.Equal("AP91CHECK   0000PT-ST091-ORD-100", Job.Run("AP91", "CHECK", ",AM001,ORD-100,25", lsDir))
         ' The same order again: the service answers "Data already created".
         Assert.Equal("AP91CHECK   0087累點作業錯誤", Job.Run("AP91", "CHECK", ",AM001,ORD-100,25", lsDir))
         Assert.Equal("AP91VOIDTXN 0000RT-ST091-ORD-100R", Job.Run("AP91", "VOIDTXN", ",AM001,ORD-100,10,PT-ST091-ORD-100", lsDir))
         Assert.Equal("AP91UPLOADTX0000ST091-ORD-200", Job.Run("AP91", "UPLOADTX", ",AM001,ORD-200,350,2," &
                      "1@一般@咖啡@SKU1@x@180@200@100@2@20@0@0@0@|2@一般@蛋糕@SKU2@x@170@170@170@1@0@0@0@0@", lsDir))
-        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,95,3850,12350,2,金卡會員,0966000001", Job.Run("AP91", "VIPQUERY", "EMP9,AM001", lsDir))
+        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,95,3850,12350,2,""金卡""會員,0966000001", Job.Run("AP91", "VIPQUERY", "EMP9,AM001", lsDir))
     End Sub
 
     <Fact>
