@@ -321,7 +321,7 @@ ErrHandle:
     End Function
 
     ''' <summary>
-    ''' Posts JSON to the store API and returns the URL-decoded body. Any error returns "",
+    ''' Posts JSON to the store API and returns the body. Any error returns "",
     ''' including error HTTP statuses, because GetResponse throws on them.
     ''' </summary>
     Private Function Font_Post(psEndPoint As String, psSendMsg As String) As String
@@ -378,8 +378,6 @@ ErrHandle:
         Obj_StreamReader.Close()
         Obj_HttpWeb.Close()
         WriteLog("收到的訊息:" & vbCrLf & lsResultData)
-        ' The log above shows the body before decoding. Decoding also turns any "+" into a space.
-        lsResultData = System.Web.HttpUtility.UrlDecode(lsResultData, System.Text.Encoding.UTF8)
         Return lsResultData
 EndSub:
         On Error Resume Next

@@ -95,7 +95,8 @@ Public Class FontTests
         Assert.Equal("FONTredeemtk0000SL81", Job.Run("FONT", "redeemtk", "FQ200", lsDir))
         Assert.Equal("FONTredeemtk2002no quantity left to redeem", Job.Run("FONT", "redeemtk", "FQ200", lsDir))
         Assert.Equal("FONTreport  0000total 2 from 0", Job.Run("FONT", "report", lsToday & ",0", lsDir))
-        Assert.Equal({"P7,PO501,SkyPass,Adult,SL71,PN71," & lsToday & ",WS01", "P8,PO502,BoatTour,Child,SL81,PN81," & lsToday & ",WS01"},
+        ' A "+" in the product name stays.
+        Assert.Equal({"P7,PO501,SkyPass,Adult,SL71,PN71," & lsToday & ",WS01", "P8,PO502,Boat+Tour,Child,SL81,PN81," & lsToday & ",WS01"},
                      File.ReadAllLines(lsDir & "\TKReport.txt"))
     End Sub
 End Class
