@@ -299,8 +299,8 @@ ErrHand:
 
         lsMsgIn = lsResData
         WriteLog("收到的訊息:" & vbCrLf & lsMsgIn)
-        lsRec = System.Web.HttpUtility.UrlDecode(lsMsgIn, Encoding.UTF8)
-        WriteLog("訊息UrlDecode:" & vbCrLf & lsMsgIn)
+        lsRec = lsMsgIn
+        WriteLog("訊息UrlDecode:" & vbCrLf & System.Web.HttpUtility.UrlDecode(lsMsgIn, Encoding.UTF8))
         Return lsRec
 
 Exit_Sub:

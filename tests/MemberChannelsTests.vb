@@ -60,6 +60,8 @@ Public Class S123Tests
         Dim lsRefund As String = "SC0001,1250,ORD0001," & Format(Now, "yyyyMMdd") & ",T01,DEV1,D"
         Assert.Equal("S123VOIDTXN 0000", Job.Run("S123", "VOIDTXN", lsRefund, lsDir))
         Assert.Equal("S123VIPQUERY0000SM001,SC0001,0933000001,林美玲,500", Job.Run("S123", "VIPQUERY", "SM001,member", lsDir))
+        ' A mobile in the +886 form keeps its "+".
+        Assert.Equal("S123VIPQUERY0000SM002,SC0002,+886933000002,陳志豪,0", Job.Run("S123", "VIPQUERY", "SC0002,card", lsDir))
         Assert.Equal("S123VOIDTXN 04090409:系統錯誤", Job.Run("S123", "VOIDTXN", lsRefund, lsDir))
     End Sub
 
