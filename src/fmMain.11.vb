@@ -524,7 +524,8 @@ ErrHand:
         Dim loResponseReader As StreamReader = New StreamReader(loResponseStream, System.Text.Encoding.UTF8)
 
         lsResult = loResponseReader.ReadToEnd
-        lsResult = System.Web.HttpUtility.UrlDecode(lsResult, Encoding.UTF8)
+        loResponseReader.Close()
+        loWebResponse.Close()
         Return lsResult
 Exit_Sub:
         On Error Resume Next

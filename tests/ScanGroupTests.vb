@@ -119,7 +119,8 @@ Public Class MohistMvpTests
     ' MV002 ended 3 days ago, inside the 7 days the program still takes; MV003 ended 30 days ago.
     <Fact>
     Public Sub QueryThenRedeemWithTheSevenDayGrace()
-        Assert.Equal("MVPMREDEEM  0000咖啡券,80", Job.Run("MVPM", "REDEEM", "MV001,clerk"))
+        ' A "+" in the product name stays.
+        Assert.Equal("MVPMREDEEM  0000咖啡+蛋糕券,80", Job.Run("MVPM", "REDEEM", "MV001,clerk"))
         Assert.Equal("MVPMREDEEM  0004票券已使用(AAA@@clerk)", Job.Run("MVPM", "REDEEM", "MV001,clerk"))
         Assert.Equal("MVPMREDEEM  0002麵包券,60", Job.Run("MVPM", "REDEEM", "MV002,clerk"))
         Assert.Equal("MVPMREDEEM  0002票券已過期", Job.Run("MVPM", "REDEEM", "MV003,clerk"))
