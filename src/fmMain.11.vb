@@ -500,7 +500,7 @@ ErrHand:
     Private Function MohistMVP_Post(ByVal psEndPoint As String, psSendMsg As String) As String
         On Error GoTo ErrHand
         Dim lsResult As String = ""
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim loWebRequest As WebRequest = WebRequest.Create(psEndPoint)
         loWebRequest.Method = "POST"
 
