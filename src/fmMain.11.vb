@@ -604,5 +604,6 @@ ErrHand:
                 PAYE_Post = Mid(sRcvDat, 11)
             End If
         End If
+        Sock1.Close()
     End Function
 End Class

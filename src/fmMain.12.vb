@@ -31,12 +31,14 @@ Partial Public Class fmMain
         ' Connect and send failures return code "9XXX"/"99XX" with the text in psReturnMSG.
         If SockConnect(oClient, lsIP, lsPort, lsTxData, 60) = False Then
             psReturnMSG = _T("無法連線到雲服務", "")
+            oClient.Close()
             Return "9XXX"
         End If
         oStream = oClient.GetStream()
 
         If SockSendRecv(oStream, lsSendMsg, lsReturnMsg, "N", 92) = False Then
             psReturnMSG = _T("Send Error", "")
+            oClient.Close()
             Return "99XX"
         End If
         WriteLog("Get : " & lsReturnMsg)
@@ -49,6 +51,7 @@ ErrExit:
         ' On a runtime error the function returns Nothing and psReturnMSG keeps its previous
         ' value.
         On Error Resume Next
+        If oClient IsNot Nothing Then oClient.Close()
 
         Exit Function
 ErrHandler:  'VB6.0 寫法
@@ -94,13 +97,16 @@ ErrHandler:  'VB6.0 寫法
         Dim lsIP As String = getIni("DORROLIA", "HostIP")
         Dim lsSockErr As String = ""
         If SockConnect(oClient, lsIP, lsPort, lsSockErr, 60) = False Then
+            oClient.Close()
             Return "99XX" & _T("無法連線到雲服務", "")
         End If
         Dim oStream As NetworkStream = oClient.GetStream()
 
         If SockSendRecv(oStream, psSendMsg, lsSockErr, "N", 92) = False Then
+            oClient.Close()
             Return "99XX" & _T("Send Error", "")
         End If
+        oClient.Close()
         ' The first 10 characters of the reply are dropped, so the status code starts at character
         ' 11 of the raw reply.
         DORROLIA_Post = Mid(lsSockErr, 11)
