@@ -427,6 +427,10 @@ ErrHandler:
             response_stream = request.GetResponse().GetResponseStream()
             puData.ReturnCode = "0000"
         Catch ex As WebException
+            If ex.Response Is Nothing Then
+                WriteErr(ex, "APP91_Post.ResponseRead")
+                Return
+            End If
             response_stream = ex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "APP91_Post.ResponseRead")
