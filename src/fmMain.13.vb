@@ -132,6 +132,8 @@ sExit:
         Exit Function
 
 sGet_Err:
+        psErrMsg = Err.Description
+        GetToken_UGUO = "9999"
         bmBase.ErrorSave("GetToken_UGUO", "")
         GoTo sExit
         Resume Next
