@@ -363,10 +363,9 @@ Partial Public Class fmMain
 
         '===================================================================
         bmBase.WriteLog("加密前 : " & lsParm)
-        ' The JSON is taken as Default code page bytes and converted to UTF-8. The Base64 of those
-        ' UTF-8 bytes is the payload that gets signed.
-        Dim my_string As Byte() = System.Text.Encoding.Default.GetBytes(lsParm)
-        Dim utf8_bytes As Byte() = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.UTF8, my_string)
+        ' The JSON is taken as UTF-8 bytes. The Base64 of those bytes is the payload that gets
+        ' signed.
+        Dim utf8_bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(lsParm)
         Dim sEncrypted As String = System.Convert.ToBase64String(utf8_bytes)
 
         ' COUPSEND and COUPVOID sign with SignKey_S. Every other type signs with SignKey. The same
