@@ -299,8 +299,8 @@ ErrHand:
 
         lsMsgIn = lsResData
         WriteLog("收到的訊息:" & vbCrLf & lsMsgIn)
-        lsRec = System.Web.HttpUtility.UrlDecode(lsMsgIn, Encoding.UTF8)
-        WriteLog("訊息UrlDecode:" & vbCrLf & lsMsgIn)
+        lsRec = lsMsgIn
+        WriteLog("訊息UrlDecode:" & vbCrLf & System.Web.HttpUtility.UrlDecode(lsMsgIn, Encoding.UTF8))
         Return lsRec
 
 Exit_Sub:
@@ -500,7 +500,7 @@ ErrHand:
     Private Function MohistMVP_Post(ByVal psEndPoint As String, psSendMsg As String) As String
         On Error GoTo ErrHand
         Dim lsResult As String = ""
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim loWebRequest As WebRequest = WebRequest.Create(psEndPoint)
         loWebRequest.Method = "POST"
 
@@ -524,7 +524,8 @@ ErrHand:
         Dim loResponseReader As StreamReader = New StreamReader(loResponseStream, System.Text.Encoding.UTF8)
 
         lsResult = loResponseReader.ReadToEnd
-        lsResult = System.Web.HttpUtility.UrlDecode(lsResult, Encoding.UTF8)
+        loResponseReader.Close()
+        loWebResponse.Close()
         Return lsResult
 Exit_Sub:
         On Error Resume Next
@@ -603,5 +604,6 @@ ErrHand:
                 PAYE_Post = Mid(sRcvDat, 11)
             End If
         End If
+        Sock1.Close()
     End Function
 End Class

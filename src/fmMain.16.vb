@@ -55,9 +55,9 @@ Partial Public Class fmMain
                 Next
 
                 pData.Current_Level = jsonObj("results")("level_information")("current_level")("level_title")
-                ' This test checks only for an absent key. With no next level, the three progress
-                ' fields read "-".
-                If jsonObj("results")("level_information")("next_level") Is Nothing Then
+                ' An absent key or a JSON null means no next level, and the three progress fields
+                ' read "-".
+                If jsonObj("results")("level_information")("next_level") Is Nothing OrElse jsonObj("results")("level_information")("next_level").Type = JTokenType.Null Then
                     pData.Next_Level = "-"
                     pData.TxnTotal = "-"
                     pData.Requirement = "-"
@@ -278,6 +278,8 @@ Partial Public Class fmMain
                 Else
                     pData.CouponList &= jO("restricted_max_discount_amount").ToString & "|"
                 End If
+
+                pData.CouponList &= jO("coupon_no").ToString & "|"
 
                 Dim iC As Integer = 0
                 Dim jAry2 As JArray = Nothing

@@ -10,8 +10,10 @@ Public Class Hiq2Tests
                      Job.Run("HIQ2", "VIPQUERY", "M,0912000001", lsDir))
         Assert.Equal("HIQ2COUPONQY0000C01,成功,2,飲料九折|product_discount_ratio|1|2099/12/31|100|50|HQ-CP01|指定飲料@0.9@P100," &
                      "蛋糕折50|product_discount_amount|2|2099/12/31|200||HQ-CP02|蛋糕類@50@CAT-CAKE", Job.Run("HIQ2", "COUPONQY", "C,HC0001,0", lsDir))
-        Assert.Equal("HIQ2COUPONQY0000C01,成功,-,生日禮|gift|1|2099/12/31|||HQ-CP03|@@", Job.Run("HIQ2", "COUPONQY", "C,HC0001,2", lsDir))
-        Assert.Equal("HIQ2COUPSGQY0000C01,成功,-,蛋糕折50|product_discount_amount|2|2099/12/31|200||蛋糕類@50@CAT-CAKE",
+        ' A title with quotes comes back as the service sent it.
+        Assert.Equal("HIQ2COUPONQY0000C01,成功,-,""壽星""生日禮|gift|1|2099/12/31|||HQ-CP03|@@", Job.Run("HIQ2", "COUPONQY", "C,HC0001,2", lsDir))
+        ' One coupon has the list's layout, its number included.
+        Assert.Equal("HIQ2COUPSGQY0000C01,成功,-,蛋糕折50|product_discount_amount|2|2099/12/31|200||HQ-CP02|蛋糕類@50@CAT-CAKE",
                      Job.Run("HIQ2", "COUPSGQY", "C,HC0001,HQ-CP02,2", lsDir))
         Assert.Equal("HIQ2COUPREDM0000C01,成功,TX-01,MMTX-01", Job.Run("HIQ2", "COUPREDM", "C,HC0001,HQ-CP02,1,TX-01,sale,ORD-01", lsDir))
         Assert.Equal("HIQ2COUPSGQY0E21E21,優惠券可用次數不足", Job.Run("HIQ2", "COUPSGQY", "C,HC0001,HQ-CP02,2", lsDir))
@@ -26,6 +28,7 @@ Public Class Hiq2Tests
         Assert.Equal("HIQ2POINTADD0000C01,成功,PTX-23,MMTX-23", Job.Run("HIQ2", "POINTADD", "M,0912000002,PTX-23,PT01,20,2099/12/31,TX-23,加點", lsDir))
         Assert.Equal("HIQ2POINTRED0000C01,成功,PTX-24,MMTX-24", Job.Run("HIQ2", "POINTRED", "M,0912000002,PTX-24,PT01,TX-24,redeem,point,70,折抵", lsDir))
         ' 50 seeded, 3 for the 350 sale, 20 added, 70 redeemed.
+        ' At the top level the service sends "next_level": null.
         Assert.Equal("HIQ2VIPQUERY0000C01,查詢成功,0912000002,HC0002,HM0002,1985/05/05,陳大華,金卡,-,-,會員點數,3,-,-",
                      Job.Run("HIQ2", "VIPQUERY", "C,HC0002", lsDir))
     End Sub
@@ -57,6 +60,8 @@ Public Class S123Tests
         Dim lsRefund As String = "SC0001,1250,ORD0001," & Format(Now, "yyyyMMdd") & ",T01,DEV1,D"
         Assert.Equal("S123VOIDTXN 0000", Job.Run("S123", "VOIDTXN", lsRefund, lsDir))
         Assert.Equal("S123VIPQUERY0000SM001,SC0001,0933000001,林美玲,500", Job.Run("S123", "VIPQUERY", "SM001,member", lsDir))
+        ' A mobile in the +886 form keeps its "+".
+        Assert.Equal("S123VIPQUERY0000SM002,SC0002,+886933000002,陳志豪,0", Job.Run("S123", "VIPQUERY", "SC0002,card", lsDir))
         Assert.Equal("S123VOIDTXN 04090409:系統錯誤", Job.Run("S123", "VOIDTXN", lsRefund, lsDir))
     End Sub
 
@@ -70,14 +75,15 @@ Public Class Ap91Tests
     <Fact>
     Public Sub PointsOrderAndReturnShowInTheMember()
         Dim lsDir As String = Job.Folder()
-        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,80,3500,12000,2,金卡會員,0966000001", Job.Run("AP91", "VIPQUERY", ",0966000001", lsDir))
+        ' A tier name with quotes comes back as the service sent it.
+        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,80,3500,12000,2,""金卡""會員,0966000001", Job.Run("AP91", "VIPQUERY", ",0966000001", lsDir))
         Assert.Equal("AP91CHECK   0000PT-ST091-ORD-100", Job.Run("AP91", "CHECK", ",AM001,ORD-100,25", lsDir))
         ' The same order again: the service answers "Data already created".
         Assert.Equal("AP91CHECK   0087累點作業錯誤", Job.Run("AP91", "CHECK", ",AM001,ORD-100,25", lsDir))
         Assert.Equal("AP91VOIDTXN 0000RT-ST091-ORD-100R", Job.Run("AP91", "VOIDTXN", ",AM001,ORD-100,10,PT-ST091-ORD-100", lsDir))
         Assert.Equal("AP91UPLOADTX0000ST091-ORD-200", Job.Run("AP91", "UPLOADTX", ",AM001,ORD-200,350,2," &
                      "1@一般@咖啡@SKU1@x@180@200@100@2@20@0@0@0@|2@一般@蛋糕@SKU2@x@170@170@170@1@0@0@0@0@", lsDir))
-        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,95,3850,12350,2,金卡會員,0966000001", Job.Run("AP91", "VIPQUERY", "EMP9,AM001", lsDir))
+        Assert.Equal("AP91VIPQUERY0000AM001,劉小姐,95,3850,12350,2,""金卡""會員,0966000001", Job.Run("AP91", "VIPQUERY", "EMP9,AM001", lsDir))
     End Sub
 
     <Fact>
