@@ -499,9 +499,7 @@ ErrorProc:
         sr.Close()
         rst.Close()
 
-        msgRecv = Regex.Unescape(msgRecv)
-        msgRecv = HttpUtility.UrlDecode(msgRecv)
-        WriteLog("收到的訊息:" + vbCrLf + msgRecv, _logFile)
+        WriteLog("收到的訊息:" + vbCrLf + HttpUtility.UrlDecode(Regex.Unescape(msgRecv)), _logFile)
         returnMsg = msgRecv
 
         Return returnMsg
@@ -548,9 +546,7 @@ ErrorProc:
         sr.Close()
         rst.Close()
 
-        msgRecv = Regex.Unescape(msgRecv)
-        msgRecv = HttpUtility.UrlDecode(msgRecv)
-        WriteLog("收到的訊息:" + vbCrLf + msgRecv, _logFile)
+        WriteLog("收到的訊息:" + vbCrLf + HttpUtility.UrlDecode(Regex.Unescape(msgRecv)), _logFile)
         returnMsg = msgRecv
 
         Return returnMsg

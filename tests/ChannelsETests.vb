@@ -32,6 +32,11 @@ Public Class ORG1Tests
         Assert.Equal("ORG1REFPOINT0000200,M1001,NO-1,ORD-1,500,refunded 120 points", Job.Run("ORG1", "REFPOINT", "ORD-1,NO-1,POS,P01,return", lsDir))
         Assert.Equal("ORG1REFPOINT0000409,order ORD-1 already refunded", Job.Run("ORG1", "REFPOINT", "ORD-1,NO-1,POS,P01,return", lsDir))
         Assert.Equal("ORG1QUERYVIP0000404,member not found", Job.Run("ORG1", "QUERYVIP", "M9999,,,", lsDir))
+        ' A "+" in a reply value stays as it came (the profile's email, the refund's order number).
+        Assert.Equal("ORG1QUERYVIP0000200,M1002,Bo Chen,1,1985-02-03,Kaohsiung,0912000222,bo+news@example.tw,C7002,2031-06,300,True,False,Silver",
+                     Job.Run("ORG1", "QUERYVIP", "M1002,,,", lsDir))
+        Assert.Equal("ORG1REDPOINT0000200,R-ORD-4,280", Job.Run("ORG1", "REDPOINT", "M1002,20,gift,,,,ORD-4,POS,P01,EX-4", lsDir))
+        Assert.Equal("ORG1REFPOINT0000200,M1002,NO+4,ORD-4,300,refunded 20 points", Job.Run("ORG1", "REFPOINT", "ORD-4,NO+4,POS,P01,", lsDir))
     End Sub
 
     ' The server wants a deduction as a negative number; the code negates a positive one.
