@@ -185,14 +185,14 @@ Public Class ORG1
                 Dim cardnumber As String = sAry(3)
                 ' Lookup precedence: the fourth field, sent as mobile, wins. The member id in
                 ' the first field comes next. Card number and provider (second and third
-                ' fields) are used only when both are empty.
+                ' fields) are used only when both are empty. Values are URL-encoded.
                 If cardnumber <> "" Then
-                    parameters = "mobile=" + cardnumber
+                    parameters = "mobile=" + HttpUtility.UrlEncode(cardnumber)
                 Else
                     If cid <> "" Then
-                        parameters = "id=" + cid
+                        parameters = "id=" + HttpUtility.UrlEncode(cid)
                     Else
-                        parameters = "card_number=" + sAry(1) + "&" + "card_provider=" + sAry(2)
+                        parameters = "card_number=" + HttpUtility.UrlEncode(sAry(1)) + "&" + "card_provider=" + HttpUtility.UrlEncode(sAry(2))
                     End If
                 End If
                 response = S123_Get(endPont, parameters)
