@@ -165,9 +165,8 @@ Public Class RD_12CM
         Dim webURL As String = ""
         Select Case Trim(MsgType.ToUpper)
             Case "QUERYVIP" '呼叫介面, 查詢手機號碼是否有註冊會員
-                ' The whole raw input string, including the trailing fields, becomes the value of
-                ' the phone query parameter.
-                msgSend = "phone=" & MsgIn '號碼,LINE ID
+                ' Field 0 is the phone; the trailing fields stay out of the URL.
+                msgSend = "phone=" & HttpUtility.UrlEncode(aryMsgIn(0)) '號碼,LINE ID
                 webURL = Url & "api/pos/member"
                 Dim sendToken As String = Token
                 If sendToken = "" Then
@@ -406,9 +405,6 @@ Public Class RD_12CM
                 If sendToken = "" Then
                     sendToken = aryMsgIn(aryMsgIn.Length - 2)
                 End If
-                If StoreID = "" Then
-                    sendToken = aryMsgIn(aryMsgIn.Length - 3)
-                End If
                 SendData_Delete(webURL, sendToken, msgSend)
                 If msgSend = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -437,18 +433,19 @@ Public Class RD_12CM
                 If sendStoreID = "" Then
                     sendStoreID = aryMsgIn(aryMsgIn.Length - 3)
                 End If
-                If POSID = "" Then
-                    sendToken = aryMsgIn(aryMsgIn.Length - 4)
-                End If
                 msgSend = "{" & QuotDStr("phone_numbers") & ":" & "[" & QuotDStr(aryMsgIn(0)) & "]"
                 msgSend &= "," & QuotDStr("store_open_id") & ":" & QuotDStr(sendStoreID)
                 msgSend &= "}"
                 Dim IsOk As Boolean = SendData_Post(webURL, sendToken, msgSend, msgRet)
-                ' Any non-empty body returns "0000" whatever the HTTP status, because IsOk and the
-                ' body are not examined. An empty reply gives "9001" here, not "9002".
+                ' An empty reply gives "9001" here, not "9002". An HTTP error gives "0099" with the
+                ' server's message; any other body returns "0000".
                 If msgRet = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     Return "9001"
+                End If
+                If IsOk = False Then
+                    _returnMessage = JsonConvert.DeserializeObject(Of RD_12CM_Error_Message)(msgRet).message
+                    Return "0099"
                 End If
                 Return "0000"
             Case Else
@@ -497,18 +494,20 @@ Public Class RD_12CM
         Catch wex As WebException
             ' An HTTP error status still yields a body here, so the server's error JSON can be
             ' parsed by the caller while IsOK stays False.
+            If wex.Response Is Nothing Then
+                WriteErr(wex, "RD_12CM.SendData_Post.ResponseRead")
+                Return False
+            End If
             ServerStream = wex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "RD_12CM.SendData_Post.ResponseRead")
-            Return ""
+            Return False
         End Try
         Dim sr As New StreamReader(ServerStream, System.Text.Encoding.UTF8)
         responseJson = sr.ReadToEnd()
         sr.Close()
         ServerStream.Close()
-        responseJson = Regex.Unescape(responseJson)
-        responseJson = HttpUtility.UrlDecode(responseJson)
-        WriteLog("收到的訊息:" & vbCrLf & responseJson)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(Regex.Unescape(responseJson)))
         ReturnMsg = responseJson
         Return IsOK
     End Function
@@ -528,18 +527,20 @@ Public Class RD_12CM
             ServerStream = req.GetResponse().GetResponseStream()
             IsOK = True
         Catch wex As WebException
+            If wex.Response Is Nothing Then
+                WriteErr(wex, "RD_12CM.SendData_Delete.ResponseRead")
+                Return False
+            End If
             ServerStream = wex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "RD_12CM.SendData_Delete.ResponseRead")
-            Return ""
+            Return False
         End Try
         Dim sr As New StreamReader(ServerStream, System.Text.Encoding.UTF8)
         responseJson = sr.ReadToEnd()
         sr.Close()
         ServerStream.Close()
-        responseJson = Regex.Unescape(responseJson)
-        responseJson = HttpUtility.UrlDecode(responseJson)
-        WriteLog("收到的訊息:" & vbCrLf & responseJson)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(Regex.Unescape(responseJson)))
         ReturnMsg = responseJson
         Return IsOK
     End Function
@@ -565,18 +566,20 @@ Public Class RD_12CM
             ServerStream = req.GetResponse().GetResponseStream()
             IsOK = True
         Catch wex As WebException
+            If wex.Response Is Nothing Then
+                WriteErr(wex, "TD_12CM.SendData_Get.ResponseRead")
+                Return False
+            End If
             ServerStream = wex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "TD_12CM.SendData_Get.ResponseRead")
-            Return ""
+            Return False
         End Try
         Dim sr As New StreamReader(ServerStream, System.Text.Encoding.UTF8)
         responseJson = sr.ReadToEnd()
         sr.Close()
         ServerStream.Close()
-        responseJson = Regex.Unescape(responseJson)
-        responseJson = HttpUtility.UrlDecode(responseJson)
-        WriteLog("收到的訊息:" & vbCrLf & responseJson)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(Regex.Unescape(responseJson)))
         ReturnMsg = responseJson
         Return IsOK
     End Function

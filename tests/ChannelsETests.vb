@@ -77,6 +77,10 @@ Public Class CM12Tests
     Public Sub PointsAddedDeductedAndVoided()
         Dim lsDir = Job.Folder()
         Assert.Equal("12CMQUERYVIP0000Ben Wu,Gold,120,3000,1", Job.Run("12CM", "QUERYVIP", "0911222333", lsDir))
+        ' With no Token setting the token comes from the tail fields; only field 0 is the phone.
+        Assert.Equal("12CMQUERYVIP0000Ben Wu,Gold,120,3000,1", Job.Run("12CM", "QUERYVIP", "0911222333,MpsToken0425,_Filler_", Job.Folder("12CM.Token=")))
+        Assert.Equal("12CMQUERYVIP0000Ann Wu,VIP+,10,0,1", Job.Run("12CM", "QUERYVIP", "0911555666", lsDir))
+        Assert.Equal("12CMQUERYVIP9002伺服器沒有回傳資料", Job.Run("12CM", "QUERYVIP", "0911222333", Job.Folder("12CM.WebUrl=http://127.0.0.1:1/")))
         Dim lsAdd As String = Job.Run("12CM", "ADDPOINT", "0911222333,170,lunch,Tea@35@2|Cake@50@2", lsDir)
         Assert.Matches("^12CMADDPOINT000017,A\d+$", lsAdd)
         Assert.Equal("12CMDEDUCTPT0000deducted 37 points successfully, 100 left", Job.Run("12CM", "DEDUCTPT", "0911222333,37", lsDir))
@@ -84,6 +88,9 @@ Public Class CM12Tests
         Dim lsId As String = lsAdd.Split(","c)(1)
         Assert.Equal("12CMVOIDTXN 0000amount " & lsId & " voided, 17 points taken back", Job.Run("12CM", "VOIDTXN", lsId, lsDir))
         Assert.Equal("12CMVOIDTXN 0099amount " & lsId & " not found", Job.Run("12CM", "VOIDTXN", lsId, lsDir))
+        ' VOIDTXN sends no store id, so an empty StoreID setting leaves its bearer alone.
+        Dim lsId2 As String = Job.Run("12CM", "ADDPOINT", "0911222333,100,tea,Tea@50@2", lsDir).Split(","c)(1)
+        Assert.Equal("12CMVOIDTXN 0000amount " & lsId2 & " voided, 10 points taken back", Job.Run("12CM", "VOIDTXN", lsId2, Job.Folder("12CM.StoreID=")))
         Assert.Equal("12CMQUERYVIP0000Ben Wu,Gold,83,3000,1", Job.Run("12CM", "QUERYVIP", "0911222333", lsDir))
         Assert.Equal("12CMQUERYVIP0099member 0900000000 not found", Job.Run("12CM", "QUERYVIP", "0900000000", lsDir))
     End Sub
@@ -107,6 +114,10 @@ Public Class CM12Tests
         Dim lsDir = Job.Folder()
         Assert.Equal("12CMSENDTK  0000", Job.Run("12CM", "SENDTK", "0911999888,taipei-main", lsDir))
         Assert.Equal("12CMQUERYVIP0000Eva Kuo,Silver,40,700,1", Job.Run("12CM", "QUERYVIP", "0911999888", lsDir))
+        Assert.Equal("12CMSENDTK  0099branch taichung not found", Job.Run("12CM", "SENDTK", "0911999888,taichung", lsDir))
+        ' SENDTK sends no POS id, so an empty POSID setting leaves its bearer alone.
+        Assert.Equal("12CMSENDTK  0000", Job.Run("12CM", "SENDTK", "0911999888,taipei-main", Job.Folder("12CM.POSID=")))
+        Assert.Equal("12CMQUERYVIP0000Eva Kuo,Silver,40,900,1", Job.Run("12CM", "QUERYVIP", "0911999888", lsDir))
     End Sub
 End Class
 
