@@ -197,8 +197,8 @@ Public Class LineTK
                         ProcessMessage = "0099"
                     Else
                         ' Only one voucher is sent, so the first entry of VoucherList is the
-                        ' redeemed one.
-                        _returnMessage = resp.Info.VoucherList(0).ProductCode
+                        ' redeemed one; a reply without info or vouchers gives no product code.
+                        _returnMessage = If(resp.Info?.VoucherList?.FirstOrDefault()?.ProductCode, "")
                         ProcessMessage = "0000"
                     End If
                 End If

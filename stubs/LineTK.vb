@@ -57,8 +57,9 @@ Public Class LineTKStub
                     piStatus = 404
                     Return Fail("1000", "unknown path")
             End Select
+            ' A cash voucher has no product, and its reply no info.
             Return New JObject From {{"returnCode", "0000"}, {"returnMessage", "OK"},
-                {"info", New JObject From {{"voucherList", New JArray(New JObject From {{"voucherNumber", lsNumber}, {"productCode", lRec(0)}})}}}}.ToString(Newtonsoft.Json.Formatting.None)
+                {"info", If(lRec(0) = "", Nothing, New JObject From {{"voucherList", New JArray(New JObject From {{"voucherNumber", lsNumber}, {"productCode", lRec(0)}})}})}}.ToString(Newtonsoft.Json.Formatting.None)
         End SyncLock
     End Function
 

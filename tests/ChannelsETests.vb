@@ -9,6 +9,8 @@ Public Class LNTKTests
         Assert.Equal("LNTKTKREDEEM0099voucher V10001 already redeemed", Job.Run("LNTK", "TKREDEEM", "20240115,TX1002,V10001,100,", lsDir))
         Assert.Equal("LNTKTKREDEEM0099no redeem TX1002 for voucher V10001", Job.Run("LNTK", "TKREDEEM", "20240115,TX1003,V10001,100,TX1002", lsDir))
         Assert.Equal("LNTKTKREDEEM0000P-COFFEE", Job.Run("LNTK", "TKREDEEM", "20240115,TX1004,V10001,100,TX1001", lsDir))
+        ' A cash voucher's reply has no info: redeemed, with no product code.
+        Assert.Equal("LNTKTKREDEEM0000", Job.Run("LNTK", "TKREDEEM", "20240115,TX1005,V10003,200,", lsDir))
     End Sub
 
     ' The POS may leave off the empty fifth field; the code then still redeems (no reverse).
