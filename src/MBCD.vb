@@ -298,8 +298,7 @@ Public Class MBCD
         Response = sr.ReadToEnd()
         sr.Close()
         resultStream.Close()
-        Response = Regex.Unescape(Response)
-        WriteLog("收到的訊息:" & vbCrLf & Response, _logFile)
+        WriteLog("收到的訊息:" & vbCrLf & Regex.Unescape(Response), _logFile)
         Return Response
     End Function
 
