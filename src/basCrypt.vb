@@ -103,7 +103,7 @@ Friend Module basCrypt
             BUF(i) = CByte(Convert.ToInt32(s, 16))
         Next
         Dim Ret() As Byte = DecryptAES(BUF, psKey, psIV)
-        Return System.Text.Encoding.Default.GetString(Ret)
+        Return System.Text.Encoding.UTF8.GetString(Ret)
     End Function
     ''' <summary>
     ''' SHA根據輸入的資料，計算出雜湊值
@@ -484,7 +484,7 @@ PROC_ERR:
     ''' <returns>回傳的雜湊值</returns>
     ''' <remarks></remarks>
     Public Function MD5(ByVal SourceText As String) As String
-        Dim ByteSourceText As Byte() = New System.Text.ASCIIEncoding().GetBytes(SourceText)
+        Dim ByteSourceText As Byte() = System.Text.Encoding.UTF8.GetBytes(SourceText)
         Dim md5Provider As New MD5CryptoServiceProvider()
         Dim ByteHash As Byte() = md5Provider.ComputeHash(ByteSourceText)
         Dim ResultString As String = ""

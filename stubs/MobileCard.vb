@@ -28,7 +28,7 @@ Public Class MobileCardStub
             Dim lsInput As String = CStr(lBody("memberinput"))
             Dim lsKey As String
             Using lMd5 As MD5 = MD5.Create
-                lsKey = String.Concat(lMd5.ComputeHash(Encoding.ASCII.GetBytes(String.Join("|", SecretKey, CStr(lBody("shopid")), CStr(lBody("branchid")),
+                lsKey = String.Concat(lMd5.ComputeHash(Encoding.UTF8.GetBytes(String.Join("|", SecretKey, CStr(lBody("shopid")), CStr(lBody("branchid")),
                                                                                                 lsInput, lBody("timestamp").ToString))).Select(Function(b) b.ToString("x2")))
             End Using
             If Not String.Equals(lsKey, CStr(lBody("apikey")), StringComparison.OrdinalIgnoreCase) Then Return Fail("apikey error")

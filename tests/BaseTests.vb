@@ -48,4 +48,10 @@ Public Class BaseTests
         Assert.Equal(New Date(2024, 3, 5), bmBase.CVDate("20240305"))
         Assert.Throws(Of InvalidCastException)(Function() bmBase.CVDate("not a date"))
     End Sub
+
+    ' basCrypt.MD5 hashes the UTF-8 bytes, so non-ASCII text neither turns into "?" nor collides.
+    <Fact>
+    Public Sub MD5HashesNonAsciiText()
+        Assert.Equal("a761914f9760af3c112e24f08dea1b16", basCrypt.MD5("咖啡"))
+    End Sub
 End Class
