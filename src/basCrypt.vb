@@ -6,12 +6,12 @@ Imports System.IO
 Friend Module basCrypt
 
     Public Function Encrypt_AES_Base64(ByVal psText As String, ByVal psKey As String, psIV As String) As String
-        Encrypt_AES_Base64 = Convert.ToBase64String(EncryptAES(psText, psKey, psIV))
+        Encrypt_AES_Base64 = Convert.ToBase64String(If(EncryptAES(psText, psKey, psIV), New Byte() {}))
     End Function
 
     Public Function Encrypt_AES_Hex(ByVal psText As String, ByVal psKey As String, psIV As String) As String
         Dim BUF() As Byte
-        BUF = EncryptAES(psText, psKey, psIV)
+        BUF = If(EncryptAES(psText, psKey, psIV), New Byte() {})
 
         Dim sRet As String = ""
         Dim i As Integer
