@@ -58,4 +58,10 @@ Public Class BaseTests
         Assert.Equal({"1", "2"}, {lItems(0), lItems(1)})
         Assert.Equal("2", lItems("b"))
     End Sub
+
+    ' basCrypt.MD5 hashes the UTF-8 bytes, so non-ASCII text neither turns into "?" nor collides.
+    <Fact>
+    Public Sub MD5HashesNonAsciiText()
+        Assert.Equal("a761914f9760af3c112e24f08dea1b16", basCrypt.MD5("咖啡"))
+    End Sub
 End Class

@@ -9,6 +9,8 @@ Public Class LNTKTests
         Assert.Equal("LNTKTKREDEEM0099voucher V10001 already redeemed", Job.Run("LNTK", "TKREDEEM", "20240115,TX1002,V10001,100,", lsDir))
         Assert.Equal("LNTKTKREDEEM0099no redeem TX1002 for voucher V10001", Job.Run("LNTK", "TKREDEEM", "20240115,TX1003,V10001,100,TX1002", lsDir))
         Assert.Equal("LNTKTKREDEEM0000P-COFFEE", Job.Run("LNTK", "TKREDEEM", "20240115,TX1004,V10001,100,TX1001", lsDir))
+        ' A cash voucher's reply has no info: redeemed, with no product code.
+        Assert.Equal("LNTKTKREDEEM0000", Job.Run("LNTK", "TKREDEEM", "20240115,TX1005,V10003,200,", lsDir))
     End Sub
 
     ' The POS may leave off the empty fifth field; the code then still redeems (no reverse).
@@ -32,6 +34,11 @@ Public Class ORG1Tests
         Assert.Equal("ORG1REFPOINT0000200,M1001,NO-1,ORD-1,500,refunded 120 points", Job.Run("ORG1", "REFPOINT", "ORD-1,NO-1,POS,P01,return", lsDir))
         Assert.Equal("ORG1REFPOINT0000409,order ORD-1 already refunded", Job.Run("ORG1", "REFPOINT", "ORD-1,NO-1,POS,P01,return", lsDir))
         Assert.Equal("ORG1QUERYVIP0000404,member not found", Job.Run("ORG1", "QUERYVIP", "M9999,,,", lsDir))
+        ' A "+" in a reply value stays as it came (the profile's email, the refund's order number).
+        Assert.Equal("ORG1QUERYVIP0000200,M1002,Bo Chen,1,1985-02-03,Kaohsiung,0912000222,bo+news@example.tw,C7002,2031-06,300,True,False,Silver",
+                     Job.Run("ORG1", "QUERYVIP", "M1002,,,", lsDir))
+        Assert.Equal("ORG1REDPOINT0000200,R-ORD-4,280", Job.Run("ORG1", "REDPOINT", "M1002,20,gift,,,,ORD-4,POS,P01,EX-4", lsDir))
+        Assert.Equal("ORG1REFPOINT0000200,M1002,NO+4,ORD-4,300,refunded 20 points", Job.Run("ORG1", "REFPOINT", "ORD-4,NO+4,POS,P01,", lsDir))
     End Sub
 
     ' The server wants a deduction as a negative number; the code negates a positive one.
@@ -72,6 +79,10 @@ Public Class CM12Tests
     Public Sub PointsAddedDeductedAndVoided()
         Dim lsDir = Job.Folder()
         Assert.Equal("12CMQUERYVIP0000Ben Wu,Gold,120,3000,1", Job.Run("12CM", "QUERYVIP", "0911222333", lsDir))
+        ' With no Token setting the token comes from the tail fields; only field 0 is the phone.
+        Assert.Equal("12CMQUERYVIP0000Ben Wu,Gold,120,3000,1", Job.Run("12CM", "QUERYVIP", "0911222333,MpsToken0425,_Filler_", Job.Folder("12CM.Token=")))
+        Assert.Equal("12CMQUERYVIP0000Ann Wu,VIP+,10,0,1", Job.Run("12CM", "QUERYVIP", "0911555666", lsDir))
+        Assert.Equal("12CMQUERYVIP9002伺服器沒有回傳資料", Job.Run("12CM", "QUERYVIP", "0911222333", Job.Folder("12CM.WebUrl=http://127.0.0.1:1/")))
         Dim lsAdd As String = Job.Run("12CM", "ADDPOINT", "0911222333,170,lunch,Tea@35@2|Cake@50@2", lsDir)
         Assert.Matches("^12CMADDPOINT000017,A\d+$", lsAdd)
         Assert.Equal("12CMDEDUCTPT0000deducted 37 points successfully, 100 left", Job.Run("12CM", "DEDUCTPT", "0911222333,37", lsDir))
@@ -79,6 +90,9 @@ Public Class CM12Tests
         Dim lsId As String = lsAdd.Split(","c)(1)
         Assert.Equal("12CMVOIDTXN 0000amount " & lsId & " voided, 17 points taken back", Job.Run("12CM", "VOIDTXN", lsId, lsDir))
         Assert.Equal("12CMVOIDTXN 0099amount " & lsId & " not found", Job.Run("12CM", "VOIDTXN", lsId, lsDir))
+        ' VOIDTXN sends no store id, so an empty StoreID setting leaves its bearer alone.
+        Dim lsId2 As String = Job.Run("12CM", "ADDPOINT", "0911222333,100,tea,Tea@50@2", lsDir).Split(","c)(1)
+        Assert.Equal("12CMVOIDTXN 0000amount " & lsId2 & " voided, 10 points taken back", Job.Run("12CM", "VOIDTXN", lsId2, Job.Folder("12CM.StoreID=")))
         Assert.Equal("12CMQUERYVIP0000Ben Wu,Gold,83,3000,1", Job.Run("12CM", "QUERYVIP", "0911222333", lsDir))
         Assert.Equal("12CMQUERYVIP0099member 0900000000 not found", Job.Run("12CM", "QUERYVIP", "0900000000", lsDir))
     End Sub
@@ -102,6 +116,10 @@ Public Class CM12Tests
         Dim lsDir = Job.Folder()
         Assert.Equal("12CMSENDTK  0000", Job.Run("12CM", "SENDTK", "0911999888,taipei-main", lsDir))
         Assert.Equal("12CMQUERYVIP0000Eva Kuo,Silver,40,700,1", Job.Run("12CM", "QUERYVIP", "0911999888", lsDir))
+        Assert.Equal("12CMSENDTK  0099branch taichung not found", Job.Run("12CM", "SENDTK", "0911999888,taichung", lsDir))
+        ' SENDTK sends no POS id, so an empty POSID setting leaves its bearer alone.
+        Assert.Equal("12CMSENDTK  0000", Job.Run("12CM", "SENDTK", "0911999888,taipei-main", Job.Folder("12CM.POSID=")))
+        Assert.Equal("12CMQUERYVIP0000Eva Kuo,Silver,40,900,1", Job.Run("12CM", "QUERYVIP", "0911999888", lsDir))
     End Sub
 End Class
 
