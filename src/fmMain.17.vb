@@ -492,7 +492,7 @@ ErrorPath:
 
     ''' <summary>
     ''' Signs, escapes or encrypts psMsgIn by subtype. Returns "0000", or "9999" for an unknown
-    ''' subtype.
+    ''' subtype or a failed encryption.
     ''' </summary>
     Private Function Call_Encrypt(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
         Dim lsRC As String
@@ -546,6 +546,11 @@ ErrorPath:
                 psReturnMSG = HttpUtility.UrlEncode(psReturnMSG)
                 WriteLog("urlencode的結果:" & psReturnMSG)
                 lsRC = "0000"
+                ' EncryptAES gives nothing for a key or IV of the wrong length.
+                If psReturnMSG = "" Then
+                    psReturnMSG = "加密失敗"
+                    lsRC = "9999"
+                End If
             Case Else
                 psReturnMSG = "不支援此種加密規格"
                 lsRC = "9999"
