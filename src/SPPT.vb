@@ -393,7 +393,7 @@ Public Class SPPT
         WriteLog("送出的訊息:" & vbCrLf & Regex.Replace(Message, "token=[^&]*", "token=***"), _logFile)
         Dim byteArray() As Byte = Encoding.UTF8.GetBytes(Message)
         ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim request As WebRequest = WebRequest.Create(SvrUrl)
         request.Method = "POST"
 
