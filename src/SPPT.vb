@@ -425,8 +425,7 @@ Public Class SPPT
         ResponseFromServer = sr.ReadToEnd()
         sr.Close()
         responseStream.Close()
-        ResponseFromServer = System.Text.RegularExpressions.Regex.Unescape(ResponseFromServer)
-        WriteLog("收到的訊息:" & vbCrLf & ResponseFromServer, _logFile)
+        WriteLog("收到的訊息:" & vbCrLf & System.Text.RegularExpressions.Regex.Unescape(ResponseFromServer), _logFile)
 
         SendMessage = ResponseFromServer
 

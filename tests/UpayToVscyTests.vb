@@ -44,6 +44,7 @@ Public Class SpptTests
         Assert.Equal("SPPTQREMAINA00001,Q卡餘額350", Job.Run("SPPT", "QREMAINA", "0922333444,Q778899,350"))
         Assert.Equal("SPPTQPOINTAD00001,加點15 剩餘55點", Job.Run("SPPT", "QPOINTAD", "0922333444,Q778899,15"))
         Assert.Equal("SPPTDELPOINT00001,扣點30(過期) 剩餘25點", Job.Run("SPPT", "DELPOINT", "1002,30,過期"))
+        Assert.Equal("SPPTDELPOINT00001,扣點1(客訴""補償"") 剩餘24點", Job.Run("SPPT", "DELPOINT", "1002,1,客訴""補償"""))
         Assert.Equal("SPPTQCARDOFF00001,Q卡Q778899解除綁定", Job.Run("SPPT", "QCARDOFF", "1002,1"))
         Assert.Equal("SPPTQPOINTAD0099Q卡不符", Job.Run("SPPT", "QPOINTAD", "0922333444,Q778899,15"))
     End Sub
