@@ -100,8 +100,8 @@ Public Class SPPT
         Select Case Trim(MsgType.ToUpper)
             Case "QUERYVIP"
                 EndPoint = "get_member.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "phone=" & MsgAry(0)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0))
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -140,9 +140,9 @@ Public Class SPPT
                 Exit Function
             Case "QUERYPOT"
                 EndPoint = "validate_point.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "id=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "point=" & MsgAry(1)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "point=" & WebUtility.UrlEncode(MsgAry(1))
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -161,9 +161,9 @@ Public Class SPPT
                 Exit Function
             Case "QUERYTIK"
                 EndPoint = "validate_ticket.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "id=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "ticket_id=" & MsgAry(1)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "ticket_id=" & WebUtility.UrlEncode(MsgAry(1))
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -196,8 +196,8 @@ Public Class SPPT
                         itemlist &= ","
                     End If
                     itemlist = itemlist & "{" 'item start
-                    itemlist = itemlist & QuotDStr("id") & ":" & QuotDStr(attr(0)) & ","
-                    itemlist = itemlist & QuotDStr("name") & ":" & QuotDStr(attr(1)) & ","
+                    itemlist = itemlist & QuotDStr("id") & ":" & JsonConvert.ToString(attr(0)) & ","
+                    itemlist = itemlist & QuotDStr("name") & ":" & JsonConvert.ToString(attr(1)) & ","
                     itemlist = itemlist & QuotDStr("price") & ":" & attr(2) & ","
                     itemlist = itemlist & QuotDStr("count") & ":" & attr(3) & "," 'End Item
 
@@ -212,17 +212,17 @@ Public Class SPPT
                 itemlist = itemlist & "]" 'End OrderList
                 Dim date_str As String = LeftFS(MsgAry(2), 4) & "-" & Mid(MsgAry(2), 5, 2) & "-" & Mid(MsgAry(2), 7, 2) & " " & Mid(MsgAry(2), 9, 2) & ":" & Mid(MsgAry(2), 11, 2) & ":" & Mid(MsgAry(2), 13, 2)
 
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "id=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "order_number=" & MsgAry(1) & "&"
-                SvrMsg = SvrMsg & "subtotal_item=" & itemlist & "&"
-                SvrMsg = SvrMsg & "created_at=" & date_str & "&"
-                SvrMsg = SvrMsg & "total=" & MsgAry(3) & "&"
-                SvrMsg = SvrMsg & "total_forpoint=" & MsgAry(4) & "&"
-                SvrMsg = SvrMsg & "order_points=" & MsgAry(5) & "&"
-                SvrMsg = SvrMsg & "ticket_id=" & MsgAry(6) & "&"
-                SvrMsg = SvrMsg & "order_remarks=" & MsgAry(7) & "&"
-                SvrMsg = SvrMsg & "invoice_number=" & MsgAry(8)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "order_number=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
+                SvrMsg = SvrMsg & "subtotal_item=" & WebUtility.UrlEncode(itemlist) & "&"
+                SvrMsg = SvrMsg & "created_at=" & WebUtility.UrlEncode(date_str) & "&"
+                SvrMsg = SvrMsg & "total=" & WebUtility.UrlEncode(MsgAry(3)) & "&"
+                SvrMsg = SvrMsg & "total_forpoint=" & WebUtility.UrlEncode(MsgAry(4)) & "&"
+                SvrMsg = SvrMsg & "order_points=" & WebUtility.UrlEncode(MsgAry(5)) & "&"
+                SvrMsg = SvrMsg & "ticket_id=" & WebUtility.UrlEncode(MsgAry(6)) & "&"
+                SvrMsg = SvrMsg & "order_remarks=" & WebUtility.UrlEncode(MsgAry(7)) & "&"
+                SvrMsg = SvrMsg & "invoice_number=" & WebUtility.UrlEncode(MsgAry(8))
 
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
@@ -246,8 +246,8 @@ Public Class SPPT
                 Exit Function
             Case "DELEITEM"
                 EndPoint = "post_return.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "order_number=" & MsgAry(0) & "&"
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "order_number=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -270,9 +270,9 @@ Public Class SPPT
                 Exit Function
             Case "QCARDSET"
                 EndPoint = "post_qcard.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "phone=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "q_number=" & MsgAry(1) & "&"
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "q_number=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -290,9 +290,9 @@ Public Class SPPT
                 Exit Function
             Case "QCARDOFF"
                 EndPoint = "cancel_qcard.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "id=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "reset=" & MsgAry(1)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "reset=" & WebUtility.UrlEncode(MsgAry(1))
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -310,10 +310,10 @@ Public Class SPPT
                 Exit Function
             Case "QREMAINA"
                 EndPoint = "post_qremain.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "phone=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "q_number=" & MsgAry(1) & "&"
-                SvrMsg = SvrMsg & "q_remains=" & MsgAry(2)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "q_number=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
+                SvrMsg = SvrMsg & "q_remains=" & WebUtility.UrlEncode(MsgAry(2))
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -331,10 +331,10 @@ Public Class SPPT
                 Exit Function
             Case "QPOINTAD"
                 EndPoint = "post_qpoint.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "phone=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "q_number=" & MsgAry(1) & "&"
-                SvrMsg = SvrMsg & "q_points=" & MsgAry(2)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "q_number=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
+                SvrMsg = SvrMsg & "q_points=" & WebUtility.UrlEncode(MsgAry(2))
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
@@ -352,10 +352,10 @@ Public Class SPPT
                 Exit Function
             Case "DELPOINT"
                 EndPoint = "post_point_never.php"
-                SvrMsg = "token=" & RtnToken & "&"
-                SvrMsg = SvrMsg & "id=" & MsgAry(0) & "&"
-                SvrMsg = SvrMsg & "point=" & MsgAry(1) & "&"
-                SvrMsg = SvrMsg & "remarks=" & MsgAry(2)
+                SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
+                SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
+                SvrMsg = SvrMsg & "point=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
+                SvrMsg = SvrMsg & "remarks=" & WebUtility.UrlEncode(MsgAry(2))
                 ReqMsg = SendMessage(EndPoint, SvrMsg)
                 If ReqMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"

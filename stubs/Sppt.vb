@@ -51,11 +51,11 @@ Public Class SpptService
     End Function
 
     Public Function Handle(pReq As StubRequest, ByRef piStatus As Integer, ByRef psContentType As String) As String Implements IHttpStub.Handle
-        ' The form values come unencoded: split on "&" and the first "=", decode nothing.
+        ' A URL-encoded form: split on "&" and the first "=", then decode each value.
         Dim f As New Dictionary(Of String, String)
         For Each lsPair As String In pReq.Body.Split("&"c)
             Dim liEq As Integer = lsPair.IndexOf("="c)
-            If liEq > 0 Then f(lsPair.Substring(0, liEq)) = lsPair.Substring(liEq + 1)
+            If liEq > 0 Then f(lsPair.Substring(0, liEq)) = WebUtility.UrlDecode(lsPair.Substring(liEq + 1))
         Next
         Dim Arg = Function(k As String) If(f.ContainsKey(k), f(k), "")
         If Arg("token") <> Token Then Return Reply(False, "token錯誤")

@@ -36,6 +36,8 @@ Public Class SpptTests
                      Job.Run("SPPT", "QUERYVIP", "0912345678"))
         Assert.Equal("SPPTDELEITEM00001,退貨完成 剩餘120點", Job.Run("SPPT", "DELEITEM", "SO0001"))
         Assert.Equal("SPPTDELEITEM0099查無訂單", Job.Run("SPPT", "DELEITEM", "SO0001"))
+        Assert.Equal("SPPTSENDITEM00001,訂單成立 獲得0點 剩餘120點",
+                     Job.Run("SPPT", "SENDITEM", "1001,SO0002,20261215110000,90,90,0,,少冰&去糖,AB12345679,C01@12""披薩&可樂@90@1@"))
     End Sub
 
     <Fact>
@@ -45,6 +47,7 @@ Public Class SpptTests
         Assert.Equal("SPPTQPOINTAD00001,加點15 剩餘55點", Job.Run("SPPT", "QPOINTAD", "0922333444,Q778899,15"))
         Assert.Equal("SPPTDELPOINT00001,扣點30(過期) 剩餘25點", Job.Run("SPPT", "DELPOINT", "1002,30,過期"))
         Assert.Equal("SPPTDELPOINT00001,扣點1(客訴""補償"") 剩餘24點", Job.Run("SPPT", "DELPOINT", "1002,1,客訴""補償"""))
+        Assert.Equal("SPPTDELPOINT00001,扣點1(生日+週年&補登) 剩餘23點", Job.Run("SPPT", "DELPOINT", "1002,1,生日+週年&補登"))
         Assert.Equal("SPPTQCARDOFF00001,Q卡Q778899解除綁定", Job.Run("SPPT", "QCARDOFF", "1002,1"))
         Assert.Equal("SPPTQPOINTAD0099Q卡不符", Job.Run("SPPT", "QPOINTAD", "0922333444,Q778899,15"))
     End Sub
