@@ -61,7 +61,7 @@ Public Class SPPH
     Private Shared mGatewayPort As String = ""
     Public Shared Sub GetWebParam()
         mUrl = bmBase.getIni(TKAPID, "WebUrl")
-        If bmBase.RightFS(mUrl, 1) <> "/" Then mUrl = mUrl & "/"
+        If mUrl <> "" AndAlso bmBase.RightFS(mUrl, 1) <> "/" Then mUrl = mUrl & "/"
 
         If mUrl = "" Then
             bmBase.WriteLog("沒有抓到URL:" & bmBase.gINIFile)
