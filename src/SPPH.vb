@@ -150,7 +150,7 @@ Public Class SPPH
                 End If
                 Dim Item As New UDT_SPPH
                 ParseMessage(psRet, Item)
-                If Item.result.ToLower = "false" Then
+                If Item.result Is Nothing OrElse Item.result.ToLower = "false" Then
                     _returnMessage = Item.message
                     Return "0099"
                 End If

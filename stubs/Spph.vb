@@ -29,6 +29,10 @@ Public Class SpphService
             piStatus = 404
             Return "{""result"":false,""message"":""Not Found""}"
         End If
+        If JObject.Parse(pReq.Body).Value(Of String)("code") = "" Then
+            piStatus = 422
+            Return New JObject From {{"message", "請輸入優惠券代碼"}}.ToString(Newtonsoft.Json.Formatting.None)
+        End If
         SyncLock mCoupons
             If Not mCoupons.TryGetValue(JObject.Parse(pReq.Body).Value(Of String)("code"), c) Then
                 lReply = New JObject From {{"result", False}, {"message", "查無此優惠券"}}

@@ -65,6 +65,7 @@ Public Class SpphTests
         Assert.Equal("SPPHRDCOUPON0000true,501,7,3,兌換成功", Job.Run("SPPH", "RDCOUPON", "CP8A21"))
         Assert.Equal("SPPHRDCOUPON0099優惠券已使用", Job.Run("SPPH", "RDCOUPON", "CP8A21"))
         Assert.Equal("SPPHCOUPON  9003不支援的交易", Job.Run("SPPH", "COUPON", "CP8A22"))
+        Assert.Equal("SPPHRDCOUPON0099請輸入優惠券代碼", Job.Run("SPPH", "RDCOUPON", ""))
         Dim lsDir As String = Job.Folder("SPPH.WebUrl=")
         Assert.Equal("SPPHRDCOUPON9002伺服器沒有回傳資料", Job.Run("SPPH", "RDCOUPON", "CP8A22", lsDir))
         Assert.Contains("https://www.coupon-service.example/api/partner/check-coupon", File.ReadAllText(Directory.GetFiles(Path.Combine(lsDir, "Log"), "*.log")(0)))
