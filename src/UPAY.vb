@@ -333,8 +333,7 @@ Public Class UPAY
         result = rdr.ReadToEnd()
         rdr.Close()
         resstream.Close()
-        result = System.Text.RegularExpressions.Regex.Unescape(result)
-        WriteLog("收到的訊息:" + vbCrLf + result, _logFile)
+        WriteLog("收到的訊息:" + vbCrLf + System.Text.RegularExpressions.Regex.Unescape(result), _logFile)
         Return result
     End Function
     ''' <summary>

@@ -60,7 +60,7 @@ Public Class UpayService
                     Dim ldAmount As Decimal = lOrd("orderAmount")
                     Dim lWallet As Wallet = Nothing
                     If lOrd.Value(Of String)("contractNo") <> Contract Then Return Reply("10004", "合約編號錯誤")
-                    If mMerchantNos.Contains(lsMerchantNo) Then Return Reply("10003", "訂單編號重複")
+                    If mMerchantNos.Contains(lsMerchantNo) Then Return Reply("10003", "訂單編號""" & lsMerchantNo & """重複")
                     If Not mWallets.TryGetValue(lOrd.Value(Of String)("paymentBarCode"), lWallet) Then Return Reply("10001", "付款條碼無效")
                     If lWallet.Balance < ldAmount Then Return Reply("10002", "餘額不足")
                     lWallet.Balance -= ldAmount
