@@ -127,11 +127,8 @@ Public Class VSCY
 
 
 
-        ' The whole reply is unescaped and then URL-decoded before it is logged and parsed.
-        strResponse = System.Text.RegularExpressions.Regex.Unescape(strResponse)
-        strResponse = System.Web.HttpUtility.UrlDecode(strResponse)
-
-        WriteLog("收到的訊息:" & vbCrLf & strResponse, gLOGFile)
+        ' The reply is parsed as it comes; only the logged copy is unescaped and URL-decoded.
+        WriteLog("收到的訊息:" & vbCrLf & System.Web.HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(strResponse)), gLOGFile)
 
         Return strResponse
     End Function

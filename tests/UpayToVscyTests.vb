@@ -122,6 +122,6 @@ End Class
 Public Class VscyTests
     <Fact>
     Public Sub EachItemGivesItsBestCandidate()
-        Assert.Equal("VSCYRECOGNIZ0000A01,B07", Job.Run("VSCY", "RECOGNIZ", ""))
+        Assert.Equal("VSCYRECOGNIZ0000A01,B07,C03", Job.Run("VSCY", "RECOGNIZ", ""))
     End Sub
 End Class
