@@ -37,6 +37,7 @@ Public Class VSCY
 
 
         Dim strData As String
+        _ReturnMessage = ""
         strData = SendData_Post()
 
         sRet = ""
@@ -60,11 +61,8 @@ Public Class VSCY
             sRet = "0000"
 
         Catch ex As Exception
-            If strData = "" Then
-                _ReturnMessage = "資料解析錯誤"
-                Return "9002"
-            End If
-
+            WriteErr(ex, "VSCY.ProcessMessage", gERRFile)
+            _ReturnMessage = "資料解析錯誤"
             Return "XXXX"
         End Try
 
