@@ -307,9 +307,7 @@ Public Class SPPC
         reader.Close()
         dataStream.Close()
 
-        sRes = System.Text.RegularExpressions.Regex.Unescape(sRes)
-        sRes = HttpUtility.UrlDecode(sRes)
-        WriteLog("收到的訊息:" & vbCrLf & sRes, _logFile)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(sRes)), _logFile)
 
         Return sRes
     End Function
@@ -347,9 +345,7 @@ Public Class SPPC
         reader.Close()
         dataStream.Close()
 
-        sRes = System.Text.RegularExpressions.Regex.Unescape(sRes)
-        sRes = HttpUtility.UrlDecode(sRes)
-        WriteLog("收到的訊息:" & vbCrLf & sRes)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(sRes)))
 
         Return sRes
     End Function
@@ -397,9 +393,7 @@ Public Class SPPC
         reader.Close()
         dataStream.Close()
 
-        sRes = System.Text.RegularExpressions.Regex.Unescape(sRes)
-        sRes = HttpUtility.UrlDecode(sRes)
-        WriteLog("收到的訊息:" & vbCrLf & sRes, _logFile)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(sRes)), _logFile)
 
         Return sRes
     End Function
