@@ -287,6 +287,7 @@ Public Class SPPC
         Catch ex As Exception
             WriteErr(ex, "MILK_Post.RequestWrite", _errFile)
             WriteLog("ERROR : " & ex.Message)
+            If dataStream IsNot Nothing Then dataStream.Close()
         End Try
 
         dataStream = Nothing
@@ -375,6 +376,7 @@ Public Class SPPC
         Catch ex As Exception
             WriteErr(ex, "MILK_Post.RequestWrite", _errFile)
             WriteLog("ERROR : " & ex.Message)
+            If dataStream IsNot Nothing Then dataStream.Close()
         End Try
 
         dataStream = Nothing

@@ -193,15 +193,17 @@ Public Class SPPH
         CallRequest = Net.WebRequest.Create(psURL)
         CallRequest.Method = "POST"
         CallRequest.ContentType = "application/json"
+        Dim requestStream As System.IO.Stream = Nothing
         Try
             CallRequest.ContentLength = bytesToSend.Length
 
-            Dim requestStream As System.IO.Stream = CallRequest.GetRequestStream()
+            requestStream = CallRequest.GetRequestStream()
             requestStream.Write(bytesToSend, 0, bytesToSend.Length)
             requestStream.Close()
         Catch eErr As Exception
             ' A failed write is only logged, and the code still goes on to ask for a response.
             bmBase.WriteErr(eErr, "SPPH_Post.RequestWrite", _errFile)
+            If requestStream IsNot Nothing Then requestStream.Close()
         End Try
 
         Dim Resp As System.IO.Stream = Nothing

@@ -398,13 +398,15 @@ Public Class SPPT
         request.Method = "POST"
 
         request.ContentType = "application/x-www-form-urlencoded"
+        Dim dataStream As Stream = Nothing
         Try
             request.ContentLength = byteArray.Length
-            Dim dataStream As Stream = request.GetRequestStream()
+            dataStream = request.GetRequestStream()
             dataStream.Write(byteArray, 0, byteArray.Length)
             dataStream.Close()
         Catch ex As Exception
             WriteErr(ex, "SPPT_Post.RequestWrite", _errFile)
+            If dataStream IsNot Nothing Then dataStream.Close()
         End Try
         Dim responseStream As Stream = Nothing
 

@@ -301,15 +301,17 @@ Public Class UPAY
         Req.ContentType = "application/json;charset=UTF-8"
         ' The header format is "HmacSHA256 <uid>;1;<hex signature>".
         Req.Headers.Add("Authorization", "HmacSHA256 " + UID + ";1;" + CheckCode)
+        Dim stream As Stream = Nothing
         Try
             Req.ContentLength = byteMessage.Length
-            Dim stream As Stream = Req.GetRequestStream()
+            stream = Req.GetRequestStream()
             stream.Write(byteMessage, 0, byteMessage.Length)
             stream.Close()
         Catch ex As Exception
             ' A failure while writing the body is only logged, and the response is still requested
             ' afterwards.
             WriteErr(ex, "UPAY_Post.RequestWrite", _errFile)
+            If stream IsNot Nothing Then stream.Close()
         End Try
         Dim Res As WebResponse = Nothing
         Dim resstream As Stream = Nothing

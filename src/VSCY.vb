@@ -87,16 +87,18 @@ Public Class VSCY
         req.ContentType = "application/json"
 
         ' 寫入Post參數
+        Dim reqStream As System.IO.Stream = Nothing
         Try
             ' Length is the UTF-8 byte count, not the character count.
             req.ContentLength = param.Length
-            Dim reqStream As System.IO.Stream = req.GetRequestStream()
+            reqStream = req.GetRequestStream()
             reqStream.Write(param, 0, param.Length)
             reqStream.Close()
         Catch ex As Exception
             ' A failed write is only logged; the response is still requested.
             WriteErr(ex, "MILK_Post.RequestWrite", gERRFile)
             WriteLog("ERROR : " & ex.Message)
+            If reqStream IsNot Nothing Then reqStream.Close()
         End Try
 
         Dim resStream As System.IO.Stream = Nothing
