@@ -287,6 +287,7 @@ Public Class SPPC
         Catch ex As Exception
             WriteErr(ex, "MILK_Post.RequestWrite", _errFile)
             WriteLog("ERROR : " & ex.Message)
+            If dataStream IsNot Nothing Then dataStream.Close()
         End Try
 
         dataStream = Nothing
@@ -307,9 +308,7 @@ Public Class SPPC
         reader.Close()
         dataStream.Close()
 
-        sRes = System.Text.RegularExpressions.Regex.Unescape(sRes)
-        sRes = HttpUtility.UrlDecode(sRes)
-        WriteLog("收到的訊息:" & vbCrLf & sRes, _logFile)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(sRes)), _logFile)
 
         Return sRes
     End Function
@@ -347,9 +346,7 @@ Public Class SPPC
         reader.Close()
         dataStream.Close()
 
-        sRes = System.Text.RegularExpressions.Regex.Unescape(sRes)
-        sRes = HttpUtility.UrlDecode(sRes)
-        WriteLog("收到的訊息:" & vbCrLf & sRes)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(sRes)))
 
         Return sRes
     End Function
@@ -379,6 +376,7 @@ Public Class SPPC
         Catch ex As Exception
             WriteErr(ex, "MILK_Post.RequestWrite", _errFile)
             WriteLog("ERROR : " & ex.Message)
+            If dataStream IsNot Nothing Then dataStream.Close()
         End Try
 
         dataStream = Nothing
@@ -397,9 +395,7 @@ Public Class SPPC
         reader.Close()
         dataStream.Close()
 
-        sRes = System.Text.RegularExpressions.Regex.Unescape(sRes)
-        sRes = HttpUtility.UrlDecode(sRes)
-        WriteLog("收到的訊息:" & vbCrLf & sRes, _logFile)
+        WriteLog("收到的訊息:" & vbCrLf & HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(sRes)), _logFile)
 
         Return sRes
     End Function

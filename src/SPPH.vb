@@ -61,7 +61,7 @@ Public Class SPPH
     Private Shared mGatewayPort As String = ""
     Public Shared Sub GetWebParam()
         mUrl = bmBase.getIni(TKAPID, "WebUrl")
-        If bmBase.RightFS(mUrl, 1) <> "/" Then mUrl = mUrl & "/"
+        If mUrl <> "" AndAlso bmBase.RightFS(mUrl, 1) <> "/" Then mUrl = mUrl & "/"
 
         If mUrl = "" Then
             bmBase.WriteLog("沒有抓到URL:" & bmBase.gINIFile)
@@ -150,7 +150,7 @@ Public Class SPPH
                 End If
                 Dim Item As New UDT_SPPH
                 ParseMessage(psRet, Item)
-                If Item.result.ToLower = "false" Then
+                If Item.result Is Nothing OrElse Item.result.ToLower = "false" Then
                     _returnMessage = Item.message
                     Return "0099"
                 End If
@@ -193,15 +193,17 @@ Public Class SPPH
         CallRequest = Net.WebRequest.Create(psURL)
         CallRequest.Method = "POST"
         CallRequest.ContentType = "application/json"
+        Dim requestStream As System.IO.Stream = Nothing
         Try
             CallRequest.ContentLength = bytesToSend.Length
 
-            Dim requestStream As System.IO.Stream = CallRequest.GetRequestStream()
+            requestStream = CallRequest.GetRequestStream()
             requestStream.Write(bytesToSend, 0, bytesToSend.Length)
             requestStream.Close()
         Catch eErr As Exception
             ' A failed write is only logged, and the code still goes on to ask for a response.
             bmBase.WriteErr(eErr, "SPPH_Post.RequestWrite", _errFile)
+            If requestStream IsNot Nothing Then requestStream.Close()
         End Try
 
         Dim Resp As System.IO.Stream = Nothing

@@ -37,6 +37,7 @@ Public Class VSCY
 
 
         Dim strData As String
+        _ReturnMessage = ""
         strData = SendData_Post()
 
         sRet = ""
@@ -60,11 +61,8 @@ Public Class VSCY
             sRet = "0000"
 
         Catch ex As Exception
-            If strData = "" Then
-                _ReturnMessage = "資料解析錯誤"
-                Return "9002"
-            End If
-
+            WriteErr(ex, "VSCY.ProcessMessage", gERRFile)
+            _ReturnMessage = "資料解析錯誤"
             Return "XXXX"
         End Try
 
@@ -89,16 +87,18 @@ Public Class VSCY
         req.ContentType = "application/json"
 
         ' 寫入Post參數
+        Dim reqStream As System.IO.Stream = Nothing
         Try
             ' Length is the UTF-8 byte count, not the character count.
             req.ContentLength = param.Length
-            Dim reqStream As System.IO.Stream = req.GetRequestStream()
+            reqStream = req.GetRequestStream()
             reqStream.Write(param, 0, param.Length)
             reqStream.Close()
         Catch ex As Exception
             ' A failed write is only logged; the response is still requested.
             WriteErr(ex, "MILK_Post.RequestWrite", gERRFile)
             WriteLog("ERROR : " & ex.Message)
+            If reqStream IsNot Nothing Then reqStream.Close()
         End Try
 
         Dim resStream As System.IO.Stream = Nothing
@@ -127,11 +127,8 @@ Public Class VSCY
 
 
 
-        ' The whole reply is unescaped and then URL-decoded before it is logged and parsed.
-        strResponse = System.Text.RegularExpressions.Regex.Unescape(strResponse)
-        strResponse = System.Web.HttpUtility.UrlDecode(strResponse)
-
-        WriteLog("收到的訊息:" & vbCrLf & strResponse, gLOGFile)
+        ' The reply is parsed as it comes; only the logged copy is unescaped and URL-decoded.
+        WriteLog("收到的訊息:" & vbCrLf & System.Web.HttpUtility.UrlDecode(System.Text.RegularExpressions.Regex.Unescape(strResponse)), gLOGFile)
 
         Return strResponse
     End Function

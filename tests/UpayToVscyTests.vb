@@ -7,6 +7,7 @@ Public Class UpayTests
         Assert.Equal("UPAYORREFUND000000000,退款成功,UO000001,PARTIAL_REFUNDED,UR000002,SUCCESS", Job.Run("UPAY", "ORREFUND", "UO000001,100,0"))
         Assert.Equal("UPAYORREFUND0002退款金額超過可退金額", Job.Run("UPAY", "ORREFUND", "UO000001,250,0"))
         Assert.Equal("UPAYORREFUND000000000,退款成功,UO000001,REFUNDED,UR000003,SUCCESS", Job.Run("UPAY", "ORREFUND", "UO000001,200,0,B01"))
+        Assert.Equal("UPAYORDERPAY0003訂單編號""M26121501""重複", Job.Run("UPAY", "ORDERPAY", "M26121501,300,0,UP0001122334455667"))
     End Sub
 
     <Fact>
@@ -36,6 +37,8 @@ Public Class SpptTests
                      Job.Run("SPPT", "QUERYVIP", "0912345678"))
         Assert.Equal("SPPTDELEITEM00001,退貨完成 剩餘120點", Job.Run("SPPT", "DELEITEM", "SO0001"))
         Assert.Equal("SPPTDELEITEM0099查無訂單", Job.Run("SPPT", "DELEITEM", "SO0001"))
+        Assert.Equal("SPPTSENDITEM00001,訂單成立 獲得0點 剩餘120點",
+                     Job.Run("SPPT", "SENDITEM", "1001,SO0002,20261215110000,90,90,0,,少冰&去糖,AB12345679,C01@12""披薩&可樂@90@1@"))
     End Sub
 
     <Fact>
@@ -44,6 +47,8 @@ Public Class SpptTests
         Assert.Equal("SPPTQREMAINA00001,Q卡餘額350", Job.Run("SPPT", "QREMAINA", "0922333444,Q778899,350"))
         Assert.Equal("SPPTQPOINTAD00001,加點15 剩餘55點", Job.Run("SPPT", "QPOINTAD", "0922333444,Q778899,15"))
         Assert.Equal("SPPTDELPOINT00001,扣點30(過期) 剩餘25點", Job.Run("SPPT", "DELPOINT", "1002,30,過期"))
+        Assert.Equal("SPPTDELPOINT00001,扣點1(客訴""補償"") 剩餘24點", Job.Run("SPPT", "DELPOINT", "1002,1,客訴""補償"""))
+        Assert.Equal("SPPTDELPOINT00001,扣點1(生日+週年&補登) 剩餘23點", Job.Run("SPPT", "DELPOINT", "1002,1,生日+週年&補登"))
         Assert.Equal("SPPTQCARDOFF00001,Q卡Q778899解除綁定", Job.Run("SPPT", "QCARDOFF", "1002,1"))
         Assert.Equal("SPPTQPOINTAD0099Q卡不符", Job.Run("SPPT", "QPOINTAD", "0922333444,Q778899,15"))
     End Sub
@@ -61,6 +66,10 @@ Public Class SpphTests
         Assert.Equal("SPPHRDCOUPON0000true,501,7,3,兌換成功", Job.Run("SPPH", "RDCOUPON", "CP8A21"))
         Assert.Equal("SPPHRDCOUPON0099優惠券已使用", Job.Run("SPPH", "RDCOUPON", "CP8A21"))
         Assert.Equal("SPPHCOUPON  9003不支援的交易", Job.Run("SPPH", "COUPON", "CP8A22"))
+        Assert.Equal("SPPHRDCOUPON0099請輸入優惠券代碼", Job.Run("SPPH", "RDCOUPON", ""))
+        Dim lsDir As String = Job.Folder("SPPH.WebUrl=")
+        Assert.Equal("SPPHRDCOUPON9002伺服器沒有回傳資料", Job.Run("SPPH", "RDCOUPON", "CP8A22", lsDir))
+        Assert.Contains("https://www.coupon-service.example/api/partner/check-coupon", File.ReadAllText(Directory.GetFiles(Path.Combine(lsDir, "Log"), "*.log")(0)))
     End Sub
 End Class
 
@@ -119,6 +128,6 @@ End Class
 Public Class VscyTests
     <Fact>
     Public Sub EachItemGivesItsBestCandidate()
-        Assert.Equal("VSCYRECOGNIZ0000A01,B07", Job.Run("VSCY", "RECOGNIZ", ""))
+        Assert.Equal("VSCYRECOGNIZ0000A01,B07,C03", Job.Run("VSCY", "RECOGNIZ", ""))
     End Sub
 End Class
