@@ -61,6 +61,11 @@ Public Class VSCY
             sRet = "0000"
 
         Catch ex As Exception
+            If strData = "" Then
+                _ReturnMessage = "資料解析錯誤"
+                Return "9002"
+            End If
+
             WriteErr(ex, "VSCY.ProcessMessage", gERRFile)
             _ReturnMessage = "資料解析錯誤"
             Return "XXXX"
