@@ -371,6 +371,7 @@ ErrorPath:
 
         '先連線
         If SockConnect(myTcpClient, IP, Port, lsError, TimeOut) = False Then
+            myTcpClient.Close()
             Return "99XX" & _T("無法連線到雲服務", "")
         End If
 
