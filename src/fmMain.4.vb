@@ -13,7 +13,7 @@ Partial Public Class fmMain
 
         ' Any runtime error shows a message box, saves the error and resumes at ExitHandle. That
         ' skips the Out.txt write, so an error before it leaves no reply file.
-        On Error GoTo ErrorHanlde
+        On Error GoTo ErrorHandle
 
         Dim ToolTip1 As New ToolTip()
         Dim docXmlResult As XmlDocument
@@ -452,7 +452,7 @@ EndHandle:
 
         Exit Sub
 
-ErrorHanlde:
+ErrorHandle:
 
         MsgBox(Err.Description)
         ErrorSave("InitForm", "")
