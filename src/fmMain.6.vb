@@ -12,7 +12,7 @@ Partial Public Class fmMain
 #Region "CallAPI-MPay molist, molist先出貨"
 
     Private Function Call_HIQT(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
-        On Error GoTo L2
+        On Error GoTo ErrorHandler
         '傳回供MsgUDT+加密-GetSendMsg_NBES函式判斷
         Call_HIQT = ""
 
@@ -124,15 +124,15 @@ Partial Public Class fmMain
             psReturnMSG = uMPay.ProductName & "," & uMPay.TickUnitAmt & "," & uMPay.TickNo & "," & uMPay.TickOrigNo & "," & uMPay.TickOrigInv
         End If
         Call_HIQT = lsReturnStatus
-L1:
+ExitPoint:
         On Error GoTo 0
         Exit Function
-L2:
+ErrorHandler:
         ErrorSave("Call_MPay", "")
-        Resume L1
+        Resume ExitPoint
     End Function
     Private Function Call_MPay(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
-        On Error GoTo L2
+        On Error GoTo ErrorHandler
         '傳回供MsgUDT+加密-GetSendMsg_NBES函式判斷
         Call_MPay = ""
 
@@ -285,17 +285,17 @@ L2:
                 psReturnMSG = uMPay.PayType & "," & CStr(ValFS(uMPay.Amt) * -1) & "," & uMPay.RefundID
         End Select
         Call_MPay = lsReturnStatus
-L1:
+ExitPoint:
         On Error GoTo 0
         Exit Function
-L2:
+ErrorHandler:
         ErrorSave("Call_MPay", "")
-        Resume L1
+        Resume ExitPoint
     End Function
 
     Private Function MPay_Decrypt(psReturnData As String, ByRef psRCode As String, ByRef psRMsg As String) As String
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim lsR As String = ""
         Dim lsKey As String = getIni("MPAY", "Key")  '虛擬寶台AES加密KEY
@@ -328,18 +328,18 @@ L2:
 
         MPay_Decrypt = lsR
 
-L1:
+ExitPoint:
         On Error GoTo 0
         Exit Function
-L0:
+ErrorHandler:
         ErrorSave("MPay_Decrypt", "")
-        Resume L1
+        Resume ExitPoint
 
     End Function
 
     Private Function MPay_Encrypt(ByRef puData As UDT_MPay) As String
 
-        On Error GoTo L2
+        On Error GoTo ErrorHandler
 
         Dim lsR As String = ""
         Dim lsKey As String = getIni("MPAY", "Key")  '虛擬寶台AES加密KEY
@@ -414,18 +414,18 @@ L0:
         EncodedJDoc = "hxData=" & EncodedJDoc
 
         MPay_Encrypt = EncodedJDoc
-L1:
+ExitPoint:
         On Error GoTo 0
         Exit Function
-L2:
+ErrorHandler:
         ErrorSave("MPay_Encrypt", "")
-        Resume L1
+        Resume ExitPoint
 
     End Function
 
     Private Function MPay_Post(psSendMsg As String, psTxnType As String) As String
 
-        On Error GoTo L3
+        On Error GoTo ErrorHandler
 
         Dim lsR As String = ""
         Dim lsWebUrl As String = getIni("MPAY", "WebUrl")    '虛擬寶台主機網址
@@ -476,18 +476,18 @@ L2:
         response.Close()
 
 
-L1:
+ExitPoint:
         On Error GoTo 0
         Exit Function
-L3:
+ErrorHandler:
         ErrorSave("MPay_Post", "")
-        Resume L1
+        Resume ExitPoint
 
     End Function
 
     Private Function MPay_Parse(psMsg As String, ByRef puData As UDT_MPay) As String
 
-        On Error GoTo L4
+        On Error GoTo ErrorHandler
 
         Dim lsR As String = ""
 
@@ -586,12 +586,12 @@ L3:
 
         MPay_Parse = puData.ReturnStatus
 
-L1:
+ExitPoint:
         On Error GoTo 0
         Exit Function
-L4:
+ErrorHandler:
         ErrorSave("MPay_Parse", "")
-        Resume L1
+        Resume ExitPoint
 
     End Function
 #End Region
