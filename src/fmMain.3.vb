@@ -5,11 +5,11 @@ Partial Public Class fmMain
     Private Function Line_Parse(psMsg As String, ByRef puTKINFO As UDT_LineTKInfo) As String
         On Error GoTo ErrorHandler
 
-        Dim sWKJPCN As String
+        Dim sFlatMsg As String
         Dim sSplit() As String
         Dim sWR As String
         Dim sSplit2() As String
-        Dim sRWK As String
+        Dim sPair As String
 
         Dim iC As Integer
 
@@ -46,13 +46,13 @@ Partial Public Class fmMain
 
         ' Nested braces are flattened too, so settlement entries are also split into pairs, but
         ' only the keys below are kept.
-        sWKJPCN = Replace(psMsg, "{", "")
-        sWKJPCN = Replace(sWKJPCN, "}", "")
-        sSplit = Split(sWKJPCN, ",")
+        sFlatMsg = Replace(psMsg, "{", "")
+        sFlatMsg = Replace(sFlatMsg, "}", "")
+        sSplit = Split(sFlatMsg, ",")
         For Each sWR In sSplit
-            sRWK = Replace(sWR, Chr(34), "")
+            sPair = Replace(sWR, Chr(34), "")
             ' A value is cut at its first colon.
-            sSplit2 = Split(sRWK, ":")
+            sSplit2 = Split(sPair, ":")
 
             '傳回狀態 0 為正常，其他為錯誤代碼
             If sSplit2(0) = "CodeId" Then
