@@ -277,7 +277,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim jArray As Newtonsoft.Json.Linq.JObject
         Dim sLine As String
-        Dim aa As String = """"
+        Dim sQuote As String = """"
 
         ' The body is URL-decoded again here on top of what the post routine did; decoding also
         ' turns '+' into a space.
@@ -390,7 +390,7 @@ ErrorHandler:
             Case "REDEEM"
                 ' An empty profile comes back as an array, and reading "cell" from it would raise
                 ' an error; this raw-text test only matches when no space follows the colon.
-                If InStr(psMsg, aa & "profile" & aa & ":[]") = 0 Then
+                If InStr(psMsg, sQuote & "profile" & sQuote & ":[]") = 0 Then
                     puData.Mobile = Trim(jArray("data")("profile")("cell"))
                     puData.id = Trim(jArray("data")("profile")("id"))
                 End If
@@ -446,7 +446,7 @@ ErrorHandler:
 
         Dim sTemp As String
 
-        Dim aa As String = """"
+        Dim sQuote As String = """"
         sTemp = Replace(psMsg, "{", "")
         sTemp = Replace(sTemp, "}", "")
         sTemp = Replace(sTemp, " ", "")
@@ -461,7 +461,7 @@ ErrorHandler:
 
         sItem = Split(sTemp, ",")
         For Each Item As String In sItem
-            sTemp = Replace(Item, aa, "")
+            sTemp = Replace(Item, sQuote, "")
             sPart = Split(sTemp, ":")
             Select Case sPart(0).ToLower
                 Case "qr_no"
@@ -513,12 +513,12 @@ ErrorHandler:
     ''' a"b ' becomes "ab" in quotes.
     ''' </summary>
     Private Function DQuotStr(ByVal pvStr As String) As String
-        Dim aa As String = """"
+        Dim sQuote As String = """"
 
-        If InStr(1, pvStr, aa) > 0 Then
-            DQuotStr = aa & Trim(Replace(pvStr, aa, "")) & aa
+        If InStr(1, pvStr, sQuote) > 0 Then
+            DQuotStr = sQuote & Trim(Replace(pvStr, sQuote, "")) & sQuote
         Else
-            DQuotStr = aa & Trim(pvStr) & aa
+            DQuotStr = sQuote & Trim(pvStr) & sQuote
         End If
     End Function
 
