@@ -34,12 +34,12 @@ Partial Public Class fmMain
         Dim request As WebRequest = WebRequest.Create(psEndPoint)
         request.Timeout = 12000
         request.Method = "POST"
-        Dim byte1() As Byte = System.Text.Encoding.UTF8.GetBytes(psSendMsg)
+        Dim bPostData() As Byte = System.Text.Encoding.UTF8.GetBytes(psSendMsg)
 
         request.ContentType = "application/x-www-form-urlencoded"
-        request.ContentLength = byte1.Length
+        request.ContentLength = bPostData.Length
         postStream = request.GetRequestStream()
-        postStream.Write(byte1, 0, byte1.Length)
+        postStream.Write(bPostData, 0, bPostData.Length)
         postStream.Close()
 
         Dim response As WebResponse = request.GetResponse()
@@ -125,12 +125,12 @@ ErrorHandler:
 
         Dim request As WebRequest = WebRequest.Create(psEndPoint)
         request.Method = "POST"
-        Dim byte1() As Byte = System.Text.Encoding.UTF8.GetBytes(psSendMsg)
+        Dim bPostData() As Byte = System.Text.Encoding.UTF8.GetBytes(psSendMsg)
 
         request.ContentType = "application/json"
-        request.ContentLength = byte1.Length
+        request.ContentLength = bPostData.Length
         postStream = request.GetRequestStream()
-        postStream.Write(byte1, 0, byte1.Length)
+        postStream.Write(bPostData, 0, bPostData.Length)
         postStream.Close()
 
         Dim response As WebResponse = request.GetResponse()
@@ -165,12 +165,12 @@ ErrorHandler:
 
         Dim request As WebRequest = WebRequest.Create(psEndPoint)
         request.Method = "POST"
-        Dim byte1() As Byte = System.Text.Encoding.UTF8.GetBytes(psSendMsg)
+        Dim bPostData() As Byte = System.Text.Encoding.UTF8.GetBytes(psSendMsg)
 
         request.ContentType = "application/json"
-        request.ContentLength = byte1.Length
+        request.ContentLength = bPostData.Length
         postStream = request.GetRequestStream()
-        postStream.Write(byte1, 0, byte1.Length)
+        postStream.Write(bPostData, 0, bPostData.Length)
         postStream.Close()
 
         Dim response As WebResponse = request.GetResponse()
