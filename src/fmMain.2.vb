@@ -339,8 +339,8 @@ ErrorHandler:
                 puData.Mobile = Trim(jArray("data")("user")("cell"))
                 sLine = Trim(jArray("data")("user")("name"))
                 Dim simpleUnicode As New UnicodeEncoding()
-                Dim simpleUnicodeString As Byte() = simpleUnicode.GetBytes(sLine)
-                puData.User = simpleUnicode.GetString(simpleUnicodeString)
+                Dim bUserName As Byte() = simpleUnicode.GetBytes(sLine)
+                puData.User = simpleUnicode.GetString(bUserName)
                 puData.VIPName = ""
                 If Not String.IsNullOrEmpty(jArray("data")("user")("vip_name")) Then
                     puData.VIPName = Trim(jArray("data")("user")("vip_name"))
