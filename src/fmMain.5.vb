@@ -14,14 +14,14 @@ Partial Public Class fmMain
     Private Function LPAY_Post(ByVal psSendMsg As String) As String
         Dim SocksObj As New Sockets.TcpClient    'SOCKET物件
         Dim NetStrm As Sockets.NetworkStream     'Send與Recv使用
-        Dim gsRecvMsg As String
+        Dim lsRecvMsg As String
         Dim lsPort As String = bmBase.getIni("LPAY", "Port")
         Dim lsHostIP As String = bmBase.getIni("LPAY", "HostIP")
         ' An empty section value falls back to the global Port or HostIP setting.
         If lsPort = "" Then lsPort = bmBase.getIni("Port")
         If lsHostIP = "" Then lsHostIP = bmBase.getIni("HostIP")
-        gsRecvMsg = ""
-        If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, gsRecvMsg, 30) = False Then
+        lsRecvMsg = ""
+        If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, lsRecvMsg, 30) = False Then
             SocksObj.Close()
             ' The failure text is built so the caller's 4-character split yields code "99XX". A
             ' send error here yields "982X" instead. For example, "99" & "XX" & text gives code
@@ -29,36 +29,36 @@ Partial Public Class fmMain
             Return "99" & "XX" & bmBase._T("無法連線到雲服務", "")
         End If
         NetStrm = SocksObj.GetStream
-        If bmBase.SockSendRecv(NetStrm, psSendMsg, gsRecvMsg, "N", 92) = False Then
+        If bmBase.SockSendRecv(NetStrm, psSendMsg, lsRecvMsg, "N", 92) = False Then
             SocksObj.Close()
             Return "98" & "2X" & bmBase._T("Send Error", "")
         End If
         ' Drops the first 10 characters of the reply (position 11 onward). The caller then splits
         ' the rest as a 4-character code followed by the message.
-        Return Mid(gsRecvMsg, 11) 'Recv.Data
+        Return Mid(lsRecvMsg, 11) 'Recv.Data
     End Function
 
     Private Function PAY6_Post(ByVal psSendMsg As String) As String
         Dim SocksObj As New Sockets.TcpClient    'SOCKET物件
         Dim NetStrm As Sockets.NetworkStream     'Send與Recv使用
-        Dim gsRecvMsg As String
+        Dim lsRecvMsg As String
         Dim lsPort As String = bmBase.getIni("PAY6", "Port")
         Dim lsHostIP As String = bmBase.getIni("PAY6", "HostIP")
         If lsPort = "" Then lsPort = bmBase.getIni("Port")
         If lsHostIP = "" Then lsHostIP = bmBase.getIni("HostIP")
-        gsRecvMsg = ""
-        If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, gsRecvMsg, 30) = False Then
+        lsRecvMsg = ""
+        If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, lsRecvMsg, 30) = False Then
             SocksObj.Close()
             Return "99" & "XX" & bmBase._T("無法連線到雲服務", "")
         End If
         NetStrm = SocksObj.GetStream
-        If bmBase.SockSendRecv(NetStrm, psSendMsg, gsRecvMsg, "N", 92) = False Then
+        If bmBase.SockSendRecv(NetStrm, psSendMsg, lsRecvMsg, "N", 92) = False Then
             SocksObj.Close()
             Return "99" & "XX" & bmBase._T("Send Error", "")
         End If
         ' PAY6 replies carry 12 leading characters instead of 10, so the data starts at position
         ' 13.
-        Return Mid(gsRecvMsg, 13) 'Recv.Data
+        Return Mid(lsRecvMsg, 13) 'Recv.Data
     End Function
 
     Private Function Call_EDEN(ByVal psMsgType As String, ByVal psMsgIn As String, ByRef psReturnMSG As String) As String
@@ -141,22 +141,22 @@ ErrorHandle:
     Private Function SPGY_Post(ByVal psSendMsg As String) As String
         Dim SocksObj As New Sockets.TcpClient    'SOCKET物件
         Dim NetStrm As Sockets.NetworkStream     'Send與Recv使用
-        Dim gsRecvMsg As String
+        Dim lsRecvMsg As String
         Dim lsPort As String = bmBase.getIni("SPGY", "Port")
         Dim lsHostIP As String = bmBase.getIni("SPGY", "HostIP")
-        gsRecvMsg = ""
+        lsRecvMsg = ""
         ' SPGY reads only its own section and has no fallback to the global Port and HostIP. It
         ' also passes 60 as the connect limit instead of 30.
-        If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, gsRecvMsg, 60) = False Then
+        If bmBase.SockConnect(SocksObj, lsHostIP, lsPort, lsRecvMsg, 60) = False Then
             SocksObj.Close()
             Return "99" & "XX" & bmBase._T("無法連線到雲服務", "")
         End If
         NetStrm = SocksObj.GetStream
-        If bmBase.SockSendRecv(NetStrm, psSendMsg, gsRecvMsg, "N", 92) = False Then
+        If bmBase.SockSendRecv(NetStrm, psSendMsg, lsRecvMsg, "N", 92) = False Then
             SocksObj.Close()
             Return "99" & "XX" & bmBase._T("Send Error", "")
         End If
-        Return Mid(gsRecvMsg, 11) 'Recv.Data
+        Return Mid(lsRecvMsg, 11) 'Recv.Data
     End Function
 
     Private Function Call_JKOS(ByVal psMsgType As String, ByVal psMsgIn As String, ByRef psReturnMSG As String) As String
