@@ -287,10 +287,10 @@ Partial Public Class fmMain
         '請使用POS主機回傳的值
         'PC68002620001201709126802620119214400800
         sData_Out = FISC_DES_CBC(sHashText, sSecretNumStr, sDATA_IN)
-        Dim msTermCode As String
-        msTermCode = RightFS(sData_Out, 8)
+        Dim sTermCode As String
+        sTermCode = RightFS(sData_Out, 8)
         WriteLog("FISC_DES_CBC(" & sData_Out.Length & "):" & sData_Out)
-        WriteLog("TermCode(" & msTermCode.Length & "):" & msTermCode)
+        WriteLog("TermCode(" & sTermCode.Length & "):" & sTermCode)
 
 
 ExitPoint:
