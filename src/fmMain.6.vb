@@ -353,7 +353,7 @@ ErrorHandler:
                 lsSendData &= "{" & QuotDStr("PayType") & ":" & QuotDStr(puData.PayType)
                 lsSendData &= "," & QuotDStr("ReCheckId") & ":" & QuotDStr(puData.ReCheckID)
                 lsSendData &= "," & QuotDStr("OrderNo") & ":" & QuotDStr(puData.OrderNo)
-                lsSendData &= "," & QuotDStr("Amount") & ":" & CStr(puData.Amt)
+                lsSendData &= "," & QuotDStr("Amount") & ":" & puData.Amt
                 If puData.ClientID <> "" Then
                     lsSendData &= "," & QuotDStr("ClientId") & ":" & QuotDStr(puData.ClientID)
                 End If
