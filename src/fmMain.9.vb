@@ -197,7 +197,7 @@ ErrHand:
     End Function
 
     Dim c As Integer
-    Private Sub fmBlank_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub fmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         InitForm()
     End Sub
 
