@@ -196,7 +196,7 @@ ErrHand:
         Resume Next
     End Function
 
-    Dim c As Integer
+    Dim miTickCount As Integer
     Private Sub fmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         InitForm()
     End Sub
@@ -206,8 +206,8 @@ ErrHand:
         lblMode.Text = ls_Time
 
         ' The tenth tick ends the process with End, which skips the usual form closing events.
-        c = c + 1
-        If c > 9 Then End
+        miTickCount = miTickCount + 1
+        If miTickCount > 9 Then End
     End Sub
 
     Private Sub cmdExit_Click(sender As Object, e As EventArgs) Handles cmdExit.Click
