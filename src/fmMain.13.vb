@@ -451,7 +451,7 @@ sCallL_Err:
 
         ' This sets the protocol for the whole process, not just this request, and it must run
         ' before the request is created.
-        ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType)
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         '建立Web resuest 設定其屬性但不發送
         Dim wReq As WebRequest = WebRequest.Create(sWebAPI)

@@ -478,7 +478,7 @@ ErrorHandle:
 
         Dim sRet As String = ""
 
-        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim tRequest As WebRequest = WebRequest.Create(msTKWebURL & psEndPoint)
         tRequest.Method = "POST"
         Dim byteArray As Byte() = System.Text.ASCIIEncoding.UTF8.GetBytes(psSendMsg)
