@@ -134,7 +134,6 @@ ErrorHandler:
 
         '一. Login 取得UID與Token
         Dim uTF As New UDT_OCARD
-        Dim sTKNo As String = ""
         If psMsgType.ToLower = "redeem" Then
             uTF.MsgType = "auth"
             msTKUserID = getIni("TagFans", "TKUserID")
@@ -154,8 +153,7 @@ ErrorHandler:
             ' below.
             TagFans_Redeem_Parse(sResponse, uTF)
             If sResponse = "" Then
-                sTKNo = "未收到票券系統核銷結果,請至OCARD票券查詢"
-                psReturnMSG = sTKNo
+                psReturnMSG = "未收到票券系統核銷結果,請至OCARD票券查詢"
                 Return "0099"
             End If
 
