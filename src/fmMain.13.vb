@@ -236,9 +236,9 @@ sGet_Err:
                 Dim sQRCode1 As String = aryPara(1)  'account
 
                 Dim sType As String = aryPara(0)      'type 判斷是qrcode或是手機
-                Dim sQRCode2 As String = "QRCode"
+                Dim sKeyName As String = "QRCode"
                 If sType = "1" Then
-                    sQRCode2 = "Phone"
+                    sKeyName = "Phone"
                 End If
 
 
@@ -249,7 +249,7 @@ sGet_Err:
                 End If
 
                 sMessgeIn = "{" & bmBase.QuotDStr("ActionType") & ":" & bmBase.QuotDStr(sType) & "," _
-                    & bmBase.QuotDStr(sQRCode2) & ":" & bmBase.QuotDStr(sQRCode1) & "," _
+                    & bmBase.QuotDStr(sKeyName) & ":" & bmBase.QuotDStr(sQRCode1) & "," _
                     & bmBase.QuotDStr("POS_ID") & ":" & bmBase.QuotDStr(sPOSID) & "," _
                     & bmBase.QuotDStr("Token") & ":" & bmBase.QuotDStr(sToken) & "," _
                     & bmBase.QuotDStr("KEY") & ":" & bmBase.QuotDStr(sKey) & "}"
@@ -289,12 +289,12 @@ sGet_Err:
                 Dim sEventID1 As String = aryPara(2)
                 Dim sQRCode3 As String = aryPara(4)
                 Dim sQuantity As String = aryPara(3)
-                Dim sQRCode2 As String = "QRCode"
+                Dim sKeyName As String = "QRCode"
                 If sTypeCode = "1" Then
-                    sQRCode2 = "Phone"
+                    sKeyName = "Phone"
                 End If
                 If sTypeCode = "3" Then
-                    sQRCode2 = "MemberID"
+                    sKeyName = "MemberID"
                 End If
 
                 ' Redeeming takes two calls. GetTKNo first turns the coupon QR into a Coupon_ID,
@@ -313,7 +313,7 @@ sGet_Err:
 
                 sMessgeIn = "{" & bmBase.QuotDStr("Order_No") & ":" & bmBase.QuotDStr(sEventID1) & ","
                 sMessgeIn &= bmBase.QuotDStr("SourceType") & ":" & bmBase.QuotDStr(sTypeCode) & ","
-                sMessgeIn &= bmBase.QuotDStr(sQRCode2) & ":" & bmBase.QuotDStr(sQRCode1) & ","
+                sMessgeIn &= bmBase.QuotDStr(sKeyName) & ":" & bmBase.QuotDStr(sQRCode1) & ","
                 ' RedeemCouponData is an array, but only one coupon is ever sent per call.
                 sMessgeIn &= bmBase.QuotDStr("RedeemCouponData") & ":["
                 sMessgeIn &= "{"
@@ -340,12 +340,12 @@ sGet_Err:
                 Dim sEventID1 As String = aryPara(2)
                 Dim sQRCode3 As String = aryPara(4)
                 Dim sQuantity As String = aryPara(3)
-                Dim sQRCode2 As String = "QRCode"
+                Dim sKeyName As String = "QRCode"
                 If sTypeCode = "1" Then
-                    sQRCode2 = "Phone"
+                    sKeyName = "Phone"
                 End If
                 If sTypeCode = "3" Then
-                    sQRCode2 = "MemberID"
+                    sKeyName = "MemberID"
                 End If
 
                 uUGUO.ReturnCode = GetTKNo(sQRCode3, "POINT", sPOSID, sToken, sKey, uUGUO.CoponID)
@@ -361,7 +361,7 @@ sGet_Err:
 
                 sMessgeIn = "{" & bmBase.QuotDStr("Order_No") & ":" & bmBase.QuotDStr(sEventID1) & ","
                 sMessgeIn &= bmBase.QuotDStr("SourceType") & ":" & bmBase.QuotDStr(sTypeCode) & ","
-                sMessgeIn &= bmBase.QuotDStr(sQRCode2) & ":" & bmBase.QuotDStr(sQRCode1) & ","
+                sMessgeIn &= bmBase.QuotDStr(sKeyName) & ":" & bmBase.QuotDStr(sQRCode1) & ","
                 sMessgeIn &= bmBase.QuotDStr("RewardKind") & ":" & bmBase.QuotDStr("2") & ","
                 sMessgeIn &= bmBase.QuotDStr("Stamp_ID") & ":" & bmBase.QuotDStr(uUGUO.CoponID) & ","
                 sMessgeIn &= bmBase.QuotDStr("RedeemQuantity") & ":" & bmBase.QuotDStr(sQuantity) & ","
