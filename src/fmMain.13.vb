@@ -188,7 +188,7 @@ sGet_Err:
         Resume Next
     End Function
     Private Function Call_UGUO(ByVal psMsgType As String, ByVal psMsgIn As String, ByRef psReturnMSG As String) As String
-        On Error GoTo sCallL_Err
+        On Error GoTo sCall_Err
 
         ' This value is returned if an error is raised before a real code is assigned, so callers
         ' see neither "0000" nor a server code.
@@ -415,7 +415,7 @@ sExit:
         Exit Function
 
 
-sCallL_Err:
+sCall_Err:
         bmBase.ErrorSave("Call_UGUO", "")
         GoTo sExit
         Resume Next
