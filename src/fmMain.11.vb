@@ -136,9 +136,9 @@ ErrHand:
                 Dim sLocalDate As String = Format(Now, "yyyyMMdd")
                 Dim sRetRefNo As String = RightFS(sLocalDate, 6) + RightFS(sOrderNo, 6)
                 Dim sTermID As String = laData(4)
-                Dim sSystem As String = getIni("S123", "Merchant")
+                Dim sMerchantID As String = getIni("S123", "Merchant")
                 Dim lsPayInfo As String = "[]"
-                Dim sDevice As String = getIni("S123", "System")
+                Dim sSystem As String = getIni("S123", "System")
                 Dim lsPdInfo As String = "[]"
                 Dim sPostStatus As String = "N"
                 Dim lsPtsDisAmt As String = laData(5)
@@ -178,7 +178,7 @@ ErrHand:
                     QuotDStr("local_date") + ":" + QuotDStr(sLocalDate) + "," +
                     QuotDStr("retrieval_reference_number") + ":" + QuotDStr(sRetRefNo) + "," +
                     QuotDStr("terminal_id") + ":" + QuotDStr(sTermID) + "," +
-                    QuotDStr("system") + ":" + QuotDStr(sDevice) + "," +
+                    QuotDStr("system") + ":" + QuotDStr(sSystem) + "," +
                     QuotDStr("payment_amount") + ":" + lsPayInfo + "," +
                     QuotDStr("redeem_rewards_points") + ":" + QuotDStr(CStr(liPtsDisAmt)) + "," +
                     QuotDStr("product_info") + ":" + lsPdInfo + "," +
@@ -196,9 +196,9 @@ ErrHand:
                 Dim sLocalDate As String = Format(Now, "yyyyMMdd")
                 Dim sRetRefNo As String = RightFS(sLocalDate, 6) + RightFS(sOrderNo, 5) + "9"
                 Dim sTermID As String = laData(4)
-                Dim sSystem As String = getIni("S123", "Merchant")
+                Dim sMerchantID As String = getIni("S123", "Merchant")
                 Dim lsPayInfo As String = "[]"
-                Dim sDevice As String = getIni("S123", "System")
+                Dim sSystem As String = getIni("S123", "System")
                 Dim sDevCode As String = laData(5)
                 Dim sTranDate As String = Format(CVDate(sProdID), "yyyyMMdd")
                 Dim sTranSerNo As String = RightFS(sTranDate, 6) + RightFS(sOrderNo, 6)
@@ -222,9 +222,9 @@ ErrHand:
                     QuotDStr("local_date") + ":" + QuotDStr(sLocalDate) + "," +
                     QuotDStr("retrieval_reference_number") + ":" + QuotDStr(sRetRefNo) + "," +
                     QuotDStr("terminal_id") + ":" + QuotDStr(sTermID) + "," +
-                    QuotDStr("merchant_id") + ":" + QuotDStr(sSystem) + "," +
+                    QuotDStr("merchant_id") + ":" + QuotDStr(sMerchantID) + "," +
                     QuotDStr("payment_amount") + ":" + lsPayInfo + "," +
-                    QuotDStr("system") + ":" + QuotDStr(sDevice) + "," +
+                    QuotDStr("system") + ":" + QuotDStr(sSystem) + "," +
                     QuotDStr("device_code") + ":" + QuotDStr(sDevCode) + "," +
                     QuotDStr("transaction_serial_number") + ":" + QuotDStr(sTranSerNo) + "," +
                     QuotDStr("transaction_date") + ":" + QuotDStr(sTranDate) + "," +
