@@ -187,7 +187,7 @@ ErrHand:
                     QuotDStr("receiver") + ":" + "[{" + QuotDStr("address") + ":" + QuotDStr("八德路") + "}]}"
             Case "voidtxn"
                 Dim sOrderNo As String = laData(2)
-                Dim sProdID As String = laData(3)
+                Dim sTxnDate As String = laData(3)
                 Dim sMsgType As String = "200"
                 Dim sCardNo As String = laData(0)
                 Dim sProcCode As String = "727080"
@@ -200,9 +200,9 @@ ErrHand:
                 Dim lsPayInfo As String = "[]"
                 Dim sSystem As String = getIni("S123", "System")
                 Dim sDevCode As String = laData(5)
-                Dim sTranDate As String = Format(CVDate(sProdID), "yyyyMMdd")
+                Dim sTranDate As String = Format(CVDate(sTxnDate), "yyyyMMdd")
                 Dim sTranSerNo As String = RightFS(sTranDate, 6) + RightFS(sOrderNo, 6)
-                Dim liPtsDisAmt As String = laData(6)
+                Dim lsPtsDisAmt As String = laData(6)
 
                 Dim lsFile As String = "C:\DRALETO\S123Pay.txt"
                 If FileExists(lsFile) Then
@@ -228,7 +228,7 @@ ErrHand:
                     QuotDStr("device_code") + ":" + QuotDStr(sDevCode) + "," +
                     QuotDStr("transaction_serial_number") + ":" + QuotDStr(sTranSerNo) + "," +
                     QuotDStr("transaction_date") + ":" + QuotDStr(sTranDate) + "," +
-                    QuotDStr("points_discounted") + ":" + QuotDStr(liPtsDisAmt) + "}"
+                    QuotDStr("points_discounted") + ":" + QuotDStr(lsPtsDisAmt) + "}"
 
             Case Else
                 psReturnMSG = "不支援的交易:" + psMsgType
