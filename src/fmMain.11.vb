@@ -456,11 +456,11 @@ ErrHand:
         Dim uData As UDT_MohistMVP = Nothing
 
         MohistMVP_Parse(lsAns, uData)
-        Dim dNowDate As Date
+        Dim dLastValidDate As Date
         If uData.ReturnCode = "0002" And Not String.IsNullOrEmpty(uData.ProdSpecialE) Then
-            dNowDate = CVDate(uData.ProdSpecialE)
-            dNowDate = dNowDate.AddDays(7)
-            If Date.Today <= dNowDate Then
+            dLastValidDate = CVDate(uData.ProdSpecialE)
+            dLastValidDate = dLastValidDate.AddDays(7)
+            If Date.Today <= dLastValidDate Then
                 uData.ReturnCode = "0000"
             End If
         End If
