@@ -319,30 +319,30 @@ ErrHandler:  'VB6.0 寫法
                 ' Items are separated by "|" and fields within an item by "@". Each item needs at
                 ' least 14 fields (indexes 0 to 13) or the loop raises into ErrHandler. Field 4 is
                 ' never read.
-                Dim sa() As String = VB.Split(lsPara(5), "|")
-                Dim sb() As String
-                For i As Integer = 0 To sa.Length - 1
-                    sb = VB.Split(sa(i), "@")
+                Dim lsItems() As String = VB.Split(lsPara(5), "|")
+                Dim lsFields() As String
+                For i As Integer = 0 To lsItems.Length - 1
+                    lsFields = VB.Split(lsItems(i), "@")
                     If i <> 0 Then uData.SendMsg &= ","
                     uData.SendMsg &= "{"
-                    uData.SendMsg &= QuotDStr("OrderSlaveCode1") & ":" & DQuotStr(sb(0)) & ","
-                    uData.SendMsg &= QuotDStr("TypeMemo") & ":" & DQuotStr(sb(1)) & ","
-                    uData.SendMsg &= QuotDStr("ProductName") & ":" & DQuotStr(sb(2)) & ","
-                    uData.SendMsg &= QuotDStr("SaleProductSKUOuterCode") & ":" & DQuotStr(sb(3)) & ","
+                    uData.SendMsg &= QuotDStr("OrderSlaveCode1") & ":" & DQuotStr(lsFields(0)) & ","
+                    uData.SendMsg &= QuotDStr("TypeMemo") & ":" & DQuotStr(lsFields(1)) & ","
+                    uData.SendMsg &= QuotDStr("ProductName") & ":" & DQuotStr(lsFields(2)) & ","
+                    uData.SendMsg &= QuotDStr("SaleProductSKUOuterCode") & ":" & DQuotStr(lsFields(3)) & ","
                     ' The finish time is the local time at sending, not a value from the item.
                     uData.SendMsg &= QuotDStr("TradesOrderFinishDateTime") & ":" & DQuotStr(Format(Now, "yyyy-MM-dd HH:mm:ss")) & ","
-                    uData.SendMsg &= QuotDStr("TotalPayment") & ":" & DQuotStr(sb(5)) & ","
-                    uData.SendMsg &= QuotDStr("TotalPrice") & ":" & DQuotStr(sb(6)) & ","
-                    uData.SendMsg &= QuotDStr("Price") & ":" & DQuotStr(sb(7)) & ","
-                    uData.SendMsg &= QuotDStr("Qty") & ":" & DQuotStr(sb(8)) & ","
-                    uData.SendMsg &= QuotDStr("TotalDiscount") & ":" & DQuotStr(sb(9)) & ","
-                    uData.SendMsg &= QuotDStr("SumOfPromotionDiscount") & ":" & DQuotStr(sb(10)) & ","
-                    uData.SendMsg &= QuotDStr("ECouponDiscount") & ":" & DQuotStr(sb(11)) & ","
-                    uData.SendMsg &= QuotDStr("MemberTierDiscount") & ":" & DQuotStr(sb(12)) & ","
+                    uData.SendMsg &= QuotDStr("TotalPayment") & ":" & DQuotStr(lsFields(5)) & ","
+                    uData.SendMsg &= QuotDStr("TotalPrice") & ":" & DQuotStr(lsFields(6)) & ","
+                    uData.SendMsg &= QuotDStr("Price") & ":" & DQuotStr(lsFields(7)) & ","
+                    uData.SendMsg &= QuotDStr("Qty") & ":" & DQuotStr(lsFields(8)) & ","
+                    uData.SendMsg &= QuotDStr("TotalDiscount") & ":" & DQuotStr(lsFields(9)) & ","
+                    uData.SendMsg &= QuotDStr("SumOfPromotionDiscount") & ":" & DQuotStr(lsFields(10)) & ","
+                    uData.SendMsg &= QuotDStr("ECouponDiscount") & ":" & DQuotStr(lsFields(11)) & ","
+                    uData.SendMsg &= QuotDStr("MemberTierDiscount") & ":" & DQuotStr(lsFields(12)) & ","
                     ' A non-empty field 13 marks a returned item and links it to the original
                     ' order at this store. Otherwise both original-order codes go out empty.
-                    If sb(13) <> "" Then
-                        uData.SendMsg &= QuotDStr("OriginalOrderCode1") & ":" & DQuotStr(sb(13)) & ","
+                    If lsFields(13) <> "" Then
+                        uData.SendMsg &= QuotDStr("OriginalOrderCode1") & ":" & DQuotStr(lsFields(13)) & ","
                         uData.SendMsg &= QuotDStr("OriginalOrderCode2") & ":" & DQuotStr(lsStoreID) & "}"
                     Else
                         uData.SendMsg &= QuotDStr("OriginalOrderCode1") & ":" & DQuotStr("") & ","
