@@ -294,29 +294,23 @@ ErrorHandle:
                 If lvUdtTkINFO.ErrorCode = "0000" Then
                     Select Case lvUdtTkINFO.Status
                         Case "0"
-                            Dim sMsgRet As String = "連線查詢OK, 票券可使用. 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢OK, 票券可使用. 票號:" & msMsgText
                             Return "0000"
                         Case "1"
-                            Dim sMsgRet As String = "連線查詢本票券已使用. 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券已使用. 票號:" & msMsgText
                             Return "0091"
                         Case "2"
-                            Dim sMsgRet As String = "連線查詢本票券已作廢. 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券已作廢. 票號:" & msMsgText
                             Return "0092"
                         Case "3"
-                            Dim sMsgRet As String = "連線查詢本票券已信託逾期. 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券已信託逾期. 票號:" & msMsgText
                             Return "0093"
                         Case Else
-                            Dim sMsgRet As String = "連線查詢本票券有問題, 狀態為:" & lvUdtTkINFO.Status & ". 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券有問題, 狀態為:" & lvUdtTkINFO.Status & ". 票號:" & msMsgText
                             Return "0099"
                     End Select
                 Else
-                    Dim sMsgRet As String = "連線作業失敗,請聯絡發行商客服查詢. 票號:" & msMsgText
-                    psReturnMSG = sMsgRet
+                    psReturnMSG = "連線作業失敗,請聯絡發行商客服查詢. 票號:" & msMsgText
                     Return lvUdtTkINFO.ErrorCode
                 End If
                 Return lvUdtTkINFO.ErrorCode
@@ -336,25 +330,20 @@ ErrorHandle:
                     Select Case lvUdtTkINFO.Status
                         Case "0"
                         Case "1"
-                            Dim sMsgRet As String = "連線查詢本票券已使用. 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券已使用. 票號:" & msMsgText
                             Return "0091"
                         Case "2"
-                            Dim sMsgRet As String = "連線查詢本票券已作廢. 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券已作廢. 票號:" & msMsgText
                             Return "0092"
                         Case "3"
-                            Dim sMsgRet As String = "連線查詢本票券已信託逾期. 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券已信託逾期. 票號:" & msMsgText
                             Return "0093"
                         Case Else
-                            Dim sMsgRet As String = "連線查詢本票券有問題, 狀態為:" & lvUdtTkINFO.Status & ". 票號:" & msMsgText
-                            psReturnMSG = sMsgRet
+                            psReturnMSG = "連線查詢本票券有問題, 狀態為:" & lvUdtTkINFO.Status & ". 票號:" & msMsgText
                             Return "0099"
                     End Select
                 Else
-                    Dim sMsgRet As String = "連線作業失敗,請聯絡發行商客服查詢. 票號:" & msMsgText
-                    psReturnMSG = sMsgRet
+                    psReturnMSG = "連線作業失敗,請聯絡發行商客服查詢. 票號:" & msMsgText
                     Return lvUdtTkINFO.ErrorCode
                 End If
 
@@ -367,17 +356,14 @@ ErrorHandle:
                 lvUdtTkINFO.Price = lvPrice
                 If lvUdtTkINFO.ErrorCode = "0000" Then
                     If lvUdtTkINFO.Status = "1" Then
-                        Dim sMsgRet As String = "連線兌換成功. 金額:" & lvUdtTkINFO.Price & ", 票號:" & msMsgText
-                        psReturnMSG = sMsgRet
+                        psReturnMSG = "連線兌換成功. 金額:" & lvUdtTkINFO.Price & ", 票號:" & msMsgText
                         Return "0000"
                     Else
-                        Dim sMsgRet As String = "連線兌換失敗, 請聯絡發行商客服查詢. 票號:" & msMsgText
-                        psReturnMSG = sMsgRet
+                        psReturnMSG = "連線兌換失敗, 請聯絡發行商客服查詢. 票號:" & msMsgText
                         Return "0091"
                     End If
                 Else
-                    Dim sMsgRet As String = "連線作業失敗,請聯絡發行商客服查詢. 票號:" & msMsgText
-                    psReturnMSG = sMsgRet
+                    psReturnMSG = "連線作業失敗,請聯絡發行商客服查詢. 票號:" & msMsgText
                     Return lvUdtTkINFO.ErrorCode
                 End If
             Case "GOTEST"
