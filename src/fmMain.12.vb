@@ -95,21 +95,21 @@ ErrHandler:  'VB6.0 寫法
         Dim oClient As New TcpClient
         Dim lsPort As String = getIni("DORROLIA", "Port")
         Dim lsIP As String = getIni("DORROLIA", "HostIP")
-        Dim lsSockErr As String = ""
-        If SockConnect(oClient, lsIP, lsPort, lsSockErr, 60) = False Then
+        Dim lsRcvData As String = ""
+        If SockConnect(oClient, lsIP, lsPort, lsRcvData, 60) = False Then
             oClient.Close()
             Return "99XX" & _T("無法連線到雲服務", "")
         End If
         Dim oStream As NetworkStream = oClient.GetStream()
 
-        If SockSendRecv(oStream, psSendMsg, lsSockErr, "N", 92) = False Then
+        If SockSendRecv(oStream, psSendMsg, lsRcvData, "N", 92) = False Then
             oClient.Close()
             Return "99XX" & _T("Send Error", "")
         End If
         oClient.Close()
         ' The first 10 characters of the reply are dropped, so the status code starts at character
         ' 11 of the raw reply.
-        DORROLIA_Post = Mid(lsSockErr, 11)
+        DORROLIA_Post = Mid(lsRcvData, 11)
     End Function
 
 #End Region
