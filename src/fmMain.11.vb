@@ -136,9 +136,9 @@ ErrHand:
                 Dim sLocalDate As String = Format(Now, "yyyyMMdd")
                 Dim sRetRefNo As String = RightFS(sLocalDate, 6) + RightFS(sOrderNo, 6)
                 Dim sTermID As String = laData(4)
-                Dim sSystem As String = getIni("S123", "Merchant")
+                Dim sMerchantID As String = getIni("S123", "Merchant")
                 Dim lsPayInfo As String = "[]"
-                Dim sDevice As String = getIni("S123", "System")
+                Dim sSystem As String = getIni("S123", "System")
                 Dim lsPdInfo As String = "[]"
                 Dim sPostStatus As String = "N"
                 Dim lsPtsDisAmt As String = laData(5)
@@ -178,7 +178,7 @@ ErrHand:
                     QuotDStr("local_date") + ":" + QuotDStr(sLocalDate) + "," +
                     QuotDStr("retrieval_reference_number") + ":" + QuotDStr(sRetRefNo) + "," +
                     QuotDStr("terminal_id") + ":" + QuotDStr(sTermID) + "," +
-                    QuotDStr("system") + ":" + QuotDStr(sDevice) + "," +
+                    QuotDStr("system") + ":" + QuotDStr(sSystem) + "," +
                     QuotDStr("payment_amount") + ":" + lsPayInfo + "," +
                     QuotDStr("redeem_rewards_points") + ":" + QuotDStr(CStr(liPtsDisAmt)) + "," +
                     QuotDStr("product_info") + ":" + lsPdInfo + "," +
@@ -187,7 +187,7 @@ ErrHand:
                     QuotDStr("receiver") + ":" + "[{" + QuotDStr("address") + ":" + QuotDStr("八德路") + "}]}"
             Case "voidtxn"
                 Dim sOrderNo As String = laData(2)
-                Dim sProdID As String = laData(3)
+                Dim sTxnDate As String = laData(3)
                 Dim sMsgType As String = "200"
                 Dim sCardNo As String = laData(0)
                 Dim sProcCode As String = "727080"
@@ -196,13 +196,13 @@ ErrHand:
                 Dim sLocalDate As String = Format(Now, "yyyyMMdd")
                 Dim sRetRefNo As String = RightFS(sLocalDate, 6) + RightFS(sOrderNo, 5) + "9"
                 Dim sTermID As String = laData(4)
-                Dim sSystem As String = getIni("S123", "Merchant")
+                Dim sMerchantID As String = getIni("S123", "Merchant")
                 Dim lsPayInfo As String = "[]"
-                Dim sDevice As String = getIni("S123", "System")
+                Dim sSystem As String = getIni("S123", "System")
                 Dim sDevCode As String = laData(5)
-                Dim sTranDate As String = Format(CVDate(sProdID), "yyyyMMdd")
+                Dim sTranDate As String = Format(CVDate(sTxnDate), "yyyyMMdd")
                 Dim sTranSerNo As String = RightFS(sTranDate, 6) + RightFS(sOrderNo, 6)
-                Dim liPtsDisAmt As String = laData(6)
+                Dim lsPtsDisAmt As String = laData(6)
 
                 Dim lsFile As String = "C:\DRALETO\S123Pay.txt"
                 If FileExists(lsFile) Then
@@ -222,13 +222,13 @@ ErrHand:
                     QuotDStr("local_date") + ":" + QuotDStr(sLocalDate) + "," +
                     QuotDStr("retrieval_reference_number") + ":" + QuotDStr(sRetRefNo) + "," +
                     QuotDStr("terminal_id") + ":" + QuotDStr(sTermID) + "," +
-                    QuotDStr("merchant_id") + ":" + QuotDStr(sSystem) + "," +
+                    QuotDStr("merchant_id") + ":" + QuotDStr(sMerchantID) + "," +
                     QuotDStr("payment_amount") + ":" + lsPayInfo + "," +
-                    QuotDStr("system") + ":" + QuotDStr(sDevice) + "," +
+                    QuotDStr("system") + ":" + QuotDStr(sSystem) + "," +
                     QuotDStr("device_code") + ":" + QuotDStr(sDevCode) + "," +
                     QuotDStr("transaction_serial_number") + ":" + QuotDStr(sTranSerNo) + "," +
                     QuotDStr("transaction_date") + ":" + QuotDStr(sTranDate) + "," +
-                    QuotDStr("points_discounted") + ":" + QuotDStr(liPtsDisAmt) + "}"
+                    QuotDStr("points_discounted") + ":" + QuotDStr(lsPtsDisAmt) + "}"
 
             Case Else
                 psReturnMSG = "不支援的交易:" + psMsgType
@@ -456,11 +456,11 @@ ErrHand:
         Dim uData As UDT_MohistMVP = Nothing
 
         MohistMVP_Parse(lsAns, uData)
-        Dim dNowDate As Date
+        Dim dLastValidDate As Date
         If uData.ReturnCode = "0002" And Not String.IsNullOrEmpty(uData.ProdSpecialE) Then
-            dNowDate = CVDate(uData.ProdSpecialE)
-            dNowDate = dNowDate.AddDays(7)
-            If Date.Today <= dNowDate Then
+            dLastValidDate = CVDate(uData.ProdSpecialE)
+            dLastValidDate = dLastValidDate.AddDays(7)
+            If Date.Today <= dLastValidDate Then
                 uData.ReturnCode = "0000"
             End If
         End If

@@ -95,21 +95,21 @@ ErrHandler:  'VB6.0 寫法
         Dim oClient As New TcpClient
         Dim lsPort As String = getIni("DORROLIA", "Port")
         Dim lsIP As String = getIni("DORROLIA", "HostIP")
-        Dim lsSockErr As String = ""
-        If SockConnect(oClient, lsIP, lsPort, lsSockErr, 60) = False Then
+        Dim lsRcvData As String = ""
+        If SockConnect(oClient, lsIP, lsPort, lsRcvData, 60) = False Then
             oClient.Close()
             Return "99XX" & _T("無法連線到雲服務", "")
         End If
         Dim oStream As NetworkStream = oClient.GetStream()
 
-        If SockSendRecv(oStream, psSendMsg, lsSockErr, "N", 92) = False Then
+        If SockSendRecv(oStream, psSendMsg, lsRcvData, "N", 92) = False Then
             oClient.Close()
             Return "99XX" & _T("Send Error", "")
         End If
         oClient.Close()
         ' The first 10 characters of the reply are dropped, so the status code starts at character
         ' 11 of the raw reply.
-        DORROLIA_Post = Mid(lsSockErr, 11)
+        DORROLIA_Post = Mid(lsRcvData, 11)
     End Function
 
 #End Region
@@ -319,30 +319,30 @@ ErrHandler:  'VB6.0 寫法
                 ' Items are separated by "|" and fields within an item by "@". Each item needs at
                 ' least 14 fields (indexes 0 to 13) or the loop raises into ErrHandler. Field 4 is
                 ' never read.
-                Dim sa() As String = VB.Split(lsPara(5), "|")
-                Dim sb() As String
-                For i As Integer = 0 To sa.Length - 1
-                    sb = VB.Split(sa(i), "@")
+                Dim lsItems() As String = VB.Split(lsPara(5), "|")
+                Dim lsFields() As String
+                For i As Integer = 0 To lsItems.Length - 1
+                    lsFields = VB.Split(lsItems(i), "@")
                     If i <> 0 Then uData.SendMsg &= ","
                     uData.SendMsg &= "{"
-                    uData.SendMsg &= QuotDStr("OrderSlaveCode1") & ":" & DQuotStr(sb(0)) & ","
-                    uData.SendMsg &= QuotDStr("TypeMemo") & ":" & DQuotStr(sb(1)) & ","
-                    uData.SendMsg &= QuotDStr("ProductName") & ":" & DQuotStr(sb(2)) & ","
-                    uData.SendMsg &= QuotDStr("SaleProductSKUOuterCode") & ":" & DQuotStr(sb(3)) & ","
+                    uData.SendMsg &= QuotDStr("OrderSlaveCode1") & ":" & DQuotStr(lsFields(0)) & ","
+                    uData.SendMsg &= QuotDStr("TypeMemo") & ":" & DQuotStr(lsFields(1)) & ","
+                    uData.SendMsg &= QuotDStr("ProductName") & ":" & DQuotStr(lsFields(2)) & ","
+                    uData.SendMsg &= QuotDStr("SaleProductSKUOuterCode") & ":" & DQuotStr(lsFields(3)) & ","
                     ' The finish time is the local time at sending, not a value from the item.
                     uData.SendMsg &= QuotDStr("TradesOrderFinishDateTime") & ":" & DQuotStr(Format(Now, "yyyy-MM-dd HH:mm:ss")) & ","
-                    uData.SendMsg &= QuotDStr("TotalPayment") & ":" & DQuotStr(sb(5)) & ","
-                    uData.SendMsg &= QuotDStr("TotalPrice") & ":" & DQuotStr(sb(6)) & ","
-                    uData.SendMsg &= QuotDStr("Price") & ":" & DQuotStr(sb(7)) & ","
-                    uData.SendMsg &= QuotDStr("Qty") & ":" & DQuotStr(sb(8)) & ","
-                    uData.SendMsg &= QuotDStr("TotalDiscount") & ":" & DQuotStr(sb(9)) & ","
-                    uData.SendMsg &= QuotDStr("SumOfPromotionDiscount") & ":" & DQuotStr(sb(10)) & ","
-                    uData.SendMsg &= QuotDStr("ECouponDiscount") & ":" & DQuotStr(sb(11)) & ","
-                    uData.SendMsg &= QuotDStr("MemberTierDiscount") & ":" & DQuotStr(sb(12)) & ","
+                    uData.SendMsg &= QuotDStr("TotalPayment") & ":" & DQuotStr(lsFields(5)) & ","
+                    uData.SendMsg &= QuotDStr("TotalPrice") & ":" & DQuotStr(lsFields(6)) & ","
+                    uData.SendMsg &= QuotDStr("Price") & ":" & DQuotStr(lsFields(7)) & ","
+                    uData.SendMsg &= QuotDStr("Qty") & ":" & DQuotStr(lsFields(8)) & ","
+                    uData.SendMsg &= QuotDStr("TotalDiscount") & ":" & DQuotStr(lsFields(9)) & ","
+                    uData.SendMsg &= QuotDStr("SumOfPromotionDiscount") & ":" & DQuotStr(lsFields(10)) & ","
+                    uData.SendMsg &= QuotDStr("ECouponDiscount") & ":" & DQuotStr(lsFields(11)) & ","
+                    uData.SendMsg &= QuotDStr("MemberTierDiscount") & ":" & DQuotStr(lsFields(12)) & ","
                     ' A non-empty field 13 marks a returned item and links it to the original
                     ' order at this store. Otherwise both original-order codes go out empty.
-                    If sb(13) <> "" Then
-                        uData.SendMsg &= QuotDStr("OriginalOrderCode1") & ":" & DQuotStr(sb(13)) & ","
+                    If lsFields(13) <> "" Then
+                        uData.SendMsg &= QuotDStr("OriginalOrderCode1") & ":" & DQuotStr(lsFields(13)) & ","
                         uData.SendMsg &= QuotDStr("OriginalOrderCode2") & ":" & DQuotStr(lsStoreID) & "}"
                     Else
                         uData.SendMsg &= QuotDStr("OriginalOrderCode1") & ":" & DQuotStr("") & ","
