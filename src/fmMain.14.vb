@@ -131,7 +131,7 @@ Partial Public Class fmMain
                 End If
 
                 lsIsign = laArgs(0)
-                Dim Array() As String
+                Dim laProducts() As String
                 Dim lsIdentity = laArgs(1)
                 If lsIsign = "M" Then lsIsign = "mobile" Else lsIsign = "cardno"
                 Dim lsTID = laArgs(2)
@@ -168,10 +168,10 @@ Partial Public Class fmMain
                 ' Products are separated by "@". Each product holds six "|" fields in this order:
                 ' title, code, category, unit price, sale price, quantity. A product with fewer
                 ' than six fields raises an error.
-                Array = Split(laArgs(UBound(laArgs) - 2), "@")
-                For i As Integer = 0 To UBound(Array)
+                laProducts = Split(laArgs(UBound(laArgs) - 2), "@")
+                For i As Integer = 0 To UBound(laProducts)
                     Dim laArgs2 As String()
-                    laArgs2 = Split(Array(i), "|")
+                    laArgs2 = Split(laProducts(i), "|")
                     Dim lsproduct_title As String = laArgs2(0)
                     Dim lsTITLE_CODE As String = laArgs2(1)
                     Dim lsCategory As String = laArgs2(2)
