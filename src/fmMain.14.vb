@@ -329,11 +329,11 @@ Partial Public Class fmMain
                 ' the service's own type word.
                 lsIsign = laArgs(3)
                 Dim lsIdentity = laArgs(4)
-                Dim lsCardCouponNull = laArgs(5)
+                Dim lsCouponList = laArgs(5)
                 Dim laArgs2 As String()
                 ' Coupon numbers are separated by "|". Each one becomes an entry with quantity 1,
                 ' so a repeated number becomes a repeated entry.
-                laArgs2 = Split(lsCardCouponNull, "|")
+                laArgs2 = Split(lsCouponList, "|")
                 lsParm = "{" & QuotDStr("request_parameter") & ":" _
                          & "{" & QuotDStr("transaction_id") & ":" & QuotDStr(lsTID) & "," _
                          & QuotDStr("transaction_type") & ":" & QuotDStr(lstype) & "," _
@@ -346,9 +346,9 @@ Partial Public Class fmMain
                          & QuotDStr("source_uuid") & ":" & QuotDStr(lssource_uuid) & "," _
                          & QuotDStr("coupons") & ":["
                 For i As Integer = 0 To laArgs2.Length - 1
-                    Dim CardCouponNull As String = laArgs2(i)
+                    Dim lsCouponNo As String = laArgs2(i)
                     If i > 0 Then lsParm = lsParm & ","
-                    lsParm = lsParm & "{" & QuotDStr("coupon_no") & ":" & QuotDStr(CardCouponNull) & "," _
+                    lsParm = lsParm & "{" & QuotDStr("coupon_no") & ":" & QuotDStr(lsCouponNo) & "," _
                                     & QuotDStr("quantity") & ": 1}"
                 Next
                 lsParm = lsParm & "] } ,"
