@@ -366,7 +366,7 @@ Partial Public Class fmMain
         ' The JSON is taken as UTF-8 bytes. The Base64 of those bytes is the payload that gets
         ' signed.
         Dim utf8_bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(lsParm)
-        Dim sEncrypted As String = System.Convert.ToBase64String(utf8_bytes)
+        Dim lsPayload As String = System.Convert.ToBase64String(utf8_bytes)
 
         ' COUPSEND and COUPVOID sign with SignKey_S. Every other type signs with SignKey. The same
         ' flag is passed to HIQ2_Post.
@@ -378,10 +378,10 @@ Partial Public Class fmMain
         Dim hashSHA256 As New System.Security.Cryptography.HMACSHA256(System.Text.Encoding.UTF8.GetBytes(lsSignKey))
         ' The HMAC is computed over the Base64 text, not over the raw JSON. The receiver must hash
         ' the identical Base64 string.
-        Dim hashBytes As Byte() = hashSHA256.ComputeHash(System.Text.Encoding.UTF8.GetBytes(sEncrypted))
+        Dim hashBytes As Byte() = hashSHA256.ComputeHash(System.Text.Encoding.UTF8.GetBytes(lsPayload))
         Dim hash As String = System.Convert.ToBase64String(hashBytes)
         ' The token is "<payload>.<signature>", both in Base64, joined by one dot.
-        hash = sEncrypted & "." & hash
+        hash = lsPayload & "." & hash
         bmBase.WriteLog("加密後 : " & hash)
 
         ' The body carries only the signed token under "sign". Every field travels inside the
