@@ -72,12 +72,12 @@ Partial Public Class fmMain
         WriteLog("收到的訊息:" & vbCrLf & System.Text.RegularExpressions.Regex.Unescape(lsRecvMsg))
 
         HIQ2_Post = lsRecvMsg
-L0:
+ExitProc:
         On Error Resume Next
         Exit Function
 ERROR_Handler:
         ErrorSave("HIQ2_Post", "")
-        GoTo L0
+        GoTo ExitProc
         Resume Next
     End Function
 
