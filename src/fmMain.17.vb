@@ -139,7 +139,6 @@ ErrorPath:
     End Function
 
     Private Function MILK_GetToken(ByRef Token As String) As Boolean
-        Dim Result As Boolean
         Dim lsResponse As String = ""
         Dim lsURL As String = getIni("MILK", "TokenURL")
         Dim lsClient_ID As String = getIni("MILK", "Client_ID")
@@ -195,8 +194,7 @@ ErrorPath:
             ' previous value.
             Token = CType(joToken.Item("access_token"), String)
         End If
-        Result = HttpStatusCode
-        Return Result
+        Return HttpStatusCode
     End Function
 
     Private Function MILK_Get(EndPoint As String, Access_Token As String) As String
