@@ -166,18 +166,18 @@ ErrorPath:
             WriteErr(ex, "MILK_GetToken.RequestWrite")
             Return False
         End Try
-        Dim MyResponseStream As Stream = Nothing, HttpStatusCode As Boolean = False
+        Dim MyResponseStream As Stream = Nothing, lbHttpOK As Boolean = False
         '收回資料
         Try
             MyResponseStream = Req.GetResponse().GetResponseStream()
-            HttpStatusCode = True
+            lbHttpOK = True
         Catch ex As WebException
             If ex.Response Is Nothing Then
                 WriteErr(ex, "MILK_GetToken.ResponseRead")
                 Return False
             End If
             ' A WebException still carries the error body, so it is read and logged.
-            ' HttpStatusCode stays False, so Token is not touched.
+            ' lbHttpOK stays False, so Token is not touched.
             MyResponseStream = ex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "MILK_GetToken.ResponseRead")
@@ -188,13 +188,13 @@ ErrorPath:
         myStreamReader.Close()
         MyResponseStream.Close()
         WriteLog("收到的訊息:" & vbCrLf & Regex.Unescape(lsResponse))
-        If HttpStatusCode Then
+        If lbHttpOK Then
             Dim joToken As JObject = JsonConvert.DeserializeObject(Of JObject)(lsResponse)
             ' Token is assigned only on a successful response. On failure the caller keeps its
             ' previous value.
             Token = CType(joToken.Item("access_token"), String)
         End If
-        Return HttpStatusCode
+        Return lbHttpOK
     End Function
 
     Private Function MILK_Get(EndPoint As String, Access_Token As String) As String
