@@ -42,7 +42,7 @@ Partial Public Class fmMain
         Dim sOrderM = Format(bmBase.CVDate(sDataDate), "yyyyMMdd") & "01"
 
         '產生加密用明碼
-        Dim sAPITime, sOrg, sMD5, sDetail_P As String
+        Dim sAPITime, sOrg, sHash, sDetail_P As String
         Dim arrPayment() As String
         Dim obj As JObject
         Dim ComminTimeStamp As DateTime = DateAndTime.Now
@@ -66,14 +66,14 @@ Partial Public Class fmMain
         ' exactly this order and spelling. HASH_KEY and both detail arrays are added
         ' afterwards and stay outside it, so changing any of those ten lines, or their order,
         ' changes the hash.
-        sMD5 = basCrypt.SHA256("{" & sOrg & "}").ToLower
-        bmBase.WriteLog("加密後 : " & sMD5)
+        sHash = basCrypt.SHA256("{" & sOrg & "}").ToLower
+        bmBase.WriteLog("加密後 : " & sHash)
 
         '轉成Json字串
         sOrg = "{" & sOrg
         ' HASH_KEY has to be appended only after the hash is taken, because the hashed text
         ' must not contain it.
-        sOrg = sOrg & "," & bmBase.QuotDStr("HASH_KEY") + ":" + bmBase.QuotDStr(sMD5)
+        sOrg = sOrg & "," & bmBase.QuotDStr("HASH_KEY") + ":" + bmBase.QuotDStr(sHash)
         '業績1
         sOrg = sOrg & "," & bmBase.QuotDStr("TC_Sales_Makeup_D") + ":[{"
         sOrg = sOrg & bmBase.QuotDStr("CO_LNK") + ":0,"
