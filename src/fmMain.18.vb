@@ -96,8 +96,7 @@ Partial Public Class fmMain
         sDetail_P = sParm(3)    'TENDER@AMOUNT()
         arrPayment = Split(sDetail_P, "|")
         For iCount As Integer = 0 To arrPayment.Length - 1
-            Dim sTemp = arrPayment(iCount)
-            Dim arrJSTC = Split(sTemp, "@")
+            Dim arrJSTC = Split(arrPayment(iCount), "@")
             If iCount > 0 Then
                 sOrg = sOrg & ","
             End If
