@@ -45,9 +45,9 @@ Partial Public Class fmMain
         Dim sAPITime, sOrg, sHash, sDetail_P As String
         Dim arrPayment() As String
         Dim obj As JObject
-        Dim ComminTimeStamp As DateTime = DateAndTime.Now
-        ComminTimeStamp = ComminTimeStamp.ToUniversalTime.AddHours(8)
-        sAPITime = ComminTimeStamp.ToString("yyyy-MM-dd\THH\:mm\:ss\.fff") + "+08:00"
+        Dim dAPITime As DateTime = DateAndTime.Now
+        dAPITime = dAPITime.ToUniversalTime.AddHours(8)
+        sAPITime = dAPITime.ToString("yyyy-MM-dd\THH\:mm\:ss\.fff") + "+08:00"
 
         sOrg = bmBase.QuotDStr("USER_ID") + ":" + bmBase.QuotDStr(sUserID)
         sOrg = sOrg & "," & bmBase.QuotDStr("TRANS_FROM") + ":" + bmBase.QuotDStr("Gener")
