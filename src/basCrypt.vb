@@ -247,7 +247,7 @@ PROC_ERR:
     'Desc: DES_CBC_Zero加密作法 使用於DES密碼CBC模式 ZERO填補
     'Parm: KeyStr    PCI秘證金鑰而來的DES金鑰
     '      SourceStr 原來的字串
-    'Retn:desBase64Str DES轉成HEX的字串
+    'Retn:desHexStr DES轉成HEX的字串
     '***********************************************************************
     Public Function FISC_DES_CBC(ByVal psDesKey As String, _
                                      ByVal psIV As String, ByVal SourceStr As String) As String
@@ -256,7 +256,7 @@ PROC_ERR:
         Dim KeyNoMacByte() As Byte
         Dim KeyNoMacSourceByte() As Byte
         Dim EncryptrData As Byte()
-        Dim desBase64Str As String = ""
+        Dim desHexStr As String = ""
         KeyNoMacSourceByte = Encoding.UTF8.GetBytes(SourceStr)
         KeyNoMacByte = HexToBytes(psDesKey)
 
@@ -269,11 +269,11 @@ PROC_ERR:
 
         EncryptrData = encryptor.TransformFinalBlock(KeyNoMacSourceByte, 0, KeyNoMacSourceByte.Length)
 
-        desBase64Str = BytesToHex(EncryptrData)
+        desHexStr = BytesToHex(EncryptrData)
 
 PROC_EXIT:
         On Error Resume Next
-        FISC_DES_CBC = desBase64Str
+        FISC_DES_CBC = desHexStr
         Exit Function
 
 PROC_ERR:
@@ -286,7 +286,7 @@ PROC_ERR:
     'Desc: DES_ECB_ZERO加密作法 使用於DES密碼ECB模式 ZERO填補
     'Parm: KeyStr    PCI秘證金鑰而來的DES金鑰
     '      SourceStr 原來的字串
-    'Retn:desBase64Str DES轉成HEX的字串
+    'Retn:desHexStr DES轉成HEX的字串
     '
     '***********************************************************************
     Public Function FISC_DES_ECB(ByVal psDesKey As String, ByVal SourceStr As String) As String
@@ -295,7 +295,7 @@ PROC_ERR:
         Dim KeyNoMacByte() As Byte
         Dim KeyNoMacSourceByte() As Byte
         Dim EncryptrData As Byte()
-        Dim desBase64Str As String = ""
+        Dim desHexStr As String = ""
         KeyNoMacSourceByte = HexToBytes(SourceStr)
         KeyNoMacByte = HexToBytes(psDesKey)
 
@@ -307,10 +307,10 @@ PROC_ERR:
 
         EncryptrData = encryptor.TransformFinalBlock(KeyNoMacSourceByte, 0, KeyNoMacSourceByte.Length)
 
-        desBase64Str = BytesToHex(EncryptrData)
+        desHexStr = BytesToHex(EncryptrData)
 PROC_EXIT:
         On Error Resume Next
-        FISC_DES_ECB = desBase64Str
+        FISC_DES_ECB = desHexStr
         Exit Function
 
 PROC_ERR:
