@@ -428,7 +428,7 @@ PROC_ERR:
             cs.FlushFinalBlock()
 
             If Format = "Base64" Then
-                str = Convert.ToBase64String(ms.ToArray, 0, ms.ToArray.Length).ToString()
+                str = Convert.ToBase64String(ms.ToArray, 0, ms.ToArray.Length)
             Else
                 Dim ret As New StringBuilder
                 For Each b As Byte In ms.ToArray()
