@@ -134,7 +134,7 @@ PROC_ERR:
         GoTo PROC_EXIT
         Resume Next
     End Function
-#Region "HAMC"
+#Region "HMAC"
     Public Function HMAC_MD5(ByVal Source As String, ByVal SecretKey As String) As String
         Dim ab1 As Byte() = System.Text.Encoding.Default.GetBytes(Source)
         Dim ab2 As Byte()
