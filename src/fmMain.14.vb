@@ -131,7 +131,7 @@ Partial Public Class fmMain
                 End If
 
                 lsIsign = laArgs(0)
-                Dim Array() As String
+                Dim laProducts() As String
                 Dim lsIdentity = laArgs(1)
                 If lsIsign = "M" Then lsIsign = "mobile" Else lsIsign = "cardno"
                 Dim lsTID = laArgs(2)
@@ -168,10 +168,10 @@ Partial Public Class fmMain
                 ' Products are separated by "@". Each product holds six "|" fields in this order:
                 ' title, code, category, unit price, sale price, quantity. A product with fewer
                 ' than six fields raises an error.
-                Array = Split(laArgs(UBound(laArgs) - 2), "@")
-                For i As Integer = 0 To UBound(Array)
+                laProducts = Split(laArgs(UBound(laArgs) - 2), "@")
+                For i As Integer = 0 To UBound(laProducts)
                     Dim laArgs2 As String()
-                    laArgs2 = Split(Array(i), "|")
+                    laArgs2 = Split(laProducts(i), "|")
                     Dim lsproduct_title As String = laArgs2(0)
                     Dim lsTITLE_CODE As String = laArgs2(1)
                     Dim lsCategory As String = laArgs2(2)
@@ -329,11 +329,11 @@ Partial Public Class fmMain
                 ' the service's own type word.
                 lsIsign = laArgs(3)
                 Dim lsIdentity = laArgs(4)
-                Dim lsCardCouponNull = laArgs(5)
+                Dim lsCouponList = laArgs(5)
                 Dim laArgs2 As String()
                 ' Coupon numbers are separated by "|". Each one becomes an entry with quantity 1,
                 ' so a repeated number becomes a repeated entry.
-                laArgs2 = Split(lsCardCouponNull, "|")
+                laArgs2 = Split(lsCouponList, "|")
                 lsParm = "{" & QuotDStr("request_parameter") & ":" _
                          & "{" & QuotDStr("transaction_id") & ":" & QuotDStr(lsTID) & "," _
                          & QuotDStr("transaction_type") & ":" & QuotDStr(lstype) & "," _
@@ -346,9 +346,9 @@ Partial Public Class fmMain
                          & QuotDStr("source_uuid") & ":" & QuotDStr(lssource_uuid) & "," _
                          & QuotDStr("coupons") & ":["
                 For i As Integer = 0 To laArgs2.Length - 1
-                    Dim CardCouponNull As String = laArgs2(i)
+                    Dim lsCouponNo As String = laArgs2(i)
                     If i > 0 Then lsParm = lsParm & ","
-                    lsParm = lsParm & "{" & QuotDStr("coupon_no") & ":" & QuotDStr(CardCouponNull) & "," _
+                    lsParm = lsParm & "{" & QuotDStr("coupon_no") & ":" & QuotDStr(lsCouponNo) & "," _
                                     & QuotDStr("quantity") & ": 1}"
                 Next
                 lsParm = lsParm & "] } ,"
@@ -366,7 +366,7 @@ Partial Public Class fmMain
         ' The JSON is taken as UTF-8 bytes. The Base64 of those bytes is the payload that gets
         ' signed.
         Dim utf8_bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(lsParm)
-        Dim sEncrypted As String = System.Convert.ToBase64String(utf8_bytes)
+        Dim lsPayload As String = System.Convert.ToBase64String(utf8_bytes)
 
         ' COUPSEND and COUPVOID sign with SignKey_S. Every other type signs with SignKey. The same
         ' flag is passed to HIQ2_Post.
@@ -378,10 +378,10 @@ Partial Public Class fmMain
         Dim hashSHA256 As New System.Security.Cryptography.HMACSHA256(System.Text.Encoding.UTF8.GetBytes(lsSignKey))
         ' The HMAC is computed over the Base64 text, not over the raw JSON. The receiver must hash
         ' the identical Base64 string.
-        Dim hashBytes As Byte() = hashSHA256.ComputeHash(System.Text.Encoding.UTF8.GetBytes(sEncrypted))
+        Dim hashBytes As Byte() = hashSHA256.ComputeHash(System.Text.Encoding.UTF8.GetBytes(lsPayload))
         Dim hash As String = System.Convert.ToBase64String(hashBytes)
         ' The token is "<payload>.<signature>", both in Base64, joined by one dot.
-        hash = sEncrypted & "." & hash
+        hash = lsPayload & "." & hash
         bmBase.WriteLog("加密後 : " & hash)
 
         ' The body carries only the signed token under "sign". Every field travels inside the

@@ -42,12 +42,12 @@ Partial Public Class fmMain
         Dim sOrderM = Format(bmBase.CVDate(sDataDate), "yyyyMMdd") & "01"
 
         '產生加密用明碼
-        Dim sAPITime, sOrg, sMD5, sDetail_P As String
+        Dim sAPITime, sOrg, sHash, sDetail_P As String
         Dim arrPayment() As String
         Dim obj As JObject
-        Dim ComminTimeStamp As DateTime = DateAndTime.Now
-        ComminTimeStamp = ComminTimeStamp.ToUniversalTime.AddHours(8)
-        sAPITime = ComminTimeStamp.ToString("yyyy-MM-dd\THH\:mm\:ss\.fff") + "+08:00"
+        Dim dAPITime As DateTime = DateAndTime.Now
+        dAPITime = dAPITime.ToUniversalTime.AddHours(8)
+        sAPITime = dAPITime.ToString("yyyy-MM-dd\THH\:mm\:ss\.fff") + "+08:00"
 
         sOrg = bmBase.QuotDStr("USER_ID") + ":" + bmBase.QuotDStr(sUserID)
         sOrg = sOrg & "," & bmBase.QuotDStr("TRANS_FROM") + ":" + bmBase.QuotDStr("Gener")
@@ -66,14 +66,14 @@ Partial Public Class fmMain
         ' exactly this order and spelling. HASH_KEY and both detail arrays are added
         ' afterwards and stay outside it, so changing any of those ten lines, or their order,
         ' changes the hash.
-        sMD5 = basCrypt.SHA256("{" & sOrg & "}").ToLower
-        bmBase.WriteLog("加密後 : " & sMD5)
+        sHash = basCrypt.SHA256("{" & sOrg & "}").ToLower
+        bmBase.WriteLog("加密後 : " & sHash)
 
         '轉成Json字串
         sOrg = "{" & sOrg
         ' HASH_KEY has to be appended only after the hash is taken, because the hashed text
         ' must not contain it.
-        sOrg = sOrg & "," & bmBase.QuotDStr("HASH_KEY") + ":" + bmBase.QuotDStr(sMD5)
+        sOrg = sOrg & "," & bmBase.QuotDStr("HASH_KEY") + ":" + bmBase.QuotDStr(sHash)
         '業績1
         sOrg = sOrg & "," & bmBase.QuotDStr("TC_Sales_Makeup_D") + ":[{"
         sOrg = sOrg & bmBase.QuotDStr("CO_LNK") + ":0,"
@@ -96,8 +96,7 @@ Partial Public Class fmMain
         sDetail_P = sParm(3)    'TENDER@AMOUNT()
         arrPayment = Split(sDetail_P, "|")
         For iCount As Integer = 0 To arrPayment.Length - 1
-            Dim sTemp = arrPayment(iCount)
-            Dim arrJSTC = Split(sTemp, "@")
+            Dim arrJSTC = Split(arrPayment(iCount), "@")
             If iCount > 0 Then
                 sOrg = sOrg & ","
             End If
