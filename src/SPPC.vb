@@ -119,7 +119,7 @@ Public Class SPPC
     ''' Returns True only when the platform found no SSL policy errors, so certificates that fail
     ''' validation are still rejected.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
 
@@ -268,7 +268,7 @@ Public Class SPPC
 
         ' Both settings are process-wide and are reapplied on every call, so they affect every
         ' other web request in the process.
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim request As HttpWebRequest = WebRequest.Create(sURL)
@@ -319,7 +319,7 @@ Public Class SPPC
         Dim sURL As String = mUrl & EndPoint
         sURL = sURL & "?" & SendMsg
         WriteLog("送出的網址:" & vbCrLf & sURL)
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim request As WebRequest = WebRequest.Create(sURL)
@@ -360,7 +360,7 @@ Public Class SPPC
 
         Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(SendMsg)
 
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim request As HttpWebRequest = WebRequest.Create(sURL)

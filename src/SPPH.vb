@@ -187,7 +187,7 @@ Public Class SPPH
         ' Both settings belong to ServicePointManager, so they are process-wide and apply to every
         ' other web request in the process.
         Net.ServicePointManager.ServerCertificateValidationCallback _
-            = AddressOf AcceptAllCertifications
+            = AddressOf ValidateServerCertificate
         Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         CallRequest = Net.WebRequest.Create(psURL)
@@ -286,7 +286,7 @@ Line_Parse:
     ''' <summary>
     ''' Accepts a certificate only when there are no policy errors.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification _
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification _
       As System.Security.Cryptography.X509Certificates.X509Certificate, _
         ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, _
         ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean

@@ -392,7 +392,7 @@ Public Class SPPT
         WriteLog("送出的網址:" & vbCrLf & SvrUrl, _logFile)
         WriteLog("送出的訊息:" & vbCrLf & Regex.Replace(Message, "token=[^&]*", "token=***"), _logFile)
         Dim byteArray() As Byte = Encoding.UTF8.GetBytes(Message)
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim request As WebRequest = WebRequest.Create(SvrUrl)
         request.Method = "POST"
@@ -432,7 +432,7 @@ Public Class SPPT
         SendMessage = ResponseFromServer
 
     End Function
-    Private Function AcceptAllCertifications(ByVal sender As Object,
+    Private Function ValidateServerCertificate(ByVal sender As Object,
                                              ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate,
                                              ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain,
                                              ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean

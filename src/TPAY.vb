@@ -245,7 +245,7 @@ Friend Class TPAY
     ''' still apply. Registered through ServicePointManager, it governs every HTTPS request in
     ''' the process.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
 
@@ -766,7 +766,7 @@ ErrorHandler:
         Url += psEndPoint
         WriteLog("送出的網址:" & vbCrLf & Url & vbCrLf, _logFile)
         WriteLog("送出的訊息:" & vbCrLf & psSendMsg & vbCrLf, _logFile)
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ' 3072 is the numeric value of SecurityProtocolType.Tls12, which the .NET Framework
         ' 4.0 enum does not name. This replaces the process-wide protocol setting, leaving
         ' only TLS 1.2.
