@@ -767,10 +767,8 @@ ErrorHandler:
         WriteLog("送出的網址:" & vbCrLf & Url & vbCrLf, _logFile)
         WriteLog("送出的訊息:" & vbCrLf & psSendMsg & vbCrLf, _logFile)
         ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
-        ' 3072 is the numeric value of SecurityProtocolType.Tls12, which the .NET Framework
-        ' 4.0 enum does not name. This replaces the process-wide protocol setting, leaving
-        ' only TLS 1.2.
-        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+        ' This replaces the process-wide protocol setting, leaving only TLS 1.2.
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim RequestStream As IO.Stream = Nothing
         Dim ResponseStream As IO.Stream
         Dim ResponseReader As IO.StreamReader
