@@ -786,7 +786,7 @@ ErrorHandler:
             End If
             ' The length is counted in bytes of the UTF-8 body, which differs from the string
             ' length for non-ASCII text.
-            .ContentLength = CLng(ByteArray.Length)
+            .ContentLength = ByteArray.Length
             .UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1; SV1; .NET CLR 1.1.4322; .NET CLR 2.0.50727)"
 
             RequestStream = .GetRequestStream()

@@ -117,7 +117,7 @@ Public Class VSCY
                 ' An empty return makes ProcessMessage report "9002".
                 Return ""
             End If
-            resStream = CType(ex.Response.GetResponseStream(), Stream)
+            resStream = ex.Response.GetResponseStream()
         Catch ex As Exception
             WriteErr(ex, "VSCYPost.ResponseRead", gERRFile)
             Return ""
