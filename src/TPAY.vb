@@ -321,7 +321,7 @@ Friend Class TPAY
         Dim OtherInfo As String = ""
         Dim TxnCurrency As String = "901"
         Dim BuyerID As String = ""
-        Dim BuyerID_EndCode As String = ""
+        Dim DesCheckCode As String = ""
         Dim CheckCode As String = ""
         WriteLog("uData.TxnType : " & TKPay.TxnType, _logFile)
         Select Case TKPay.TxnType
@@ -354,12 +354,12 @@ Friend Class TPAY
                 ' characters of the result become tag05 in otherInfo.
                 CheckCode = TraceNumber & MerchantId & LocalDate & TerminalId & LocalTime & AcqBank & "00"
                 WriteLog("原始字串:" & CheckCode)
-                BuyerID_EndCode = FISC_DES_CBC(VerifyParam, IV, CheckCode)
+                DesCheckCode = FISC_DES_CBC(VerifyParam, IV, CheckCode)
                 WriteLog("IV值:" & IV)
-                WriteLog("DES加密後:" & BuyerID_EndCode)
+                WriteLog("DES加密後:" & DesCheckCode)
                 ' otherInfo is JSON text. The same string is both hashed and sent, so any
                 ' formatting change must appear in both.
-                OtherInfo = "{" & QuotDStr("tag05") & ":" & QuotDStr(RightFS(BuyerID_EndCode, 8)) & "}"
+                OtherInfo = "{" & QuotDStr("tag05") & ":" & QuotDStr(RightFS(DesCheckCode, 8)) & "}"
                 WriteLog("Tag:" & OtherInfo)
                 ' BuyerID is URL-encoded as UTF-8 once. The encoded form is what gets hashed
                 ' and sent, in both XML and form modes.
