@@ -94,7 +94,7 @@ Public Class SPPT
         Dim MsgAry As String() = Split(MsgIn, ",")
         Dim SvrMsg As String = ""
         Dim EndPoint As String = ""
-        Dim ReqMsg As String = ""
+        Dim RspMsg As String = ""
         Dim RtnToken As String = mToken
         If RtnToken = "" Then RtnToken = MsgAry(MsgAry.Length - 2)
         Select Case Trim(MsgType.ToUpper)
@@ -102,20 +102,20 @@ Public Class SPPT
                 EndPoint = "get_member.php"
                 SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
                 SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0))
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
 
-                Dim srd As Newtonsoft.Json.Linq.JObject = JsonConvert.DeserializeObject(Of Newtonsoft.Json.Linq.JObject)(ReqMsg)
+                Dim srd As Newtonsoft.Json.Linq.JObject = JsonConvert.DeserializeObject(Of Newtonsoft.Json.Linq.JObject)(RspMsg)
                 If srd("state").ToString = "0" Then
                     _returnMessage = srd("message").ToString()
                     ProcessMessage = "0099"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_QueryVIP_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryVIP_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_QueryVIP_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryVIP_ResponseData)(RspMsg)
                 _returnMessage = "1," & SRspD.Message & ","
                 _returnMessage &= SRspD.Data.ID & "|"
                 _returnMessage &= SRspD.Data.Name & "|"
@@ -143,13 +143,13 @@ Public Class SPPT
                 SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
                 SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 SvrMsg = SvrMsg & "point=" & WebUtility.UrlEncode(MsgAry(1))
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_QueryPoint_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryPoint_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_QueryPoint_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryPoint_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -164,13 +164,13 @@ Public Class SPPT
                 SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
                 SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 SvrMsg = SvrMsg & "ticket_id=" & WebUtility.UrlEncode(MsgAry(1))
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_QueryTicket_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryTicket_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_QueryTicket_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryTicket_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -224,18 +224,18 @@ Public Class SPPT
                 SvrMsg = SvrMsg & "order_remarks=" & WebUtility.UrlEncode(MsgAry(7)) & "&"
                 SvrMsg = SvrMsg & "invoice_number=" & WebUtility.UrlEncode(MsgAry(8))
 
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                If ReqMsg = "" Then
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_STD_ResponseData = JsonConvert.DeserializeObject(Of SPPT_STD_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_STD_ResponseData = JsonConvert.DeserializeObject(Of SPPT_STD_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -248,18 +248,18 @@ Public Class SPPT
                 EndPoint = "post_return.php"
                 SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
                 SvrMsg = SvrMsg & "order_number=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                If ReqMsg = "" Then
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_STD_ResponseData = JsonConvert.DeserializeObject(Of SPPT_STD_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_STD_ResponseData = JsonConvert.DeserializeObject(Of SPPT_STD_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -273,13 +273,13 @@ Public Class SPPT
                 SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
                 SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 SvrMsg = SvrMsg & "q_number=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_STD_ResponseData = JsonConvert.DeserializeObject(Of SPPT_STD_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_STD_ResponseData = JsonConvert.DeserializeObject(Of SPPT_STD_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -293,13 +293,13 @@ Public Class SPPT
                 SvrMsg = "token=" & WebUtility.UrlEncode(RtnToken) & "&"
                 SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 SvrMsg = SvrMsg & "reset=" & WebUtility.UrlEncode(MsgAry(1))
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_QueryPoint_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryPoint_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_QueryPoint_ResponseData = JsonConvert.DeserializeObject(Of SPPT_QueryPoint_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -314,13 +314,13 @@ Public Class SPPT
                 SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 SvrMsg = SvrMsg & "q_number=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
                 SvrMsg = SvrMsg & "q_remains=" & WebUtility.UrlEncode(MsgAry(2))
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_Remain_ResponseData = JsonConvert.DeserializeObject(Of SPPT_Remain_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_Remain_ResponseData = JsonConvert.DeserializeObject(Of SPPT_Remain_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -335,13 +335,13 @@ Public Class SPPT
                 SvrMsg = SvrMsg & "phone=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 SvrMsg = SvrMsg & "q_number=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
                 SvrMsg = SvrMsg & "q_points=" & WebUtility.UrlEncode(MsgAry(2))
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_Remain_ResponseData = JsonConvert.DeserializeObject(Of SPPT_Remain_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_Remain_ResponseData = JsonConvert.DeserializeObject(Of SPPT_Remain_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
@@ -356,13 +356,13 @@ Public Class SPPT
                 SvrMsg = SvrMsg & "id=" & WebUtility.UrlEncode(MsgAry(0)) & "&"
                 SvrMsg = SvrMsg & "point=" & WebUtility.UrlEncode(MsgAry(1)) & "&"
                 SvrMsg = SvrMsg & "remarks=" & WebUtility.UrlEncode(MsgAry(2))
-                ReqMsg = SendMessage(EndPoint, SvrMsg)
-                If ReqMsg = "" Then
+                RspMsg = SendMessage(EndPoint, SvrMsg)
+                If RspMsg = "" Then
                     _returnMessage = "伺服器沒有回傳資料"
                     ProcessMessage = "9002"
                     Exit Function
                 End If
-                Dim SRspD As SPPT_Remain_ResponseData = JsonConvert.DeserializeObject(Of SPPT_Remain_ResponseData)(ReqMsg)
+                Dim SRspD As SPPT_Remain_ResponseData = JsonConvert.DeserializeObject(Of SPPT_Remain_ResponseData)(RspMsg)
                 If SRspD.State = False Then
                     _returnMessage = SRspD.Message
                     ProcessMessage = "0099"
