@@ -188,8 +188,7 @@ Public Class SPPT
             Case "SENDITEM"
                 EndPoint = "post_order.php"
                 Dim itemlist As String = "["
-                Dim commands As String = MsgAry(9)
-                Dim items As String() = Split(commands, "|")
+                Dim items As String() = Split(MsgAry(9), "|")
                 For Each it As String In items
                     Dim attr() As String = Split(it, "@")
                     If itemlist <> "[" Then
