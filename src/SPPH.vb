@@ -238,7 +238,7 @@ Public Class SPPH
     ''' found keep their prior value, and a later duplicate key overwrites an earlier one.
     ''' </summary>
     Private Function ParseMessage(ByVal psMsg As String, ByRef Item As UDT_SPPH) As String
-        On Error GoTo Line_Parse
+        On Error GoTo ErrorHandler
 
         ' Flattens the JSON into "key:value" pieces instead of deserializing it. For example,
         ' {"result":true,"data":{"id":5,"coupon_id":7,"coupon":{"id":7,"user_id":3}}} becomes
@@ -274,13 +274,13 @@ Public Class SPPH
 
         Next
 
-Line_Exit:
+ExitProc:
         Exit Function
 ' On any error, the fields parsed so far stay in Item and the function exits without raising.
-Line_Parse:
+ErrorHandler:
 
         bmBase.ErrorSave("Line_Parse", "")
-        Resume Line_Exit
+        Resume ExitProc
     End Function
 
     ''' <summary>
