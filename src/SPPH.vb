@@ -187,7 +187,7 @@ Public Class SPPH
         ' Both settings belong to ServicePointManager, so they are process-wide and apply to every
         ' other web request in the process.
         Net.ServicePointManager.ServerCertificateValidationCallback _
-            = AddressOf AcceptAllCertifications
+            = AddressOf ValidateServerCertificate
         Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         CallRequest = Net.WebRequest.Create(psURL)
@@ -238,7 +238,7 @@ Public Class SPPH
     ''' found keep their prior value, and a later duplicate key overwrites an earlier one.
     ''' </summary>
     Private Function ParseMessage(ByVal psMsg As String, ByRef Item As UDT_SPPH) As String
-        On Error GoTo Line_Parse
+        On Error GoTo ErrorHandler
 
         ' Flattens the JSON into "key:value" pieces instead of deserializing it. For example,
         ' {"result":true,"data":{"id":5,"coupon_id":7,"coupon":{"id":7,"user_id":3}}} becomes
@@ -274,19 +274,19 @@ Public Class SPPH
 
         Next
 
-Line_Exit:
+ExitProc:
         Exit Function
 ' On any error, the fields parsed so far stay in Item and the function exits without raising.
-Line_Parse:
+ErrorHandler:
 
         bmBase.ErrorSave("Line_Parse", "")
-        Resume Line_Exit
+        Resume ExitProc
     End Function
 
     ''' <summary>
     ''' Accepts a certificate only when there are no policy errors.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification _
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification _
       As System.Security.Cryptography.X509Certificates.X509Certificate, _
         ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, _
         ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean

@@ -245,7 +245,7 @@ Friend Class TPAY
     ''' still apply. Registered through ServicePointManager, it governs every HTTPS request in
     ''' the process.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
 
@@ -321,7 +321,7 @@ Friend Class TPAY
         Dim OtherInfo As String = ""
         Dim TxnCurrency As String = "901"
         Dim BuyerID As String = ""
-        Dim BuyerID_EndCode As String = ""
+        Dim DesCheckCode As String = ""
         Dim CheckCode As String = ""
         WriteLog("uData.TxnType : " & TKPay.TxnType, _logFile)
         Select Case TKPay.TxnType
@@ -354,12 +354,12 @@ Friend Class TPAY
                 ' characters of the result become tag05 in otherInfo.
                 CheckCode = TraceNumber & MerchantId & LocalDate & TerminalId & LocalTime & AcqBank & "00"
                 WriteLog("原始字串:" & CheckCode)
-                BuyerID_EndCode = FISC_DES_CBC(VerifyParam, IV, CheckCode)
+                DesCheckCode = FISC_DES_CBC(VerifyParam, IV, CheckCode)
                 WriteLog("IV值:" & IV)
-                WriteLog("DES加密後:" & BuyerID_EndCode)
+                WriteLog("DES加密後:" & DesCheckCode)
                 ' otherInfo is JSON text. The same string is both hashed and sent, so any
                 ' formatting change must appear in both.
-                OtherInfo = "{" & QuotDStr("tag05") & ":" & QuotDStr(RightFS(BuyerID_EndCode, 8)) & "}"
+                OtherInfo = "{" & QuotDStr("tag05") & ":" & QuotDStr(RightFS(DesCheckCode, 8)) & "}"
                 WriteLog("Tag:" & OtherInfo)
                 ' BuyerID is URL-encoded as UTF-8 once. The encoded form is what gets hashed
                 ' and sent, in both XML and form modes.
@@ -766,11 +766,9 @@ ErrorHandler:
         Url += psEndPoint
         WriteLog("送出的網址:" & vbCrLf & Url & vbCrLf, _logFile)
         WriteLog("送出的訊息:" & vbCrLf & psSendMsg & vbCrLf, _logFile)
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-        ' 3072 is the numeric value of SecurityProtocolType.Tls12, which the .NET Framework
-        ' 4.0 enum does not name. This replaces the process-wide protocol setting, leaving
-        ' only TLS 1.2.
-        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+        ' This replaces the process-wide protocol setting, leaving only TLS 1.2.
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim RequestStream As IO.Stream = Nothing
         Dim ResponseStream As IO.Stream
         Dim ResponseReader As IO.StreamReader
@@ -788,7 +786,7 @@ ErrorHandler:
             End If
             ' The length is counted in bytes of the UTF-8 body, which differs from the string
             ' length for non-ASCII text.
-            .ContentLength = CLng(ByteArray.Length)
+            .ContentLength = ByteArray.Length
             .UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1; SV1; .NET CLR 1.1.4322; .NET CLR 2.0.50727)"
 
             RequestStream = .GetRequestStream()
