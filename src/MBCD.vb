@@ -241,9 +241,9 @@ Public Class MBCD
         End Select
     End Function
     ''' <summary>
-    ''' Despite the name, this accepts a certificate only when there are no policy errors.
+    ''' Accepts a certificate only when there are no policy errors.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
     Private Function SendMessage(EndPoint As String, Message As String) As String
@@ -256,7 +256,7 @@ Public Class MBCD
 
         ' Both settings apply process-wide, to every later HTTPS request in the process, not just
         ' this one.
-        Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
         Dim req As System.Net.WebRequest

@@ -47,9 +47,9 @@ Public Class MobileCard
     End Property
 
     ''' <summary>
-    ''' Despite the name, this accepts a certificate only when there are no policy errors.
+    ''' Accepts a certificate only when there are no policy errors.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
 
@@ -67,7 +67,7 @@ Public Class MobileCard
         Dim SendBuff = System.Text.Encoding.UTF8.GetBytes(SendMsg)
         ' ServicePointManager is process-wide, so this callback also applies to every other HTTPS
         ' request the process makes.
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         Dim objHttp As WebRequest = WebRequest.Create(sendUrl)
         objHttp.Method = "POST"
         objHttp.ContentType = "application/json"

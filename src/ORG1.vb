@@ -120,7 +120,7 @@ Public Class ORG1
     ''' Certificate validation callback: accepts the server certificate only when the framework
     ''' reported no policy errors.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, _
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As X509Certificate, _
                                          ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
@@ -461,7 +461,7 @@ ErrorProc:
 
         ' Both settings live on ServicePointManager for the whole process and affect every
         ' later request made through it.
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim Req As WebRequest = WebRequest.Create(fullUrl)
         With Req
@@ -513,7 +513,7 @@ ErrorProc:
         Dim fullUrl As String = Url
         fullUrl += psEndPoint + "?" + psSendMsg
         WriteLog("送出的網址:" + vbCrLf + fullUrl, _logFile)
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim requestUri As Uri = New Uri(fullUrl)
         Dim Req As WebRequest = WebRequest.Create(fullUrl)

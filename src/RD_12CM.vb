@@ -147,9 +147,9 @@ Public Class RD_12CM
         _logFile = LogFile
         _errFile = ErrFile
     End Sub
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain,
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain,
                                              ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
-        ' Despite the name, this returns True only when there are no SSL policy errors, so the
+        ' This returns True only when there are no SSL policy errors, so the
         ' server certificate must still validate.
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
@@ -471,7 +471,7 @@ Public Class RD_12CM
         WriteLog("送出的訊息:" & vbCrLf & SendMsg)
         bytes = System.Text.Encoding.UTF8.GetBytes(SendMsg)
         '按照官方給的,加入這1行
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         ' Assigning Tls12 alone replaces any other protocol flags set elsewhere in the process.
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim req As WebRequest = WebRequest.Create(WebUrl)
@@ -515,7 +515,7 @@ Public Class RD_12CM
         Dim responseJson As String = ""
         WriteLog("送出的網址:" & vbCrLf & WebUrl)
         '按照官方給的,加入這1行
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim req As WebRequest = WebRequest.Create(WebUrl)
         req.Method = "DELETE"
@@ -549,7 +549,7 @@ Public Class RD_12CM
         Dim sendUrl = WebUrl & "?" & SendMsg
         WriteLog("送出的網址:" & vbCrLf & sendUrl)
         '按照官方給的,加入這1行
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim uriAPI = New System.Uri(sendUrl)
         Dim req As WebRequest = WebRequest.Create(sendUrl)

@@ -479,7 +479,7 @@ Public Class TAOD
         End Select
     End Function
 #End Region
-    Private Function AcceptAllCertifications(sender As Object, certification As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(sender As Object, certification As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         ' A certificate is accepted only when there are no SSL policy errors.
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
@@ -499,7 +499,7 @@ Public Class TAOD
         WriteLog("送出的訊息:" & vbCrLf & Message, _logFile)
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(Message)
         '2016/6/23 Added for Win7
-        ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         '--------------------------------------
         Dim Request As WebRequest = WebRequest.Create(RemoteUrl)
