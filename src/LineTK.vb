@@ -272,11 +272,11 @@ Public Class LineTK
             WriteErr(ex, "LineTK.SendData_Post.RequestWrite", _errFile)
         End Try
 
-        Dim HasWebErr As Boolean = False
+        Dim IsOK As Boolean = False
         Dim respStream As Stream = Nothing
         Try
             respStream = request.GetResponse().GetResponseStream()
-            HasWebErr = True
+            IsOK = True
         Catch exWeb As WebException
             ' With no response at all, ReturnMsg stays unchanged; ProcessMessage reports that as
             ' 9002.
@@ -301,7 +301,7 @@ Public Class LineTK
         ReturnMsg = xReturn
         ' Returns True only when GetResponse succeeded. On an HTTP error with a body, that body is
         ' still passed back in ReturnMsg, but the function returns False.
-        Return HasWebErr
+        Return IsOK
 
     End Function
 
