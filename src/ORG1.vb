@@ -145,11 +145,11 @@ Public Class ORG1
                 ' MsgIn is the whole QR payload: Base64 of UTF-8 text that is itself
                 ' URL-encoded JSON, so the three decodes must run in this order.
                 Dim barray As Byte() = Convert.FromBase64String(MsgIn)
-                Dim ttt As String = Text.Encoding.UTF8.GetString(barray)
-                Dim d As String = HttpUtility.UrlDecode(ttt, System.Text.Encoding.UTF8)
+                Dim urlEncodedJson As String = Text.Encoding.UTF8.GetString(barray)
+                Dim jsonText As String = HttpUtility.UrlDecode(urlEncodedJson, System.Text.Encoding.UTF8)
 
-                WriteLog("解碼後內容 :" + d)
-                Dim jsonData As ORG1_VIP_QRCodeData = JsonConvert.DeserializeObject(Of ORG1_VIP_QRCodeData)(d)
+                WriteLog("解碼後內容 :" + jsonText)
+                Dim jsonData As ORG1_VIP_QRCodeData = JsonConvert.DeserializeObject(Of ORG1_VIP_QRCodeData)(jsonText)
                 _returnMessage = jsonData.id
                 _returnMessage += "," + jsonData.name
                 _returnMessage += "," & jsonData.gender
