@@ -182,12 +182,12 @@ Public Class ORG1
             Case "QUERYVIP"
                 endPont = "api/shop/member/profile"
                 Dim cid As String = sAry(0)
-                Dim cardnumber As String = sAry(3)
+                Dim member_mobile As String = sAry(3)
                 ' Lookup precedence: the fourth field, sent as mobile, wins. The member id in
                 ' the first field comes next. Card number and provider (second and third
                 ' fields) are used only when both are empty. Values are URL-encoded.
-                If cardnumber <> "" Then
-                    parameters = "mobile=" + HttpUtility.UrlEncode(cardnumber)
+                If member_mobile <> "" Then
+                    parameters = "mobile=" + HttpUtility.UrlEncode(member_mobile)
                 Else
                     If cid <> "" Then
                         parameters = "id=" + HttpUtility.UrlEncode(cid)
