@@ -366,13 +366,13 @@ Public Class TAOD
                 Dim VIPID As String = SourceList(1)
                 ' The third field is the transaction_id and the fourth is the transaction_code,
                 ' matching the order UPLOADTX returned them in.
-                Dim RVKEY_ As String = SourceList(2)
+                Dim TxnID As String = SourceList(2)
                 Dim Txnsn As String = SourceList(3)
                 CheckData = "posid=" & sPOSID
                 CheckData = CheckData & "&sid=" & sStoreID
                 CheckData = CheckData & "&token=" & VIPToken
                 CheckData = CheckData & "&transaction_code=" & Txnsn
-                CheckData = CheckData & "&transaction_id=" & RVKEY_
+                CheckData = CheckData & "&transaction_id=" & TxnID
                 CheckData = CheckData & "&user_id=" & VIPID
                 CheckData = CheckData & "&apiSecret=" & sApiSecret
                 CheckCode = DataHash(CheckData)
@@ -384,7 +384,7 @@ Public Class TAOD
                 SendData = SendData & QuotDStr("checkCode") & ":" & QuotDStr(CheckCode) & ","
                 SendData = SendData & QuotDStr("token") & ":" & QuotDStr(VIPToken) & ","
                 SendData = SendData & QuotDStr("transaction_code") & ":" & QuotDStr(Txnsn) & ","
-                SendData = SendData & QuotDStr("transaction_id") & ":" & QuotDStr(RVKEY_) & ","
+                SendData = SendData & QuotDStr("transaction_id") & ":" & QuotDStr(TxnID) & ","
                 SendData = SendData & QuotDStr("user_id") & ":" & VIPID
                 SendData = SendData & "}"
                 ReceiveData = SendMessage(EndPoint, SendData)
