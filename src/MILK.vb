@@ -253,8 +253,8 @@ Public Class MILK
         ' GetWebParam must run before this.
         mEP = mUrl & mEP
 
-        Dim mRes As String = ""
-        Dim mRet As String = SendMessage(mEP, mMessage, mRes, True)
+        Dim mErrCode As String = ""
+        Dim mRet As String = SendMessage(mEP, mMessage, mErrCode, True)
 
         If mRet = "" Then
             _returnMessage = "沒有收到伺服器回傳的資料"
