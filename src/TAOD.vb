@@ -41,8 +41,7 @@ Public Class TAOD
     Public Shared ReadOnly Property Param(Key As String) As String
         Get
             ' Keys are case-insensitive, and an unknown key returns "" instead of failing.
-            Dim KeyTemp As String = Key.ToLower
-            Select Case KeyTemp
+            Select Case Key.ToLower
                 Case "storeid"
                     Return mStoreID
                 Case "posid"
