@@ -182,10 +182,9 @@ Public Class RD_12CM
                     Return "9002"
                 End If
                 If IsOk = False Then
-                    Dim objText As RD_12CM_Error_Message, Result As String
+                    Dim objText As RD_12CM_Error_Message
                     objText = JsonConvert.DeserializeObject(Of RD_12CM_Error_Message)(msgRet)
-                    Result = objText.message
-                    _returnMessage = Result
+                    _returnMessage = objText.message
                     Return "0099"
                 Else
                     Dim objText As RD_12CM_VIP_Respone, Result As String
@@ -246,16 +245,14 @@ Public Class RD_12CM
                     Return "0000"
                 End If
                 If IsOk = False Then
-                    Dim objText As RD_12CM_Error_Message, Result As String
+                    Dim objText As RD_12CM_Error_Message
                     objText = JsonConvert.DeserializeObject(Of RD_12CM_Error_Message)(msgRet)
-                    Result = objText.message
-                    _returnMessage = Result
+                    _returnMessage = objText.message
                     Return "0099"
                 End If
-                Dim objT As RD_12CM_Point_Response, result2 As String
+                Dim objT As RD_12CM_Point_Response
                 objT = JsonConvert.DeserializeObject(Of RD_12CM_Point_Response)(msgRet)
-                result2 = objT.data.point & "," & objT.data.amount_id
-                _returnMessage = result2
+                _returnMessage = objT.data.point & "," & objT.data.amount_id
                 Return "0000"
             Case "DEDUCTPT"
                 '扣除點數
