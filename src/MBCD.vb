@@ -104,17 +104,17 @@ Public Class MBCD
     ''' the comma-separated data or the error text.
     ''' </summary>
     Public Function ProcessMessage(MsgType As String, MsgIn As String) As String Implements IWebService.ProcessMessage
-        Dim a() As String = Split(MsgIn, ",")
+        Dim aryMsgIn() As String = Split(MsgIn, ",")
         Dim bid As String = mBranchID
         ' Empty settings are taken from the end of MsgIn: branch, shop, vendor and key are the
         ' fifth- to second-last fields. A message with fewer than five fields throws here.
-        If bid = "" Then bid = a(a.Length - 5)
+        If bid = "" Then bid = aryMsgIn(aryMsgIn.Length - 5)
         Dim sid As String = mShopID
-        If sid = "" Then sid = a(a.Length - 4)
+        If sid = "" Then sid = aryMsgIn(aryMsgIn.Length - 4)
         Dim vid As String = mVendorID
-        If vid = "" Then vid = a(a.Length - 3)
+        If vid = "" Then vid = aryMsgIn(aryMsgIn.Length - 3)
         Dim sKey As String = mSecretKey
-        If sKey = "" Then sKey = a(a.Length - 2)
+        If sKey = "" Then sKey = aryMsgIn(aryMsgIn.Length - 2)
         WriteLog("branchID:" & bid, _logFile)
         WriteLog("shopID:" & sid, _logFile)
         WriteLog("vendorID:" & vid, _logFile)
@@ -131,7 +131,7 @@ Public Class MBCD
         ' The clock is moved back eight hours before GetUnixTime. The same TimeStamp goes into
         ' both the signature and the body, so the two cannot disagree.
         TimeStamp = GetUnixTime(Now.AddHours(-8))
-        memberinput = a(0)
+        memberinput = aryMsgIn(0)
         ' The field order is part of the signature. For example, key "K", shop "S1", branch "B1",
         ' member "M9" and timestamp 1000 sign "K|S1|B1|M9|1000", which is MD5-hashed and
         ' upper-cased.
@@ -175,9 +175,9 @@ Public Class MBCD
                 ' Field layout: 0 member, 1 isvoided, 2 amount, 3 receipt id. isvoided and amount
                 ' are inserted unquoted, so they must already be valid JSON literals, and an empty
                 ' value yields malformed JSON.
-                isvoided = a(1)
-                amount = a(2)
-                receiptid = a(3)
+                isvoided = aryMsgIn(1)
+                amount = aryMsgIn(2)
+                receiptid = aryMsgIn(3)
                 ' A generated id is the branch id plus the time to the second. Two sales from one
                 ' branch in the same second get the same id.
                 If receiptid = "" Then receiptid = bid & Format(Now, "yyMMddHHmmss")
@@ -209,8 +209,8 @@ Public Class MBCD
             Case "REEDEMGF" ' 兌換禮物
                 ApiPath = "api/redeem"
                 ' Field layout: 0 member, 1 isvoided, 2 receipt id.
-                isvoided = a(1)
-                receiptid = a(2)
+                isvoided = aryMsgIn(1)
+                receiptid = aryMsgIn(2)
                 If receiptid = "" Then receiptid = bid & Format(Now, "yyMMddHHmmss")
                 MsgSend = "{" & QuotDStr("apikey") & ":" & QuotDStr(apiKey) & "," _
                                 & QuotDStr("vendorid") & ":" & QuotDStr(vid) & "," _
