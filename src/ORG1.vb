@@ -444,7 +444,6 @@ ErrorProc:
     End Function
 
     Private Function S123_Post(psEndPoint As String, psSendMsg As String) As String
-        Dim returnMsg As String = ""
         Dim msgOut As String
         Dim msgRecv As String = ""
 
@@ -500,14 +499,11 @@ ErrorProc:
         rst.Close()
 
         WriteLog("收到的訊息:" + vbCrLf + HttpUtility.UrlDecode(Regex.Unescape(msgRecv)), _logFile)
-        returnMsg = msgRecv
 
-        Return returnMsg
+        Return msgRecv
     End Function
 
     Private Function S123_Get(psEndPoint As String, psSendMsg As String) As String
-        Dim returnMsg As String = ""
-
         Dim msgRecv As String = ""
 
         Dim fullUrl As String = Url
@@ -547,9 +543,8 @@ ErrorProc:
         rst.Close()
 
         WriteLog("收到的訊息:" + vbCrLf + HttpUtility.UrlDecode(Regex.Unescape(msgRecv)), _logFile)
-        returnMsg = msgRecv
 
-        Return returnMsg
+        Return msgRecv
     End Function
 #Region "Object"
     ''' <summary>
