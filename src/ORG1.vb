@@ -120,7 +120,7 @@ Public Class ORG1
     ''' Certificate validation callback: accepts the server certificate only when the framework
     ''' reported no policy errors.
     ''' </summary>
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, _
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As X509Certificate, _
                                          ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
@@ -145,11 +145,11 @@ Public Class ORG1
                 ' MsgIn is the whole QR payload: Base64 of UTF-8 text that is itself
                 ' URL-encoded JSON, so the three decodes must run in this order.
                 Dim barray As Byte() = Convert.FromBase64String(MsgIn)
-                Dim ttt As String = Text.Encoding.UTF8.GetString(barray)
-                Dim d As String = HttpUtility.UrlDecode(ttt, System.Text.Encoding.UTF8)
+                Dim urlEncodedJson As String = Text.Encoding.UTF8.GetString(barray)
+                Dim jsonText As String = HttpUtility.UrlDecode(urlEncodedJson, System.Text.Encoding.UTF8)
 
-                WriteLog("解碼後內容 :" + d)
-                Dim jsonData As ORG1_VIP_QRCodeData = JsonConvert.DeserializeObject(Of ORG1_VIP_QRCodeData)(d)
+                WriteLog("解碼後內容 :" + jsonText)
+                Dim jsonData As ORG1_VIP_QRCodeData = JsonConvert.DeserializeObject(Of ORG1_VIP_QRCodeData)(jsonText)
                 _returnMessage = jsonData.id
                 _returnMessage += "," + jsonData.name
                 _returnMessage += "," & jsonData.gender
@@ -182,12 +182,12 @@ Public Class ORG1
             Case "QUERYVIP"
                 endPont = "api/shop/member/profile"
                 Dim cid As String = sAry(0)
-                Dim cardnumber As String = sAry(3)
+                Dim member_mobile As String = sAry(3)
                 ' Lookup precedence: the fourth field, sent as mobile, wins. The member id in
                 ' the first field comes next. Card number and provider (second and third
                 ' fields) are used only when both are empty. Values are URL-encoded.
-                If cardnumber <> "" Then
-                    parameters = "mobile=" + HttpUtility.UrlEncode(cardnumber)
+                If member_mobile <> "" Then
+                    parameters = "mobile=" + HttpUtility.UrlEncode(member_mobile)
                 Else
                     If cid <> "" Then
                         parameters = "id=" + HttpUtility.UrlEncode(cid)
@@ -444,7 +444,6 @@ ErrorProc:
     End Function
 
     Private Function S123_Post(psEndPoint As String, psSendMsg As String) As String
-        Dim returnMsg As String = ""
         Dim msgOut As String
         Dim msgRecv As String = ""
 
@@ -461,7 +460,7 @@ ErrorProc:
 
         ' Both settings live on ServicePointManager for the whole process and affect every
         ' later request made through it.
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim Req As WebRequest = WebRequest.Create(fullUrl)
         With Req
@@ -500,20 +499,17 @@ ErrorProc:
         rst.Close()
 
         WriteLog("收到的訊息:" + vbCrLf + HttpUtility.UrlDecode(Regex.Unescape(msgRecv)), _logFile)
-        returnMsg = msgRecv
 
-        Return returnMsg
+        Return msgRecv
     End Function
 
     Private Function S123_Get(psEndPoint As String, psSendMsg As String) As String
-        Dim returnMsg As String = ""
-
         Dim msgRecv As String = ""
 
         Dim fullUrl As String = Url
         fullUrl += psEndPoint + "?" + psSendMsg
         WriteLog("送出的網址:" + vbCrLf + fullUrl, _logFile)
-        ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim requestUri As Uri = New Uri(fullUrl)
         Dim Req As WebRequest = WebRequest.Create(fullUrl)
@@ -547,9 +543,8 @@ ErrorProc:
         rst.Close()
 
         WriteLog("收到的訊息:" + vbCrLf + HttpUtility.UrlDecode(Regex.Unescape(msgRecv)), _logFile)
-        returnMsg = msgRecv
 
-        Return returnMsg
+        Return msgRecv
     End Function
 #Region "Object"
     ''' <summary>

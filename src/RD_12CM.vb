@@ -147,9 +147,9 @@ Public Class RD_12CM
         _logFile = LogFile
         _errFile = ErrFile
     End Sub
-    Private Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain,
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain,
                                              ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
-        ' Despite the name, this returns True only when there are no SSL policy errors, so the
+        ' This returns True only when there are no SSL policy errors, so the
         ' server certificate must still validate.
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
@@ -182,10 +182,9 @@ Public Class RD_12CM
                     Return "9002"
                 End If
                 If IsOk = False Then
-                    Dim objText As RD_12CM_Error_Message, Result As String
+                    Dim objText As RD_12CM_Error_Message
                     objText = JsonConvert.DeserializeObject(Of RD_12CM_Error_Message)(msgRet)
-                    Result = objText.message
-                    _returnMessage = Result
+                    _returnMessage = objText.message
                     Return "0099"
                 Else
                     Dim objText As RD_12CM_VIP_Respone, Result As String
@@ -246,16 +245,14 @@ Public Class RD_12CM
                     Return "0000"
                 End If
                 If IsOk = False Then
-                    Dim objText As RD_12CM_Error_Message, Result As String
+                    Dim objText As RD_12CM_Error_Message
                     objText = JsonConvert.DeserializeObject(Of RD_12CM_Error_Message)(msgRet)
-                    Result = objText.message
-                    _returnMessage = Result
+                    _returnMessage = objText.message
                     Return "0099"
                 End If
-                Dim objT As RD_12CM_Point_Response, result2 As String
+                Dim objT As RD_12CM_Point_Response
                 objT = JsonConvert.DeserializeObject(Of RD_12CM_Point_Response)(msgRet)
-                result2 = objT.data.point & "," & objT.data.amount_id
-                _returnMessage = result2
+                _returnMessage = objT.data.point & "," & objT.data.amount_id
                 Return "0000"
             Case "DEDUCTPT"
                 '扣除點數
@@ -471,7 +468,7 @@ Public Class RD_12CM
         WriteLog("送出的訊息:" & vbCrLf & SendMsg)
         bytes = System.Text.Encoding.UTF8.GetBytes(SendMsg)
         '按照官方給的,加入這1行
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         ' Assigning Tls12 alone replaces any other protocol flags set elsewhere in the process.
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim req As WebRequest = WebRequest.Create(WebUrl)
@@ -515,7 +512,7 @@ Public Class RD_12CM
         Dim responseJson As String = ""
         WriteLog("送出的網址:" & vbCrLf & WebUrl)
         '按照官方給的,加入這1行
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim req As WebRequest = WebRequest.Create(WebUrl)
         req.Method = "DELETE"
@@ -549,7 +546,7 @@ Public Class RD_12CM
         Dim sendUrl = WebUrl & "?" & SendMsg
         WriteLog("送出的網址:" & vbCrLf & sendUrl)
         '按照官方給的,加入這1行
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim uriAPI = New System.Uri(sendUrl)
         Dim req As WebRequest = WebRequest.Create(sendUrl)

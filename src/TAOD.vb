@@ -41,8 +41,7 @@ Public Class TAOD
     Public Shared ReadOnly Property Param(Key As String) As String
         Get
             ' Keys are case-insensitive, and an unknown key returns "" instead of failing.
-            Dim KeyTemp As String = Key.ToLower
-            Select Case KeyTemp
+            Select Case Key.ToLower
                 Case "storeid"
                     Return mStoreID
                 Case "posid"
@@ -366,13 +365,13 @@ Public Class TAOD
                 Dim VIPID As String = SourceList(1)
                 ' The third field is the transaction_id and the fourth is the transaction_code,
                 ' matching the order UPLOADTX returned them in.
-                Dim RVKEY_ As String = SourceList(2)
+                Dim TxnID As String = SourceList(2)
                 Dim Txnsn As String = SourceList(3)
                 CheckData = "posid=" & sPOSID
                 CheckData = CheckData & "&sid=" & sStoreID
                 CheckData = CheckData & "&token=" & VIPToken
                 CheckData = CheckData & "&transaction_code=" & Txnsn
-                CheckData = CheckData & "&transaction_id=" & RVKEY_
+                CheckData = CheckData & "&transaction_id=" & TxnID
                 CheckData = CheckData & "&user_id=" & VIPID
                 CheckData = CheckData & "&apiSecret=" & sApiSecret
                 CheckCode = DataHash(CheckData)
@@ -384,7 +383,7 @@ Public Class TAOD
                 SendData = SendData & QuotDStr("checkCode") & ":" & QuotDStr(CheckCode) & ","
                 SendData = SendData & QuotDStr("token") & ":" & QuotDStr(VIPToken) & ","
                 SendData = SendData & QuotDStr("transaction_code") & ":" & QuotDStr(Txnsn) & ","
-                SendData = SendData & QuotDStr("transaction_id") & ":" & QuotDStr(RVKEY_) & ","
+                SendData = SendData & QuotDStr("transaction_id") & ":" & QuotDStr(TxnID) & ","
                 SendData = SendData & QuotDStr("user_id") & ":" & VIPID
                 SendData = SendData & "}"
                 ReceiveData = SendMessage(EndPoint, SendData)
@@ -479,7 +478,7 @@ Public Class TAOD
         End Select
     End Function
 #End Region
-    Private Function AcceptAllCertifications(sender As Object, certification As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(sender As Object, certification As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         ' A certificate is accepted only when there are no SSL policy errors.
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
@@ -499,7 +498,7 @@ Public Class TAOD
         WriteLog("送出的訊息:" & vbCrLf & Message, _logFile)
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(Message)
         '2016/6/23 Added for Win7
-        ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         '--------------------------------------
         Dim Request As WebRequest = WebRequest.Create(RemoteUrl)
