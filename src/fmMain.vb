@@ -391,7 +391,7 @@ ErrorHandler:
         Resume ExitPoint
     End Function
 
-    Public Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Public Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
 
@@ -443,7 +443,7 @@ ErrorHandler:
         Dim msTKURI As String = "/LINE_POS/TicketCheck"
 
         ' Create a new request to the mentioned URL.
-        ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
 
         Dim request As WebRequest = WebRequest.Create(msTKWebURL & msTKURI)
         request.Method = "POST"
@@ -496,7 +496,7 @@ ErrorHandler:
         sResult = ""
 
         ' Create a new request to the mentioned URL.
-        ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
 
         Dim request As WebRequest = WebRequest.Create(psEndPoint)
         ' Set the Method property of the request to POST.
@@ -560,7 +560,7 @@ ErrorHandler:
         sAPIKey = getIni("InLine", "API_KEY")
 
         ' Create a new request to the mentioned URL.
-        ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+        ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim request As WebRequest = WebRequest.Create(psEndPoint)
