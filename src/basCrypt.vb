@@ -372,9 +372,9 @@ PROC_ERR:
         Return Ret
     End Function
 
-    Public Function RSA_EncryptOAEP(ByVal original As String) As String
+    Public Function RSA_EncryptPKCS1(ByVal original As String) As String
         On Error GoTo PROC_ERR
-        RSA_EncryptOAEP = ""
+        RSA_EncryptPKCS1 = ""
         Dim MAX_ENCRYPT_BLOCK As Integer
 
         Dim input As Byte() = Encoding.UTF8.GetBytes(original)
@@ -402,7 +402,7 @@ PROC_ERR:
                 encryptOutput = Convert.ToBase64String(encrtyptStream.ToArray()) '將加密後的作base64
             End Using
         End Using
-        RSA_EncryptOAEP = encryptOutput
+        RSA_EncryptPKCS1 = encryptOutput
         Exit Function
 PROC_ERR:
         Call ErrorSave("RSA_EncryptOAEP", "")

@@ -444,7 +444,7 @@ sCall_Err:
 
         ' Only the encrypted payload is sent, wrapped as {"EncodeData": ...}. The reply is read
         ' and returned as plain text without decryption here.
-        sPostMsg = basCrypt.RSA_EncryptOAEP(psSendMsg)
+        sPostMsg = basCrypt.RSA_EncryptPKCS1(psSendMsg)
         Dim sPostMsg2 As String = "{" & bmBase.QuotDStr("EncodeData") & ":" & bmBase.QuotDStr(sPostMsg) & "}"
 
         Dim bys As Byte() = Encoding.UTF8.GetBytes(sPostMsg2)
