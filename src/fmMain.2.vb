@@ -200,14 +200,14 @@ ErrorHandler:
     ''' </summary>
     Private Function TagFans_Parse(psMsg As String) As String
         On Error GoTo ErrorHandler
-        Dim jArray As Newtonsoft.Json.Linq.JObject
+        Dim jResult As Newtonsoft.Json.Linq.JObject
 
         Dim sName As String, sCredit As String
 
-        jArray = JsonConvert.DeserializeObject(Of JObject)(psMsg)
+        jResult = JsonConvert.DeserializeObject(Of JObject)(psMsg)
 
-        sName = jArray("name")
-        sCredit = jArray("credit")
+        sName = jResult("name")
+        sCredit = jResult("credit")
 
         TagFans_Parse = sName & "," & sCredit
         Exit Function
@@ -229,11 +229,11 @@ ErrorHandler:
     ''' </summary>
     Private Function TagFans_Redeem_Parse(psMsg As String, ByRef puData As UDT_OCARD) As String
         On Error GoTo ErrorHandler
-        Dim jArray As Newtonsoft.Json.Linq.JObject
+        Dim jResult As Newtonsoft.Json.Linq.JObject
 
-        jArray = JsonConvert.DeserializeObject(Of JObject)(psMsg)
+        jResult = JsonConvert.DeserializeObject(Of JObject)(psMsg)
 
-        puData.ReturnCode = jArray("code")
+        puData.ReturnCode = jResult("code")
         ' The comparisons below expect the four-character form, such as "0500".
         puData.ReturnCode = bmBase.FixLenRightWith0(puData.ReturnCode, 4)
 
@@ -246,13 +246,13 @@ ErrorHandler:
         End If
 
         If puData.MsgType = "auth" Then
-            puData.UID = jArray("data")("uid")
-            puData.Token = jArray("data")("token")
+            puData.UID = jResult("data")("uid")
+            puData.Token = jResult("data")("token")
         Else
-            puData.POS_Code = jArray("data")("pos_code")
-            puData.TxnPoint = jArray("data")("point_diff")
-            puData.TotalPoint = jArray("data")("remain_point")
-            puData.Mobile = jArray("data")("cell")
+            puData.POS_Code = jResult("data")("pos_code")
+            puData.TxnPoint = jResult("data")("point_diff")
+            puData.TotalPoint = jResult("data")("remain_point")
+            puData.Mobile = jResult("data")("cell")
             puData.id = puData.Mobile
         End If
 
@@ -275,7 +275,7 @@ ErrorHandler:
     ''' </summary>
     Private Function OCARD_Parse(psMsg As String, ByRef puData As UDT_OCARD) As String
         On Error GoTo ErrorHandler
-        Dim jArray As Newtonsoft.Json.Linq.JObject
+        Dim jResult As Newtonsoft.Json.Linq.JObject
         Dim sLine As String
         Dim sQuote As String = """"
 
@@ -283,9 +283,9 @@ ErrorHandler:
         ' turns '+' into a space.
         psMsg = System.Web.HttpUtility.UrlDecode(psMsg)
 
-        jArray = JsonConvert.DeserializeObject(Of JObject)(psMsg)
+        jResult = JsonConvert.DeserializeObject(Of JObject)(psMsg)
 
-        puData.ReturnCode = jArray("code")
+        puData.ReturnCode = jResult("code")
         puData.ReturnCode = bmBase.FixLenRightWith0(puData.ReturnCode, 4)
 
         ' Any code other than "0500" returns here, before the message-type branches, so the data
@@ -306,8 +306,8 @@ ErrorHandler:
             Case "0495"
                 Dim sMsg As String
                 sMsg = ""
-                If jArray("msg") IsNot Nothing Then
-                    sMsg = jArray("msg")
+                If jResult("msg") IsNot Nothing Then
+                    sMsg = jResult("msg")
                     sMsg = ":" & sMsg
                 End If
                 puData.ReturnMsg = "這張禮物券無法使用" & sMsg
@@ -321,7 +321,7 @@ ErrorHandler:
         Select Case puData.MsgType
             Case "VIPLEVEL"
                 ' Builds "id|name" pairs joined by commas, e.g. "1|Gold,2|Silver".
-                Dim items = jArray("data")("vip")
+                Dim items = jResult("data")("vip")
                 Dim itemArray As JArray = DirectCast(items, JArray)
                 puData.VIPLevelString = ""
                 For Each item As JObject In itemArray
@@ -332,18 +332,18 @@ ErrorHandler:
                 Next
 
             Case "AUTH"
-                puData.Token = jArray("data")("token")
-                puData.UID = jArray("data")("uid")
+                puData.Token = jResult("data")("token")
+                puData.UID = jResult("data")("uid")
 
             Case "VIPQUERY"
-                puData.Mobile = Trim(jArray("data")("user")("cell"))
-                sLine = Trim(jArray("data")("user")("name"))
+                puData.Mobile = Trim(jResult("data")("user")("cell"))
+                sLine = Trim(jResult("data")("user")("name"))
                 Dim simpleUnicode As New UnicodeEncoding()
                 Dim bUserName As Byte() = simpleUnicode.GetBytes(sLine)
                 puData.User = simpleUnicode.GetString(bUserName)
                 puData.VIPName = ""
-                If Not String.IsNullOrEmpty(jArray("data")("user")("vip_name")) Then
-                    puData.VIPName = Trim(jArray("data")("user")("vip_name"))
+                If Not String.IsNullOrEmpty(jResult("data")("user")("vip_name")) Then
+                    puData.VIPName = Trim(jResult("data")("user")("vip_name"))
                 End If
 
                 puData.CashDiscount = 0
@@ -352,38 +352,38 @@ ErrorHandler:
                 ' fields; any other type reads only the point card balance.
                 Select Case puData.QueryType
                     Case "2"
-                        puData.TotalPoint = Trim(jArray("data")("cash_discount")("total_point"))
-                        puData.CashDiscount = Trim(jArray("data")("cash_discount")("allowed_discount"))
-                        puData.VIP_Discount = ValFS(Trim(jArray("data")("vip")("pos_code")))
+                        puData.TotalPoint = Trim(jResult("data")("cash_discount")("total_point"))
+                        puData.CashDiscount = Trim(jResult("data")("cash_discount")("allowed_discount"))
+                        puData.VIP_Discount = ValFS(Trim(jResult("data")("vip")("pos_code")))
 
                     Case "3"
-                        puData.TotalPoint = Trim(jArray("data")("cash_discount")("total_point"))
-                        puData.CashDiscount = Trim(jArray("data")("cash_discount")("allowed_discount"))
-                        puData.Carrier = Trim(jArray("data")("carrier")("code"))
+                        puData.TotalPoint = Trim(jResult("data")("cash_discount")("total_point"))
+                        puData.CashDiscount = Trim(jResult("data")("cash_discount")("allowed_discount"))
+                        puData.Carrier = Trim(jResult("data")("carrier")("code"))
                     Case "4"
-                        puData.TotalPoint = Trim(jArray("data")("cash_discount")("total_point"))
-                        puData.CashDiscount = Trim(jArray("data")("cash_discount")("allowed_discount"))
-                        puData.Carrier = Trim(jArray("data")("carrier")("code"))
-                        puData.Deposit = Trim(jArray("data")("deposit"))
+                        puData.TotalPoint = Trim(jResult("data")("cash_discount")("total_point"))
+                        puData.CashDiscount = Trim(jResult("data")("cash_discount")("allowed_discount"))
+                        puData.Carrier = Trim(jResult("data")("carrier")("code"))
+                        puData.Deposit = Trim(jResult("data")("deposit"))
                     Case Else
-                        puData.TotalPoint = Trim(jArray("data")("point_card")("point"))
+                        puData.TotalPoint = Trim(jResult("data")("point_card")("point"))
                 End Select
             Case "CASHDIST"
-                puData.CashDiscount = Trim(jArray("data")("result")("cash_discount"))
-                puData.TxnPoint = Trim(jArray("data")("result")("point"))
-                puData.TotalPoint = Trim(jArray("data")("result")("total_point"))
+                puData.CashDiscount = Trim(jResult("data")("result")("cash_discount"))
+                puData.TxnPoint = Trim(jResult("data")("result")("point"))
+                puData.TotalPoint = Trim(jResult("data")("result")("total_point"))
 
             Case "USERDATA"
-                puData.Mobile = Trim(jArray("data")("user")("cell"))
+                puData.Mobile = Trim(jResult("data")("user")("cell"))
             Case "GETPOINT"
-                puData.TxnPoint = jArray("data")("result")("point").ToString
-                puData.TotalPoint = jArray("data")("result")("total_point").ToString
-                puData.TxnAmt = jArray("data")("result")("spend").ToString
-                puData.BonusPoint = jArray("data")("result")("bonus_point").ToString
+                puData.TxnPoint = jResult("data")("result")("point").ToString
+                puData.TotalPoint = jResult("data")("result")("total_point").ToString
+                puData.TxnAmt = jResult("data")("result")("spend").ToString
+                puData.BonusPoint = jResult("data")("result")("bonus_point").ToString
 
             Case "MIXTRANS"
                 puData.TxnPoint = "0"
-                puData.TotalPoint = jArray("data")("point")("total_point").ToString
+                puData.TotalPoint = jResult("data")("point")("total_point").ToString
                 puData.TxnAmt = "0"
                 puData.BonusPoint = "0"
 
@@ -391,26 +391,26 @@ ErrorHandler:
                 ' An empty profile comes back as an array, and reading "cell" from it would raise
                 ' an error; this raw-text test only matches when no space follows the colon.
                 If InStr(psMsg, sQuote & "profile" & sQuote & ":[]") = 0 Then
-                    puData.Mobile = Trim(jArray("data")("profile")("cell"))
-                    puData.id = Trim(jArray("data")("profile")("id"))
+                    puData.Mobile = Trim(jResult("data")("profile")("cell"))
+                    puData.id = Trim(jResult("data")("profile")("id"))
                 End If
-                puData.POS_Code = jArray("data")("result")("pos_code")
-                If jArray("data")("result")("point") IsNot Nothing Then
-                    puData.TxnPoint = jArray("data")("result")("point")
+                puData.POS_Code = jResult("data")("result")("pos_code")
+                If jResult("data")("result")("point") IsNot Nothing Then
+                    puData.TxnPoint = jResult("data")("result")("point")
                 End If
-                If jArray("data")("result")("total_point") IsNot Nothing Then
-                    puData.TotalPoint = jArray("data")("result")("total_point")
+                If jResult("data")("result")("total_point") IsNot Nothing Then
+                    puData.TotalPoint = jResult("data")("result")("total_point")
                 End If
             Case "XXREDEEM"
-                puData.POS_Code = jArray("data")("pos_code")
-                puData.TxnPoint = jArray("data")("point")
-                puData.TotalPoint = jArray("data")("total_point")
+                puData.POS_Code = jResult("data")("pos_code")
+                puData.TxnPoint = jResult("data")("point")
+                puData.TotalPoint = jResult("data")("total_point")
 
             Case "VOIDTXN"
                 ' For this message "data" is an array, and only its first entry is read.
-                puData.TxnPoint = ValFS(jArray("data")(0)("point").ToString)
-                puData.TotalPoint = ValFS(jArray("data")(0)("total_point").ToString)
-                puData.Mobile = Trim(jArray("data")(0)("cell"))
+                puData.TxnPoint = ValFS(jResult("data")(0)("point").ToString)
+                puData.TotalPoint = ValFS(jResult("data")(0)("total_point").ToString)
+                puData.Mobile = Trim(jResult("data")(0)("cell"))
         End Select
 
 
