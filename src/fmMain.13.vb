@@ -531,19 +531,19 @@ sCall_Err:
             Case "getpoint"
                 pData.TraSerialNo = jResult("TraSerialNo")
             Case "redeemtk"
-                Dim myJObject As JArray = jResult("RedeemInfoResults")
-                pData.TraSerialNo = myJObject(0)("TraSerialNo")
-                pData.RemainingQuantity = myJObject(0)("RemainingQuantity")
+                Dim jRedeemInfo As JArray = jResult("RedeemInfoResults")
+                pData.TraSerialNo = jRedeemInfo(0)("TraSerialNo")
+                pData.RemainingQuantity = jRedeemInfo(0)("RemainingQuantity")
                 ' A missing or empty Cash is stored as "0" so the discount is always numeric text.
-                If String.IsNullOrEmpty(myJObject(0)("Cash")) = True Then
+                If String.IsNullOrEmpty(jRedeemInfo(0)("Cash")) = True Then
                     pData.DiscountAmt = "0"
                 Else
-                    pData.DiscountAmt = myJObject(0)("Cash")
+                    pData.DiscountAmt = jRedeemInfo(0)("Cash")
                 End If
             Case "redeempt"
-                Dim myJObject As JArray = jResult("RedeemPointInfoResults")
-                pData.TraSerialNo = myJObject(0)("TraSerialNo")
-                pData.RemainingQuantity = myJObject(0)("RemainingQuantity")
+                Dim jRedeemInfo As JArray = jResult("RedeemPointInfoResults")
+                pData.TraSerialNo = jRedeemInfo(0)("TraSerialNo")
+                pData.RemainingQuantity = jRedeemInfo(0)("RemainingQuantity")
                 ' For stamps, Cash is read from the top level of the reply, not from the result
                 ' array.
                 pData.DiscountAmt = jResult("Cash")
