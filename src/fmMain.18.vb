@@ -207,7 +207,7 @@ ErrorHandle:
     Private Function Call_ORG1(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
         ORG1.GetWebParam()
 
-        Dim sID As String = "XXXX"
+        Dim sRetCode As String = "XXXX"
 
         If ORG1.UseGateway Then
             ' QRCODESC always goes through the ORG1 class directly, even when a gateway is
@@ -215,7 +215,7 @@ ErrorHandle:
             If psMsgType.ToUpper = "QRCODESC" Then
 
                 Dim oBase As New ORG1(bmBase.gLOGFile, bmBase.gERRFile)
-                sID = oBase.ProcessMessage(psMsgType, psMsgIn)
+                sRetCode = oBase.ProcessMessage(psMsgType, psMsgIn)
                 psReturnMSG = oBase.ReturnMessage
 
             Else
@@ -236,16 +236,16 @@ ErrorHandle:
                 psReturnMSG = SendDataToGetway(ORG1.GatewayIP, ORG1.GatewayPort, sText, 40)
                 ' The gateway reply starts with a four-character result code; the rest is the
                 ' message passed back.
-                sID = bmBase.LeftFS(psReturnMSG, 4)
+                sRetCode = bmBase.LeftFS(psReturnMSG, 4)
                 psReturnMSG = Mid(psReturnMSG, 5)
             End If
         Else
             Dim oBase As New ORG1(bmBase.gLOGFile, bmBase.gERRFile)
-            sID = oBase.ProcessMessage(psMsgType, psMsgIn)
+            sRetCode = oBase.ProcessMessage(psMsgType, psMsgIn)
             psReturnMSG = oBase.ReturnMessage
         End If
 
-        Return sID
+        Return sRetCode
     End Function
 #End Region
 
@@ -253,7 +253,7 @@ ErrorHandle:
     Private Function Call_12CM(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
         RD_12CM.GetWebParam()
 
-        Dim sID As String = "XXXX"
+        Dim sRetCode As String = "XXXX"
 
         If RD_12CM.UseGateway Then
             ' These values are appended as plain comma-separated fields, so their order per
@@ -300,15 +300,15 @@ ErrorHandle:
             sText = "12CM" + bmBase.FixLenLeft(psMsgType, 8) + "0000" + psMsgIn
 
             psReturnMSG = SendDataToGetway(RD_12CM.GatewayIP, RD_12CM.GatewayPort, sText, 40)
-            sID = bmBase.LeftFS(psReturnMSG, 4)
+            sRetCode = bmBase.LeftFS(psReturnMSG, 4)
             psReturnMSG = Mid(psReturnMSG, 5)
         Else
             Dim oBase As New RD_12CM(bmBase.gLOGFile, bmBase.gERRFile)
-            sID = oBase.ProcessMessage(psMsgType, psMsgIn)
+            sRetCode = oBase.ProcessMessage(psMsgType, psMsgIn)
             psReturnMSG = oBase.ReturnMessage
         End If
 
-        Return sID
+        Return sRetCode
     End Function
 #End Region
 
@@ -316,7 +316,7 @@ ErrorHandle:
     Private Function Call_TAOD(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
         TAOD.GetWebParam()
 
-        Dim sID As String = "XXXX"
+        Dim sRetCode As String = "XXXX"
 
         If TAOD.UseGateway Then
             ' Unlike 12CM, the same three fields are added for every message type.
@@ -334,17 +334,17 @@ ErrorHandle:
             sText = "TAOD" + bmBase.FixLenLeft(psMsgType, 8) + "0000" + psMsgIn
 
             psReturnMSG = SendDataToGetway(TAOD.GatewayIP, TAOD.GatewayPort, sText, 40)
-            sID = bmBase.LeftFS(psReturnMSG, 4)
+            sRetCode = bmBase.LeftFS(psReturnMSG, 4)
             psReturnMSG = Mid(psReturnMSG, 5)
         Else
             ' Direct calls build TAOD without the log and error file paths the other services
             ' are given.
             Dim oBase As New TAOD
-            sID = oBase.ProcessMessage(psMsgType, psMsgIn)
+            sRetCode = oBase.ProcessMessage(psMsgType, psMsgIn)
             psReturnMSG = oBase.ReturnMessage
         End If
 
-        Return sID
+        Return sRetCode
     End Function
 #End Region
 
@@ -353,12 +353,12 @@ ErrorHandle:
         ' VSCY has no gateway route; it always runs in process.
         Dim oBase As New VSCY
 
-        Dim sID As String
+        Dim sRetCode As String
 
-        sID = oBase.ProcessMessage(psMsgType, psMsgIn)
+        sRetCode = oBase.ProcessMessage(psMsgType, psMsgIn)
         psReturnMSG = oBase.ReturnMessage
 
-        Return sID
+        Return sRetCode
 
     End Function
 #End Region
@@ -368,12 +368,12 @@ ErrorHandle:
         ' MobileCard has no gateway route either; every message goes straight to this class.
         Dim oBase As New MobileCard(bmBase.gLOGFile, bmBase.gERRFile)
 
-        Dim sID As String
+        Dim sRetCode As String
 
-        sID = oBase.ProcessMessage(psMsgType, psMsgIn)
+        sRetCode = oBase.ProcessMessage(psMsgType, psMsgIn)
         psReturnMSG = oBase.ReturnMessage
 
-        Return sID
+        Return sRetCode
 
     End Function
 #End Region
@@ -382,7 +382,7 @@ ErrorHandle:
     Private Function Call_LNTK(psMsgType As String, psMsgIn As String, ByRef psReturnMSG As String) As String
         LineTK.GetWebParam()
 
-        Dim sID As String = "XXXX"
+        Dim sRetCode As String = "XXXX"
 
         If LineTK.UseGateway Then
             ' Four fields are added for every message type, in this order, before the filler.
@@ -401,17 +401,17 @@ ErrorHandle:
             sText = "LNTK" + bmBase.FixLenLeft(psMsgType, 8) + "0000" + psMsgIn
 
             psReturnMSG = SendDataToGetway(LineTK.GatewayIP, LineTK.GatewayPort, sText, 40)
-            sID = bmBase.LeftFS(psReturnMSG, 4)
+            sRetCode = bmBase.LeftFS(psReturnMSG, 4)
             psReturnMSG = Mid(psReturnMSG, 5)
         Else
 
             Dim oBase As New LineTK(bmBase.gLOGFile, bmBase.gERRFile)
-            sID = oBase.ProcessMessage(psMsgType, psMsgIn)
+            sRetCode = oBase.ProcessMessage(psMsgType, psMsgIn)
             psReturnMSG = oBase.ReturnMessage
 
         End If
 
-        Return sID
+        Return sRetCode
 
     End Function
 #End Region
