@@ -393,7 +393,7 @@ ErrHand:
 
         ls_WebUrl = ls_WebUrl & psEndPoint
 
-        Dim lsMsg As String = "送出的訊息:" & Chr(13) & Chr(10) & psSendMsg & Chr(13) & Chr(10)
+        Dim lsMsg As String = "送出的訊息:" & vbCrLf & psSendMsg & vbCrLf
         WriteLog(lsMsg)
 
         System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
@@ -421,7 +421,7 @@ ErrHand:
         Dim loReader As IO.StreamReader = New IO.StreamReader(loResponse, System.Text.Encoding.UTF8)
         Dim lsResponse As String = loReader.ReadToEnd
 
-        lsMsg = "收到的訊息:" & Chr(13) & Chr(10) & lsResponse
+        lsMsg = "收到的訊息:" & vbCrLf & lsResponse
         WriteLog(lsMsg)
 
         ' The reply is URL-decoded before TPAY_Parse loads it as XML, so a literal "+" becomes a
