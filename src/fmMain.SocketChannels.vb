@@ -280,10 +280,10 @@ ErrorHandle:
         UDT_OCARD.Mobile = ""
         If lsTokenTime <> "" Then
             ' The cached token is reused only when the date stored in OPDATE equals today and a
-            ' token exists. The date is written at 282 with Now.Date.ToString, which follows the
+            ' token exists. The date is written after AUTH with Now.Date.ToString, which follows the
             ' current culture, so bmBase.CVDate must read that same format back. If the stored
-            ' value is missing or from another day, control falls through to 262 and a new AUTH is
-            ' forced.
+            ' value is missing or from another day, control falls through to lbOK = True and a new
+            ' AUTH is forced.
             If bmBase.CVDate(lsTokenTime) = Now.Date Then
                 If UDT_OCARD.Token <> "" Then
                     GoTo CheckAuth
